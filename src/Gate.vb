@@ -124,6 +124,8 @@ Public Class Gate
         Select Case MethodName
             Case M_Ashkenazi
                 Return My.Resources.res_Zmanim.Ashkenazi
+            Case M_Ashkenazi_Short
+                Return My.Resources.res_Zmanim.Ashkenazi_Short
             Case M_Sefaradi
                 Return My.Resources.res_Zmanim.Sefaradi
             Case M_Europe

@@ -14,6 +14,7 @@ Public Module ModCivilDate
     Public Const Region_Brazil As String = "Brazil"
     Public Const Region_Mexico As String = "Mexico"
     Public Const Region_Else As String = "Else"
+    Public Const LanguageEnglish As Byte = cLanguage.English, LanguageHebrew As Byte = cLanguage.Hebrew, LanguageFrench As Byte = cLanguage.French
     ''' <summary>
     ''' b_First (True) and b_Last (False) serve as Select Case labels against Boolean flags in
     ''' FindDayInMonth and NewLdate.

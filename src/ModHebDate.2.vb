@@ -114,7 +114,7 @@ Partial Public Module ModHebDate
         ' sorted on the column that holds Str.
         Dim Fi As Short = dvDescriptionDictionary.Find(Str)
         Dim x1 As String = dvDescriptionDictionary.Sort
-        If Fi > 0 Then
+        If Fi >= 0 Then
             ' Language 1 gives Hebrew, and every other value gives English. Text with no match is
             ' returned trimmed and otherwise unchanged.
             Select Case SelLanguage

@@ -87,7 +87,7 @@ Public Class cContent
                     JdRow += 1 : .Rows.Add()
                     .Rows(JdRow)(0) = dtZmanim.Rows(Zr)("ZmanName").Replace("'", "׳"c)
                     Dim Detailes As String = dtZmanim.Rows(Zr)("Details").ToString
-                    .Rows(JdRow)(1) = JdToZman(UTtimeArr(Zr), TP, dtZmanim.Rows(Zr)("ViewOption"), dtZmanim.Rows(Zr)("Lang"), "אשכנז", Detailes)
+                    .Rows(JdRow)(1) = JdToZman(UTtimeArr(Zr), SP, dtZmanim.Rows(Zr)("ViewOption"), dtZmanim.Rows(Zr)("Lang"), "אשכנז", Detailes)
                 End If
             Next
         End With
@@ -466,7 +466,7 @@ Public Class cContent
                 DT.Rows.Add() : iRow += 1
                 DT.Rows(iRow - 1)(0) = Format(Dy, "00") & "/" & LmonthNameEng(Mm)
                 ' LDTNJD fills LD_NJD for the given civil date.
-                LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy)
+                LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, 12)
                 If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
 
                 CalculateZmanim(LD_NJD, dtZmanim, TP, dtLocations, -1)
@@ -627,7 +627,7 @@ Public Class cContent
         Select Case Mode
             Case 0
                 If Wd = 7 Then s = Parasha(HebrewDate(Hy, Mm, Dy, 12), True) _
-                Else s = HebDayDescription(HebrewDate(Hy, Mm, Dy, 12), Wd)
+                Else s = HebDayDescription(HebrewDate(Hy, Mm, Dy, 12), Wd, True)
             Case 3
                 s = WeekDayNameLang(Wd, 3) & "/"
                 s &= Dy.ToString & " " & HebMonthNameFrench(Hy, Mm) & "/"
@@ -762,7 +762,7 @@ Public Class cContent
         For Zr = 0 To dtZmanim.Rows.Count - 1
             Rd = dtZmanim.Rows(Zr)
             If Rd("SpecialLoaction") Then
-                TP = NameToLocationProperties(dtZmanim.Rows(Zr)("Hebrew"), dtZmanim.Rows(Zr)("Region").ToString, , dtLocations)
+                TP = NameToLocationProperties(dtZmanim.Rows(Zr)("Hebrew"), dtZmanim.Rows(Zr)("Region").ToString, False, dtLocations)
             Else
                 TP = SP
             End If
@@ -816,7 +816,7 @@ Public Class cContent
             Dim sErrList As String = ""
             If Rd("SpecialLoaction") Then
                 TP = NameToLocationProperties(dtZmanim.Rows(Zr)("Hebrew").ToString, dtZmanim.Rows(Zr)("Region").ToString, _
-                      , dtLocations, False, bError, sErrList)
+                      False, dtLocations, False, bError, sErrList)
                 Err = Err Or bError
                 If bError Then
                     LocationErrNames &= sErrList & " "
@@ -1170,7 +1170,7 @@ Public Class cContent
         For Dy = 1 To Mn
             RaiseEvent ProgressStage(Dy, Mn, True)
             DT.Rows.Add() : DT.Rows(Dy - 1)(0) = Dy
-            LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy)
+            LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, 12)
             If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
             If Dy = 1 Then StringSumer = sSummerClockName(TP.nSummer, TextLanguage)
             If Dy = Mn Then
@@ -1382,7 +1382,7 @@ Public Class cContent
         For Ys = 2008 To 2011
             Dim sStr As String = ""
             Dim DaysInYear As Short = IIf(Ys = 2008, 366, 365)
-            LDTNJD(StartJD, Sp.nTimeZone, Sp.nSummer, Ys, 1, 1)
+            LDTNJD(StartJD, Sp.nTimeZone, Sp.nSummer, Ys, 1, 1, 12)
             For i = 0 To DaysInYear - 1
                 Sp.nSummer = 0
                 Dim sv As String = ""
@@ -1391,7 +1391,7 @@ Public Class cContent
                         Dim s As String, ViewOption As String = dtZmanim.Rows(Lf)("ZmanName")
                         ViewOption = dtZmanim.Rows(Lf)("ViewOption")
                         If Not ViewOption.Contains("Fixed Text") Then
-                            Dim Nj As Double = CalculateZmanFun(StartJD + i, Lf, dtZmanim, Sp, dtLocations)
+                            Dim Nj As Double = CalculateZmanFun(StartJD + i, Lf, dtZmanim, Sp, dtLocations, 0)
                             s = JdToZman(Nj, Sp, ViewOption)
                             s = s.Replace(":", "")
                         Else
@@ -1450,7 +1450,7 @@ Public Class cContent
             Dim Ln As Integer = 1
             ' Rows hold an index in column 0, the Hebrew label in column 1, the value in column 2
             ' and the English label in column 3. Row 0 holds the dates and time instead.
-            .Rows.Add() : .Rows(0)(2 + Ln) = Ldate(JD, TP.nTimeZone, TP.nSummer) & " " & WeekDayNameLang(JdToDay(JD, TP.nTimeZone + TP.nSummer), 1)
+            .Rows.Add() : .Rows(0)(2 + Ln) = Ldate(JD, TP.nTimeZone, TP.nSummer, "") & " " & WeekDayNameLang(JdToDay(JD, TP.nTimeZone + TP.nSummer), 1)
             .Rows(0)(1 + Ln) = JdToZman(JD, TP, "Time/24h with seconds") & " " : .Rows(0)(0 + Ln) = Gim(Yo, True) & " " & HebMonthNameHeb(Ss, Mm) & " " & Gim(Ss, True) & " "
             .Rows.Add() : .Rows(1)(2 + Ln) = " Time Difference" : .Rows(1)(1 + Ln) = TP.nTimeZone & " Hours " : .Rows(1)(0 + Ln) = " הפרש מגריניץ "
             .Rows.Add() : .Rows(2)(2 + Ln) = " Longitude Degree" : .Rows(2)(1 + Ln) = Format(TP.nLongitude, "####.###") & " " : .Rows(2)(0 + Ln) = " מעלת האורך "
@@ -1518,8 +1518,8 @@ Public Class cContent
         Dim NJD_Start As Double = JD - Wd + 1
         Dim NJD_End As Double = JD - Wd + 7
 
-        Dim Dd1 As Double = CalculateZmanFun(NJD_Start, MS, dtZmanim, SP, dtLocations, , True)
-        Dim Dd7 As Double = CalculateZmanFun(NJD_End, MS, dtZmanim, SP, dtLocations, , True)
+        Dim Dd1 As Double = CalculateZmanFun(NJD_Start, MS, dtZmanim, SP, dtLocations, 0, True)
+        Dim Dd7 As Double = CalculateZmanFun(NJD_End, MS, dtZmanim, SP, dtLocations, 0, True)
         Dim s1 As String = JdToZman(Dd1, SP, DR.Item("ViewOption"), DR.Item("Lang"), "אשכנז", Details, RoundRule)
         Dim s7 As String = JdToZman(Dd7, SP, DR.Item("ViewOption"), DR.Item("Lang"), "אשכנז", Details, RoundRule)
 
@@ -1560,7 +1560,7 @@ Public Class cContent
             Dim Rd As DataRow = dtZmanim.Rows(i)
             If Rd("SpecialLoaction") Then
                 Dim Sname As String = dtZmanim.Rows(i)("Hebrew"), Rname As String = dtZmanim.Rows(i)("Region")
-                TP = NameToLocationProperties(Sname, Rname, , dtLocations)
+                TP = NameToLocationProperties(Sname, Rname, False, dtLocations)
             Else
                 TP = SP
             End If

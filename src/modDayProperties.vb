@@ -504,6 +504,92 @@ Public Module modDayProperties
         Return (hgStr <> Hg_Chag) And (NexthgStr = Hg_Chag)
     End Function
     ''' <summary>
+    ''' The form that ModCalculateZmanim calls: the civil date is converted at TimeZone and the
+    ''' test above decides for the whole day.
+    ''' </summary>
+    Friend Function Is_Candle_Light_Day(ByVal SelDate As Civil_Date, ByVal IsChool As Boolean, ByVal TimeZone As Single) As Boolean
+        Dim D As Hebrew_Date = CivilDateToHebrew_Date(SelDate, TimeZone)
+        Return Is_Candle_Light_Day(D, IsChool, D.DayOfWeek, TimeSpan.Zero, TimeSpan.Zero, False)
+    End Function
+    ''' <summary>
+    ''' True on the day that ends a holy day: Shabbat itself, or a festival day whose next day is
+    ''' not a festival.
+    ''' </summary>
+    Friend Function Is_Motzae_Day(ByVal SelDate As Civil_Date, ByVal IsChool As Boolean, ByVal TimeZone As Single) As Boolean
+        Return Is_Motzae_Day(CivilDateToHebrew_Date(SelDate, TimeZone), IsChool)
+    End Function
+    Private Function Is_Motzae_Day(ByVal D As Hebrew_Date, ByVal IsChool As Boolean) As Boolean
+        If D.DayOfWeek = 7 Then Return True
+        Return IsChag(D, IsChool, TimeSpan.Zero, TimeSpan.Zero, False) And Not IsChag(AddDaysToHebrewDate(D, 1), IsChool, TimeSpan.Zero, TimeSpan.Zero, False)
+    End Function
+    ''' <summary>
+    ''' The zmanim table's day filter: True when the day of SelDate is of kind TodayIs and the next
+    ''' day is of kind TomorrowIs, each an SpDay_ code of modDllPublics. With ConsiderTime the
+    ''' Shabbat start and end of the place bound the days, as in DayProprties.
+    ''' </summary>
+    Friend Function CheckTodayTomorrow(ByVal TodayIs As Byte, ByVal TomorrowIs As Byte, ByVal SelDate As Civil_Date, ByVal TP As PlaceProperties, ByVal JD As Double, Optional ByVal ConsiderTime As Boolean = False) As Boolean
+        Dim StartHour, EndHour As TimeSpan
+        If ConsiderTime Then
+            Dim ST As New cShabatTimes
+            StartHour = ST.ShabatStartTime(SelDate, TP)
+            EndHour = ST.ShabatEndTime(SelDate, TP)
+        End If
+        Dim D As Hebrew_Date = CivilDateToHebrew_Date(SelDate, TP.nTimeZone + TP.nSummer)
+        Return IsDayKind(TodayIs, D, IsChool(TP), StartHour, EndHour, ConsiderTime) And
+            IsDayKind(TomorrowIs, AddDaysToHebrewDate(D, 1), IsChool(TP), StartHour, EndHour, ConsiderTime)
+    End Function
+    Private Function IsDayKind(ByVal Kind As Byte, ByVal D As Hebrew_Date, ByVal Chool As Boolean, ByVal StartHour As TimeSpan, ByVal EndHour As TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
+        Dim Chol As Boolean = IsChol(D, Chool, StartHour, EndHour, ConsiderTime)
+        Select Case Kind
+            Case SpDay_Chol
+                Return Chol And Not IsCholHamoed(D, Chool, StartHour, EndHour, ConsiderTime)
+            Case SpDay_CholHamoed
+                Return IsCholHamoed(D, Chool, StartHour, EndHour, ConsiderTime)
+            Case SpDay_CholOrCholHamoed, SpDay_No_YomTovOrShabbat
+                Return Chol
+            Case SpDay_Shabbath
+                Return IsShabat(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_Chag
+                Return IsChag(D, Chool, StartHour, EndHour, ConsiderTime)
+            Case SpDay_ShabbathOrChag
+                Return Not Chol
+            Case SpDay_Tzom
+                Return Is_Tzom(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_IsCandleLightDay
+                Return Is_Candle_Light_Day(D, Chool, D.DayOfWeek, StartHour, EndHour, ConsiderTime)
+            Case SpDay_ErevPesach
+                Return IsErevPeshach(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_RoshChodesh
+                Return IsRoshChodesh(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_TzomOrRoshChodesh
+                Return Is_Tzom(D, StartHour, EndHour, ConsiderTime) Or IsRoshChodesh(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_Sunday
+                Return D.DayOfWeek = 1
+            Case SpDay_Special
+                Return IsChag(D, Chool, StartHour, EndHour, ConsiderTime) Or IsCholHamoed(D, Chool, StartHour, EndHour, ConsiderTime) Or
+                    Is_Tzom(D, StartHour, EndHour, ConsiderTime) Or IsRoshChodesh(D, StartHour, EndHour, ConsiderTime) Or IsChanuka(D, StartHour, EndHour, ConsiderTime)
+            Case SpDay_IsMotzaeiDay
+                Return Is_Motzae_Day(D, Chool)
+            Case SpDay_Mevarchin
+                Return Mevarchin(D, D.DayOfWeek, "") <> ""
+            Case SpDay_FirstShabbat
+                Return D.DayOfWeek = 7 And D.Day <= 7
+        End Select
+        Return True
+    End Function
+    ''' <summary>
+    ''' The kind of the day as one of the SpDayStr_ texts; a festival on Shabbat is a festival.
+    ''' </summary>
+    Friend Function GetDayType(ByVal SelDate As Civil_Date, ByVal Chool As Boolean, ByVal TimeZone As Single) As String
+        Dim D As Hebrew_Date = CivilDateToHebrew_Date(SelDate, TimeZone)
+        Dim hgStr As String = Chag(D, Chool)
+        If hgStr = Hg_Chag Then Return SpDayStr_Chag
+        If D.DayOfWeek = 7 Then Return SpDayStr_Shabbath
+        If hgStr = Hg_CholHamoed Then Return SpDayStr_CholHamoed
+        If Is_Tzom_Not_Consider_Time(D) Then Return SpDayStr_Tzom
+        Return SpDayStr_Chol
+    End Function
+    ''' <summary>
     ''' True on the 14th of month 7, or of month 8 in a leap year. The hour is not considered.
     ''' </summary>
     Private Function IsErevPeshach(ByVal SelHebDate As Hebrew_Date, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean

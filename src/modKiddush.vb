@@ -5,6 +5,7 @@
 Module modKiddush
 
     Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private Const SecondInDay As Double = 86400
 
     ''' <summary>
     ''' Mean lunar and solar arguments for ephemeris JD ET, in degrees after reduction by Fnw360. T
@@ -653,7 +654,7 @@ A:
         If L1 < 0 Then HourAngl = Fnw360(-HourAngl)
         EclipHourAngle = ArcCosine(-Cosine(Obli) * Cosine(MoonZenith) + Sine(Obli) * Sine(MoonZenith) * Cosine(HourAngl))
 
-        MoonDelta = ModAstroFunction.ArcSine(Sine(HourAngl) * Sine(Obli) / Sine(EclipHourAngle))
+        MoonDelta = modMathematics.ArcSine(Sine(HourAngl) * Sine(Obli) / Sine(EclipHourAngle))
         EclipLong = ArcCosine(Cosine(MoonDelta) * Cosine(HourAngl) + Sine(MoonDelta) * Sine(HourAngl) * Cosine(MoonZenith))
 
         If HourAngl > 180.0 Then EclipLong = 360.0 - EclipLong
@@ -666,7 +667,7 @@ A:
         ' 999 marks a sine outside -1..1, which also catches the NaN or infinite ratio when ArcNM
         ' is 0.
         If SineKerenAngle > -1 And SineKerenAngle < 1 Then
-            MoonKerenA = ModAstroFunction.ArcSine(SineKerenAngle)
+            MoonKerenA = modMathematics.ArcSine(SineKerenAngle)
         Else
             MoonKerenA = 999
         End If
@@ -679,7 +680,7 @@ A:
         sSight = Sight(MoonLongitude0, L1, KR)
 
         Dim LightAngl As Double
-        LightAngl = ModAstroFunction.ArcCosine(Cosine(L1) * Cosine(MoonLatitude0))
+        LightAngl = modMathematics.ArcCosine(Cosine(L1) * Cosine(MoonLatitude0))
         ' Illuminated percent from the Sun-Moon separation: L1 = 90 with zero latitude gives 50,
         ' and L1 = 12 gives about 1.09.
         Light = ((1.0# - Cosine(LightAngl)) / 2.0#) * 100.0
