@@ -29,8 +29,10 @@ Public Class BuildTests
         OpenGate()
         Dim H = ModHebDate.DateToHebrew_Date(#10/23/2024#, 2)
         Dim Heb = ModHebDate.HebDayDescription(H, H.DayOfWeek, False)
-        Assert.NotEqual(Heb, ModHebDate.Translate_Day_Description(Heb, cLanguage.English))
-        Assert.Contains("Simchat Torah", ModHebDate.Translate_Day_Description(Heb, cLanguage.English))
+        Assert.Equal("Hoshana Rabba", ModHebDate.Translate_Day_Description(Heb, cLanguage.English))
+        ' The first text in sort order is translated too.
+        Dim First = ModCivilDate.dvDescriptionDictionary(0)
+        Assert.Equal(First("English"), ModHebDate.Translate_Day_Description(First("Source"), cLanguage.English))
     End Sub
 
     <Fact>
