@@ -33,7 +33,7 @@ Public Module ModLimudim
         'NOTE: must be Gliyon, Each seif must be separate row
         With ZoharJd
             ZoharJd2 = HebDateToJd(ZoharJd, 0)
-            SelectedJd = HebDateToJd(selHebdate, 0)
+            SelectedJd = Int(HebDateToJd(selHebdate, 0) + 0.5)
             ' Dates before the anchor are moved forward by whole cycles, so DiffDays is never
             ' negative here.
             Do While SelectedJd < ZoharJd2
@@ -91,7 +91,7 @@ Public Module ModLimudim
         End If
 
         Dim HalachaYomitJd2 As Int32 = HebDateToJd(HalachaYomitJd, 0)
-        Dim SelectedJd As Int32 = HebDateToJd(selHebdate, 0)
+        Dim SelectedJd As Int32 = Int(HebDateToJd(selHebdate, 0) + 0.5)
 
         Do While SelectedJd < HalachaYomitJd2
             SelectedJd += HalachaYomitListRows
@@ -160,7 +160,7 @@ Public Module ModLimudim
         End If
 
         Dim HalachaYomitJd2 As Int32 = HebDateToJd(HalachaYomitJd, 0)
-        Dim SelectedJd As Int32 = HebDateToJd(selHebdate, 0)
+        Dim SelectedJd As Int32 = Int(HebDateToJd(selHebdate, 0) + 0.5)
 
         Do While SelectedJd < HalachaYomitJd2
             SelectedJd += HalachaYomitListRows
@@ -423,11 +423,11 @@ Public Module ModLimudim
                         Case 1 To 14 : Return NormalPirqeAvot(WeekCount)
 
                         Case 15
-                            If Not From8PesachOnShabbat Then Return ""
+                            If Not From8PesachOnShabbat Or Simanim(2) = "א"c Then Return ""
                             Return NormalPirqeAvot(WeekCount)
 
                         Case 16
-                            If From8PesachOnShabbat Then Return ""
+                            If From8PesachOnShabbat And Simanim(2) = "ז"c Then Return ""
                             Return NormalPirqeAvot(WeekCount - 1)
                         ' Select Case takes the first matching branch, so this one is reached only
                         ' for weeks 17 to 19.
@@ -656,7 +656,7 @@ Public Module ModLimudim
         ' Hamoed do not advance the list.
         Do
             TempJD += 7
-            Dim DayType As String = Chag(TempJD, 2, False)
+            Dim DayType As String = Chag(TempJD - 1, 2, False)
             If DayType <> "חג" And DayType <> "חוה^מ" Then
                 ShabbatTehilim = True
 
@@ -1433,10 +1433,10 @@ Public Module ModLimudim
                 out = TanyaPshuta(Hm, Hd)
                 ' Months 2 and 3 can have 29 days. In that case day 29 also takes day 30's
                 ' portion.
-                If (Hm = 2 Or Hm = 3) And Hd = 29 And HebMonthDaysCount(Hy, Hm) = 29 Then out = out & TanyaPshuta(Hm, 30)
+                If (Hm = 2 Or Hm = 3) And Hd = 29 And HebMonthDaysCount(Hy, Hm) = 29 Then out = out & ", " & TanyaPshuta(Hm, 30)
             Case True
                 out = TanyaMaurbet(Hm, Hd)
-                If (Hm = 2 Or Hm = 3) And Hd = 29 And HebMonthDaysCount(Hy, Hm) = 29 Then out = out & TanyaMaurbet(Hm, 30)
+                If (Hm = 2 Or Hm = 3) And Hd = 29 And HebMonthDaysCount(Hy, Hm) = 29 Then out = out & ", " & TanyaMaurbet(Hm, 30)
 
         End Select
         Return out
