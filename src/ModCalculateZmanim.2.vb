@@ -699,8 +699,8 @@ Partial Public Module ModCalculateZmanim
                                 Sun = JD_Special +
                             TimeString_To_Hour(StrSpecial(1).Replace("AM", "")) / 24
                             Case Av_SpecialSunSet
-                                Sun = JD_Special + 12 +
-                            TimeString_To_Hour(StrSpecial(2).Replace("PM", "")) / 24
+                                Sun = JD_Special + (12 +
+                            TimeString_To_Hour(StrSpecial(2).Replace("PM", ""))) / 24
                         End Select
                     Else
                         Sun = JD_Special

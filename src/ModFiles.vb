@@ -21,7 +21,7 @@ Public Module ModFiles
         Dim mDictionary As New Dictionary(Of String, Object)
         Dim Tbl As DataTable
         For Each Tbl In ds.Tables
-            Dim mArrayInfos(Tbl.Rows.Count) As Object
+            Dim mArrayInfos(Tbl.Rows.Count - 1) As Object
             For I As Integer = 0 To Tbl.Rows.Count - 1
                 mArrayInfos(I) = Tbl.Rows(I).ItemArray
             Next
@@ -40,7 +40,7 @@ Public Module ModFiles
     Public Function DataTableToJSON(ByVal dt As DataTable) As String
         Dim mDictionary As New Dictionary(Of String, Object)
 
-        Dim mArrayInfos(dt.Rows.Count) As Object
+        Dim mArrayInfos(dt.Rows.Count - 1) As Object
         For I As Integer = 0 To dt.Rows.Count - 1
             mArrayInfos(I) = dt.Rows(I).ItemArray
         Next
@@ -809,7 +809,7 @@ Public Module ModFiles
         Dim MainName As String = FI.Name
         Try
             If MainName.Contains(" ") = True Then
-                NewFileName = DirName & "\" & MainName.Replace(" ", "_")
+                NewFileName = IO.Path.Combine(DirName, MainName.Replace(" ", "_"))
                 My.Computer.FileSystem.RenameFile(FileName, MainName.Replace(" ", "_"))
             End If
         Catch ex As Exception
@@ -1738,7 +1738,7 @@ Public Module ModFiles
     ''' empty. Any error jumps to L0, including a line with more than 15 fields or a file with too
     ''' few lines.
     ''' </summary>
-    Public Sub ReadDataFileTabDelimited(FileName As String, ByRef DataArr(,) As String, ErrorCase As Boolean)
+    Public Sub ReadDataFileTabDelimited(FileName As String, ByRef DataArr(,) As String, ByRef ErrorCase As Boolean)
         ReDim DataArr(35, 14)
         On Error GoTo L0
         ErrorCase = False
@@ -1788,9 +1788,9 @@ L0:
     ''' </summary>
     Sub CopyFileToSelectDir(Filename As String, Dir As String)
         Dim FI As New System.IO.FileInfo(Filename)
-        ' The trailing backslash lets Dir & FI.Name form a full path.
-        If Right(Dir, 1) <> "\" Then
-            Dir = Dir & "\"
+        ' The trailing separator lets Dir & FI.Name form a full path.
+        If Right(Dir, 1) <> IO.Path.DirectorySeparatorChar Then
+            Dir = Dir & IO.Path.DirectorySeparatorChar
         End If
 
 
@@ -1942,7 +1942,7 @@ L0:
 
     ''' <summary>
     ''' Whitespace-only text is not written, and any existing file is kept. StreamWriter writes
-    ''' UTF-8 without a byte order mark. WriteLine adds a trailing CRLF, so readers that split on
+    ''' UTF-8 without a byte order mark. A trailing CRLF is added, so readers that split on
     ''' vbCrLf see one extra empty line.
     ''' </summary>
     Public Sub SaveUnicodeTextFile(FileName As String, Str As String)
@@ -1957,7 +1957,7 @@ L0:
 
                 FS = New System.IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write)
                 SR = New System.IO.StreamWriter(FS)
-                SR.WriteLine(Str)
+                SR.Write(Str & vbCrLf)
                 SR.Close()
                 FS.Close()
                 SR = Nothing
