@@ -69,7 +69,7 @@ Partial Public Module ModHebDate
                 End If
 
             ' The advanced and postponed forms of each fast share the same two-part reading.
-            Case "צום גדליה", "צום גדליה נדחה", "צום העשירי", "תענית אסתר מוקדם", "תענית אסתר", "צום י״ז בתמוז", "צום י״ז בתמוז נדחה"
+            Case "צום גדליה", "צום גדליה נדחה", "צום עשרה בטבת", "תענית אסתר מוקדם", "תענית אסתר", "צום י״ז בתמוז", "צום י״ז בתמוז (נדחה)"
                 ' Small Fasts
                 If flgE Then
                     s1 = "Vayechal Moshe"
@@ -241,7 +241,7 @@ Partial Public Module ModHebDate
                     End Select
                 End If
 
-            Case "הושענא רבא"
+            Case "הושענא רבה"
                 ' This follows the same one-day shift as the intermediate days. With Chool the
                 ' 21st reads the fifth-day portion instead of the seventh.
                 If Not Chool Then
@@ -338,7 +338,7 @@ Partial Public Module ModHebDate
                 s1 = ChanukaKriaa(s1, Wd, Hdate, Chool, flgE)
 
 
-            Case "ה׳ דחנוכה ערב ר״ח"
+            Case "ה׳ דחנוכה ערב ראש חודש"
                 If flgE Then
                     s1 = "Bayom Hachamishi"
                     s1 &= " (Bamidbar 7,36)"
@@ -348,7 +348,7 @@ Partial Public Module ModHebDate
                 End If
                 s1 = ChanukaKriaa(s1, Wd, Hdate, Chool, flgE)
 
-            Case "ו׳ דחנוכה ר״ח"
+            Case "ו׳ דחנוכה ראש חודש"
                 If flgE Then
                     s1 = "Bayom Hashishi"
                     s1 &= " (Bamidbar 7,42)"
@@ -359,7 +359,7 @@ Partial Public Module ModHebDate
                 s1 = ChanukaKriaa(s1, Wd, Hdate, Chool, flgE)
 
 
-            Case "ז׳ דחנוכה", "ז׳ דחנוכה ר״ח"
+            Case "ז׳ דחנוכה", "ז׳ דחנוכה ראש חודש"
                 If flgE Then
                     s1 = "Bayom Hasheviee"
                     s1 &= " (Bamidbar 7,48)"
@@ -612,7 +612,7 @@ Partial Public Module ModHebDate
                     s1 &= " (במדבר כח,כו)"
                 End If
 
-            Case "צום תשעה באב", "צום תשעה באב נדחה"
+            Case "צום תשעה באב", "צום תשעה באב (נדחה)"
                 ' Tisha B'av
                 If flgE Then
                     s1 = "Ki tolid banim"

@@ -153,7 +153,7 @@ Partial Public Module ModHebDate
                                 ParashaSearch = ""
                                 GoTo MondayThursdayCheck
                             End If
-                        Case "צום תשעה באב", "צום תשעה באב נדחה"
+                        Case "צום תשעה באב", "צום תשעה באב (נדחה)"
                             ParashaSearch = "צום תשעה באב"
                             KriahCount = 3
                             ' IsChag is set here, but with 3 readers no maftir is added further
@@ -169,14 +169,14 @@ Partial Public Module ModHebDate
 #End Region
 #Region "תעניות ציבור"
                         Case "צום גדליה", "צום גדליה נדחה",
-             "צום העשירי", "תענית אסתר מוקדם",
-             "תענית אסתר", "צום י״ז בתמוז", "צום י״ז בתמוז נדחה"
+             "צום עשרה בטבת", "תענית אסתר מוקדם",
+             "תענית אסתר", "צום י״ז בתמוז", "צום י״ז בתמוז (נדחה)"
                             ParashaSearch = "תענית ציבור"
                             KriahCount = 3
 #End Region
 #Region "חול המועד סוכות"
 
-                        Case "הושענא רבא"
+                        Case "הושענא רבה"
                             ParashaSearch = "הושענא רבא"
                             If Chool Then ParashaSearch &= " בחו״ל"
                             KriahCount = 4
@@ -198,11 +198,11 @@ Partial Public Module ModHebDate
 
 #End Region
 #Region "חנוכה וחול המועד פסח"
-                        Case "א׳ דחנוכה", "ב׳ דחנוכה", "ג׳ דחנוכה", "ד׳ דחנוכה", "זאת חנוכה" : KriahCount = 3
+                        Case "א׳ דחנוכה", "ב׳ דחנוכה", "ג׳ דחנוכה", "ד׳ דחנוכה", "ז׳ דחנוכה", "זאת חנוכה" : KriahCount = 3
                             ParashaSearch = HayomYomTov
-                        Case "ה׳ דחנוכה ערב ר״ח" : KriahCount = 3 : ParashaSearch = "ה׳ דחנוכה"
-                        Case "ו׳ דחנוכה", "ו׳ דחנוכה ר״ח" : KriahCount = 4 : ParashaSearch = "ו׳ דחנוכה"
-                        Case "ז׳ דחנוכה ר״ח"
+                        Case "ה׳ דחנוכה ערב ראש חודש" : KriahCount = 3 : ParashaSearch = "ה׳ דחנוכה"
+                        Case "ו׳ דחנוכה", "ו׳ דחנוכה ראש חודש" : KriahCount = 4 : ParashaSearch = "ו׳ דחנוכה"
+                        Case "ז׳ דחנוכה ראש חודש"
 
                             ' Only on the first of the month does this day take the four-reader
                             ' Rosh Chodesh reading.

@@ -94,7 +94,7 @@ Public Class cHebrewDate
             If Not Password_Is_True Then Return ""
             Dim Day = ModHebDate.HebDateToDay(MyHebDate, TimeZone)
             ' A fixed Ashkenazi custom string is always passed here, whatever the caller's custom.
-            Description = ModHebDate.HebDayDescription(MyHebDate, Day, Chool, "אשכנז", Zioni)
+            Description = ModHebDate.HebDayDescription(MyHebDate, Day, Chool, "אשכנז", DayNameProToString(New CSS.DayNamePro With {.Zioni = Zioni}))
         End Get
     End Property
 
