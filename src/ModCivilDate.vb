@@ -538,11 +538,8 @@ EndFunc:
         'First Day of Week
         Select Case CalendarWeekRule
 
-            Case CalendarWeekRule.FirstDay
-
-            Case CalendarWeekRule.FirstFourDayWeek
-
-            Case CalendarWeekRule.FirstFullWeek
+            Case CalendarWeekRule.FirstDay, CalendarWeekRule.FirstFourDayWeek, CalendarWeekRule.FirstFullWeek
+                Return myCal.GetWeekOfYear(CivilDateToDate(SelCivilDate), CalendarWeekRule, DayOfWeek.Sunday)
 
         End Select
         Return 999
@@ -1396,7 +1393,7 @@ EndFunc:
 
                 JdToZmanHebrew = CivilMonthTitleOfHebCalendar(hd, "Hebrew", TextLanguage, True)
 
-            Case "Tachanun"
+            Case "Tachanun", "Tachanun Mincha"
                 NJDTHD(JD, Ls, LSummer, Yearha, Monthha, Dayha, Lhr)
                 If IsLeap(Yearha) And Monthha > 6 Then Monthha -= 1
                 Dim Tahanun = True
@@ -1574,7 +1571,6 @@ EndFunc:
                 End If
             Case "Barech Alenu"
                 NJDTHD(JD, Ls, LSummer, Yearha, Monthha, Dayha, Lhr)
-                If IsLeap(Yearha) And Monthha > 6 Then Monthha -= 1
                 If שאילת_גשמים(Yearha, Monthha, Dayha, Lhr, IsChool(TP)) Then
                     Select Case SelNusach
                         Case "אשכנז", "ספרד", "חבד"
@@ -1618,6 +1614,7 @@ EndFunc:
     Private Function JdToZmanCivil(JD As Double, TP As CSS.PlaceProperties, ViewOptionProperty As String, Details As String, TextLanguage As Byte) As String
 
         Dim Ly, Lm, Ld As Short, Lhr, Ls As Single, LSummer As Short
+        Ls = TP.nTimeZone : LSummer = CShort(TP.nSummer)
 
         Select Case ViewOptionProperty
             Case "Fixed Text"
@@ -1713,7 +1710,7 @@ EndFunc:
                     Return Ldate(JD, TP.nTimeZone, TP.nSummer, Details.ToLower)
                 End If
             Case "Month && Day"
-                Return Ldate(JD, TP.nTimeZone, TP.nSummer, "mmm/dd")
+                Return Ldate(JD, TP.nTimeZone, TP.nSummer, "mmm-dd")
             Case "Days from year start"
                 NJDTLD(JD, Ls, LSummer, Ly, Lm, Ld, Lhr)
                 Dim D1, D2 As Double

@@ -15,7 +15,7 @@ Partial Public Module ModHebDate
             Case "תשרי" : Select Case Hdate.Day
                     Case Else
                 End Select
-            Case "מרחשוון", "חשוון"
+            Case "מרחשון", "מרחשוון", "חשוון"
                 Select Case Hdate.Day
                     Case 11 : C = AddComma(C, "יום פטירת רחל אמנו")
                     Case 20 : C = AddComma(C, "הילולת רבי מרדכי שרעבי זיע״א")
@@ -107,7 +107,7 @@ Partial Public Module ModHebDate
     ''' Returns the numeric value of the letters built by OtiyotHayom.
     ''' </summary>
     Function OtiyotHayomGim(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Int16) As String
-        Return StringsFunctions.ArcGim(OtiyotHayom(Hdate, Wd)).ToString
+        Return StringsFunctions.ArcGimNoElef(OtiyotHayom(Hdate, Wd)).ToString
     End Function
 
     Function OtiyotHayom(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Int16) As String

@@ -469,7 +469,7 @@ Partial Module ModHebDate
         End If
         With MyHebDate
             ' The shift makes Nisan 7 and Av 11 in every year. It changes MyHebDate.Month itself,
-            ' and HebDateToDay below receives that changed value.
+            ' so the weekday of Av below is taken from the year's second-to-last month.
             If IsLeap(.Year) = True And .Month > 6 Then .Month -= 1
             Select Case .Month
                 Case 1 'תשרי
@@ -494,7 +494,7 @@ Partial Module ModHebDate
                     If .Day = 7 And Chool Then HagName = "ב׳ דשבועות"
                 Case 11 'אב
                     Dim shb As Short
-                    shb = HebDateToDay(MyHebDate, 2)
+                    shb = HebDateToDay(HebrewDate(.Year, GetMonthsInYear(.Year) - 1, .Day, .Hours), 2)
                     ' When the 9th of Av is day 7, the fast name goes to the 10th, which is then
                     ' day 1.
                     If .Day = 9 And shb <> 7 Then HagName = "צום תשעה באב"

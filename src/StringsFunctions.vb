@@ -66,6 +66,7 @@ Public Module StringsFunctions
             Select Case s
                 Case vbCr, vbLf
                     s = "<br />"
+                    I += ("<br />".Length - 1)
                 Case "&"
                     s = "&amp;"
                     'jump ahead extra chars in loop
@@ -81,6 +82,7 @@ Public Module StringsFunctions
                     I += ("&nbsp;".Length - 1)
             End Select
             rtb.SelectedText = s
+            html &= s
             I += 1
         Loop
         Dim rt As String
@@ -467,7 +469,7 @@ Public Module StringsFunctions
         If N = 0 Then
             b = Mid(LongString, M + 1, Len(LongString) - M)
         Else
-            b = Mid(LongString, M + 1, N - M)
+            b = Mid(LongString, M + 1, N - M - 1)
             c = Mid(LongString, N + 1, Len(LongString) - N)
         End If
     End Sub 'STRINGS

@@ -74,7 +74,7 @@ Public Module modDayProperties
         Dim D As Day_Request = New Day_Request
         ' A string shorter than nine characters is replaced by eleven Indeterminate boxes, so an
         ' empty setting filters nothing.
-        If str.Length < 9 Then str = "22222222222" Else If str.Length = 9 Then str += "2" '  Needed for previous versions.
+        If str.Length < 9 Then str = "22222222222" Else If str.Length = 9 Then str += "22" '  Needed for previous versions.
         ' Without an hour letter the Friday start defaults to 12, written as "M".
         If str.Length < 12 Then str += HoursToChar(12)
 
