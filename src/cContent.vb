@@ -1045,7 +1045,7 @@ Public Class cContent
                 Ch = Cp - Mn * 18
                 Dim Hr1 As Integer = Hr
                 ' Hours are shifted by 6 and wrap: Hr = 3 becomes 21, and Hr = 10 becomes 4.
-                If Hr <= 6 Then Hr1 = Hr + 18 Else Hr1 = Hr - 6
+                If Hr < 6 Then Hr1 = Hr + 18 Else Hr1 = Hr - 6
                 If TextLanguage <> 1 Then
                     If MidnightChangeDay Then
                         DN = "Day"

@@ -597,6 +597,8 @@ A:
         ' 0.5667 = 0.124 degree.
         MoonParallaxDeltaT = 0.7275 * MoonParallax(ET, TP) - 0.5667
         UTmoonset = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Setting", "Nearest")
+        UTsunrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Sun", -0.833, "Rising", "Nearest")
+        UTmoonrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Rising", "Nearest")
         RiseSetMag = (UTmoonset - UTsunset) * 24 * 60
 
         ' Only a lag between 0 and 120 minutes yields a viewing time; otherwise 1e89 stands for
