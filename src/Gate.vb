@@ -162,7 +162,7 @@ Public Class Gate
     Function DateToJulDay(MyDate As Date, TimeZone As Single) As Double
         Dim JD As Double
         Dim Hours = MyDate.TimeOfDay.TotalHours
-        LDTNJD(JD, TimeZone, 0, MyDate.Year, MyDate.Month, MyDate.Day, Hours + 0.0000000001)
+        LDTNJD(JD, TimeZone, 0, MyDate.Year, MyDate.Month, MyDate.Day, Hours + 0.000001)
         Return JD
     End Function
     Function DateToHebDate(myDate As Date, TimeZone As Single) As CSS.Hebrew_Date

@@ -37,10 +37,10 @@ Public Module ModCivilDate
     Public Function DateToJD(MyDate As DateTime, TimeZone As Single) As Double
         Dim CurrentTimeSpan = MyDate.TimeOfDay
         Dim Hrs = CurrentTimeSpan.TotalHours
-        ' The 1e-10 hour nudge keeps an exact local midnight (JD ending in .5) above the half.
+        ' The 1e-6 hour nudge keeps an exact local midnight (JD ending in .5) above the half.
         ' Otherwise CInt in NJDTLD could round it to even and report the previous day. Summer is
         ' passed as 0, so TimeZone must already include any daylight offset.
-        LDTNJD(DateToJD, TimeZone, 0, CShort(MyDate.Year), CShort(MyDate.Month), CShort(MyDate.Day), Hrs + 0.0000000001)
+        LDTNJD(DateToJD, TimeZone, 0, CShort(MyDate.Year), CShort(MyDate.Month), CShort(MyDate.Day), Hrs + 0.000001)
     End Function
     Public Function CivilDateToDate(MyDate As CSS.Civil_Date) As DateTime
         Return New DateTime(MyDate.Year, MyDate.Month, MyDate.Day).AddHours(MyDate.Hours)

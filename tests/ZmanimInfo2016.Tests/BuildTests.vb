@@ -77,4 +77,13 @@ Public Class BuildTests
         Assert.Equal(SpDayStr_Tzom, modDayProperties.GetDayType(Civil(2024, 7, 23), False, 2))
         Assert.Equal(SpDayStr_Chol, modDayProperties.GetDayType(Civil(2024, 5, 1), False, 2))
     End Sub
+
+    <Fact>
+    Public Sub Midnight_Converts_To_Its_Own_Day()
+        Dim G = OpenGate()
+        For Each D In {#1/2/2024#, #1/3/2024#}
+            Assert.Equal(D.Day, ModCivilDate.JdToCivilDate(G.DateToJulDay(D, 2), 2).Day)
+            Assert.Equal(D.Day, ModCivilDate.JdToCivilDate(ModCivilDate.DateToJD(D, 2), 2).Day)
+        Next
+    End Sub
 End Class
