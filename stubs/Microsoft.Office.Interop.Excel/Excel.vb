@@ -46,12 +46,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property ActiveWorkbook As Workbook
-            Get
-                Return Workbooks.Active
-            End Get
-        End Property
-
         Public ReadOnly Property ActiveSheet As Worksheet
             Get
                 If Workbooks.Active Is Nothing Then Throw New InvalidOperationException("No workbook is open.")
@@ -80,7 +74,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>The open workbooks; the last one added or opened is the active one.</summary>
     Public Class Workbooks
-        Implements IEnumerable
 
         Private ReadOnly App As ApplicationClass
         Private ReadOnly Books As New List(Of Workbook)
@@ -90,21 +83,9 @@ Namespace Microsoft.Office.Interop.Excel
             Me.App = app
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Books.Count
-            End Get
-        End Property
-
-        ''' <summary>By 1-based index or by workbook name.</summary>
+        ''' <summary>By 1-based index.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Workbook
             Get
-                If TypeOf Index Is String Then
-                    For Each b In Books
-                        If String.Equals(b.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return b
-                    Next
-                    Throw New ArgumentException("No open workbook named " & CStr(Index))
-                End If
                 Dim i = Convert.ToInt32(Index)
                 If i < 1 OrElse i > Books.Count Then Throw New IndexOutOfRangeException("Workbook index " & i & " is out of range.")
                 Return Books(i - 1)
@@ -130,7 +111,7 @@ Namespace Microsoft.Office.Interop.Excel
             If lines.Length = 0 OrElse lines(0) <> Workbook.Signature Then
                 Throw New InvalidDataException(full & " was not saved by the Excel stand-in; real Excel files cannot be read here.")
             End If
-            Dim book As New Workbook(Me, Path.GetFileName(full)) With {.FullName = full}
+            Dim book As New Workbook(Me, Path.GetFileName(full))
             Dim sheet As Worksheet = Nothing
             Dim row = 0
             For n = 1 To lines.Length - 1
@@ -172,10 +153,6 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub Remove(book As Workbook)
             Books.Remove(book)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Books.GetEnumerator()
-        End Function
     End Class
 
     Public Class Workbook
@@ -186,20 +163,12 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Worksheets As Sheets
         Public Property Name As String
-        Public Property FullName As String
 
         Friend Sub New(owner As Workbooks, name As String)
             Me.Owner = owner
             Me.Name = name
-            Me.FullName = name
             Worksheets = New Sheets(Me)
         End Sub
-
-        Public ReadOnly Property Sheets As Sheets
-            Get
-                Return Worksheets
-            End Get
-        End Property
 
         Public ReadOnly Property ActiveSheet As Worksheet
             Get
@@ -226,7 +195,6 @@ Namespace Microsoft.Office.Interop.Excel
             Next
             File.WriteAllText(full, sb.ToString(), New UTF8Encoding(False))
             Name = Path.GetFileName(full)
-            FullName = full
         End Sub
 
         ''' <summary>Closes the workbook without saving it.</summary>
@@ -394,10 +362,6 @@ Namespace Microsoft.Office.Interop.Excel
             If Book IsNot Nothing Then Book.ActiveSheetField = Me
         End Sub
 
-        Public Sub Activate()
-            If Book IsNot Nothing Then Book.ActiveSheetField = Me
-        End Sub
-
         ''' <summary>
         ''' Pastes the Windows Forms clipboard text at the selected cell (or at Destination): columns
         ''' split at tabs, rows at line breaks. Needs an STA thread, as the clipboard does.
@@ -558,12 +522,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Columns As Range
             Get
                 Return New Range(Sheet, Row, Column, Height, Width, RangeKind.Columns)
-            End Get
-        End Property
-
-        Public ReadOnly Property Worksheet As Worksheet
-            Get
-                Return Sheet
             End Get
         End Property
 
