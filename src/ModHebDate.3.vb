@@ -471,14 +471,14 @@ Partial Public Module ModHebDate
             End Select
         End If
 
-        ' The rain-prayer note appears only on the first day the check turns true (true today,
-        ' false yesterday), not on every later day.
+        ' With the GeshamimChool option, the rain-prayer note appears only on the first day the
+        ' check turns true (true today, false yesterday), not on every later day.
         Dim PrevHebDate As CSS.Hebrew_Date = AddDaysToHebrewDate(Hdate, -1)
 
         Dim MustShiluvGeshamim As Boolean = שאילת_גשמים(Hdate.Year, Hdate.Month, Hdate.Day, Hdate.Hours, True)
         Dim MustShiluvGeshamimPrev As Boolean = שאילת_גשמים(PrevHebDate.Year, PrevHebDate.Month, PrevHebDate.Day, PrevHebDate.Hours, True)
 
-        If MustShiluvGeshamim And Not MustShiluvGeshamimPrev Then
+        If DayNamePro.GeshamimChool And MustShiluvGeshamim And Not MustShiluvGeshamimPrev Then
             DayDescr = AddComma(DayDescr, "שאילת גשמים בחו״ל")
         End If
 

@@ -98,6 +98,10 @@ Public Class TorahReadingTests
         Assert.Equal("ביום החמישי (במדבר ז,לו)", Kriah(#12/12/2023#, False)) ' 5th day, eve of Rosh Chodesh
         Assert.Contains("ביום השישי (במדבר ז,מב)", Kriah(#12/31/2024#, False)) ' 6th day, Rosh Chodesh
         Assert.Contains("ביום השביעי (במדבר ז,מח)", Kriah(#1/1/2025#, False)) ' 7th day, Rosh Chodesh
+        ' The diaspora rain prayer starts that day: its note is added only with the GeshamimChool option.
+        Assert.Contains("ביום השביעי (במדבר ז,מח)", Kriah(#12/5/2021#, True))
+        Dim Rain = ModHebDate.DayNameProToString(New DayNamePro With {.GeshamimChool = True})
+        Assert.EndsWith(", שאילת גשמים בחו״ל", ModHebDate.HebDayDescription(Heb(#12/5/2021#), 1, True, "אשכנז", Rain))
     End Sub
 
     <Fact>
