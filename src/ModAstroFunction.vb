@@ -535,7 +535,8 @@ Module ModAstroFunction
     Public Function Transit_JD(SelJD As Double, TP As CSS.PlaceProperties, StarName As String, Optional ByVal addRow As Boolean = False) As Double
         Dim nSY, nSM, nSD As Short
         Dim nSH As Single
-        NJDTLD(SelJD, TP.nTimeZone, TP.nSummer, nSY, nSM, nSD, nSH)
+        ' The 1e-6 hour nudge, as in DateToJD, keeps an exact local midnight on its own date.
+        NJDTLD(SelJD + 0.000001 / 24, TP.nTimeZone, TP.nSummer, nSY, nSM, nSD, nSH)
         ' SeL_I starts at 2 and both named bodies raise it to 8. With any other StarName, Lm stays
         ' 0, the loop leaves on its first pass, and the local-noon guess is returned unchanged.
         Dim SeL_I As Int16 = 2

@@ -831,7 +831,7 @@ Partial Public Module ModCalculateZmanim
                     Sun = RealSunSet_JD_File
 
                 Case Av_MeanMidday
-                    NJDTLD(JD, 0, 0, Year, Month, Day, fHour)
+                    NJDTLD(JD, TP.nTimeZone, TP.nSummer, Year, Month, Day, fHour)
                     Dim MeanNoon As Double
                     LDTNJD(MeanNoon, 0, 0, Year, Month, Day, 12)
                     ' Longitude/15 is hours, divided by 24 for days. Example: longitude 30 adds

@@ -46,7 +46,7 @@ Public Module ModCivilDate
         Return New DateTime(MyDate.Year, MyDate.Month, MyDate.Day).AddHours(MyDate.Hours)
     End Function
     Public Function CivilDateToJD(MyDate As CSS.Civil_Date, TimeZone As Double) As Double
-        LDTNJD(CivilDateToJD, TimeZone, 0, MyDate.Year, MyDate.Month, MyDate.Day, MyDate.Hours)
+        LDTNJD(CivilDateToJD, TimeZone, 0, MyDate.Year, MyDate.Month, MyDate.Day, MyDate.Hours + 0.000001)
     End Function
     Public Function CivilDateToDay(MyDate As CSS.Civil_Date, TimeZone As Double) As Short
         Dim JD As Double

@@ -32,6 +32,8 @@ Module Program
         Console.WriteLine("Sunset:      " & SunTimes(2))
 
         Console.WriteLine("Zmanim (" & Method & "):")
+        ' The tables show standard time unless the caller chooses the clock; Auto follows the date.
+        modDllPublics.SelDllClock = cClock.Auto
         Dim Table = G.Content_Daily_Times(Day, Method, TP, cLanguage.Hebrew)
         If Table IsNot Nothing Then
             For Each Row As DataRow In Table.Rows

@@ -260,4 +260,55 @@ Public Class ZmanimTests
         Assert.Equal({1, 0}, {Check("Cairo", 7, 1), Check("Cairo", 1, 16)})
         Assert.Equal(0, Check("Else", 6, 1))
     End Sub
+
+    <Fact>
+    Public Sub A_Date_At_Hour_0_Gets_Its_Own_Sun_Times()
+        Dim G = OpenGate()
+        Dim H As New cHebrewDate("")
+        Unlock()
+        Dim Jer = Place(0), NY = Place(20)
+        NY.nSummer = 1
+        Dim At = Function(Y As Short, M As Short, D As Short, Hrs As Double) New Civil_Date With {.Year = Y, .Month = M, .Day = D, .Hours = Hrs}
+        Assert.Equal({"05:42:53", "11:46:31", "17:50:39"}, G.Sunrise_Midday_Sunset_Strings(At(2025, 3, 20, 0), Jer))
+        Assert.Equal(G.Sunrise_Midday_Sunset_Strings(At(2025, 7, 15, 12), NY), G.Sunrise_Midday_Sunset_Strings(At(2025, 7, 15, 0), NY))
+        H.HebDate = HebrewDate(5785, 4, 15, 12)
+        Dim Sunset = H.Sunset(Jer, False, "HH:mm:ss")
+        H.HebDate = HebrewDate(5785, 4, 15, 0)
+        Assert.Equal(Sunset, H.Sunset(Jer, False, "HH:mm:ss"))
+    End Sub
+
+    <Fact>
+    Public Sub Mean_Midday_Takes_The_Local_Date()
+        OpenGate()
+        For Each ID As Short In {0, 20}
+            Dim TP = Place(ID)
+            Dim MeanMidday = Calc(DateToJD(#1/15/2025#, TP.nTimeZone), "Mean Midday/0/-0.833/Unchecked/False/0", TP)
+            Assert.Equal(#1/15/2025#, JdToDate(MeanMidday, TP.nTimeZone).Date)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Example_Prints_Summer_Zmanim_On_The_Clock()
+        Dim Out As New UnlockingWriter
+        Dim Before = Console.Out
+        Console.SetOut(Out)
+        Try
+            ZmanimExample.Program.Main({"", "2025-07-15", "Jerusalem"})
+        Finally
+            Console.SetOut(Before)
+            SelDllClock = cClock.Winter
+        End Try
+        Dim Text = Out.ToString
+        Assert.Contains("Sunrise:     05:44:", Text)
+        Assert.Contains("  5:44  הנץ החמה", Text)
+    End Sub
+
+    ''' <summary>Sets the licence flag at the example's first line, after its constructors ran.</summary>
+    Private Class UnlockingWriter
+        Inherits IO.StringWriter
+        Public Overrides Sub WriteLine(value As String)
+            Unlock()
+            MyBase.WriteLine(value)
+        End Sub
+    End Class
 End Class
