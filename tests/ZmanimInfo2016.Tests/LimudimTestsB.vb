@@ -24,29 +24,39 @@ Public Class LimudimTestsB
 
     <Fact>
     Public Sub Three_Chapters_Start_The_Day_After_The_Anchor_And_The_Anchor_Ends_A_Cycle()
-        Assert.Equal("הקדמה למשנה תורה; מניין המצוות: מצוות עשה א-סב, מצוות עשה סג-קכד", Rambam3pereq(RambamDay(1), TP))
+        Assert.Equal("הקדמה למשנה תורה", Rambam3pereq(RambamDay(1), TP))
         Assert.Equal("הלכות מלכים ומלחמותיהם פרק י-יב", Rambam3pereq(RambamDay(0), TP))
     End Sub
 
     <Fact>
     Public Sub One_Chapter_Carries_The_Section_Name_Past_A_Boundary()
-        Assert.Equal("הלכות יסודי התורה פרק א", Rambam1pereq(RambamDay(18), TP))
-        Assert.Equal("הלכות יסודי התורה פרק ב", Rambam1pereq(RambamDay(19), TP))
+        Assert.Equal("הלכות יסודי התורה פרק ו", Rambam1pereq(RambamDay(18), TP))
+        Assert.Equal("הלכות יסודי התורה פרק ז", Rambam1pereq(RambamDay(19), TP))
         ' The cycle is 1017 days: a date one cycle earlier gives the same chapter.
-        Assert.Equal("הלכות יסודי התורה פרק ב", Rambam1pereq(RambamDay(19 - 1017), TP))
+        Assert.Equal("הלכות יסודי התורה פרק ז", Rambam1pereq(RambamDay(19 - 1017), TP))
     End Sub
 
     <Fact>
     Public Sub Sefer_HaMitzvot_Follows_The_Day_With_Quotes_Restored()
-        Assert.Equal("מל""ת א. מ""ע ב, ג", Rambam613(RambamDay(7), TP))
+        Assert.Equal("מל""ת סג, סה. מ""ע קעב", Rambam613(RambamDay(7), TP))
     End Sub
 
     <Fact>
     Public Sub Rambam_View_Options_Reach_Their_Tracks()
         Dim JD = RambamDay(19)
-        Assert.Equal("הלכות יסודי התורה פרק ב", JdToZman(JD, TP, Vop.cLimudim & "/" & Vop.Rambam_daily_pereq))
-        Assert.Equal("הלכות יסודי התורה פרק ב-ד", JdToZman(JD - 12, TP, Vop.cLimudim & "/" & Vop.Rambam_3_pereq))
-        Assert.Equal("מל""ת א. מ""ע ב, ג", JdToZman(JD - 12, TP, Vop.cLimudim & "/" & Vop.Rambam613))
+        Assert.Equal("הלכות יסודי התורה פרק ז", JdToZman(JD, TP, Vop.cLimudim & "/" & Vop.Rambam_daily_pereq))
+        Assert.Equal("הלכות יסודי התורה פרק ז-ט", JdToZman(JD - 12, TP, Vop.cLimudim & "/" & Vop.Rambam_3_pereq))
+        Assert.Equal("מל""ת סג, סה. מ""ע קעב", JdToZman(JD - 12, TP, Vop.cLimudim & "/" & Vop.Rambam613))
+    End Sub
+
+    <Fact>
+    Public Sub Rambam_Tracks_Give_The_Published_Schedule_On_Dates_Of_The_Current_Cycles()
+        Unlock()
+        Dim Day = Function(D As Date) DateToJD(D, TP.nTimeZone + TP.nSummer)
+        Assert.Equal("הלכות יסודי התורה פרק א", Rambam1pereq(Day(#5/5/2023 12:00#), TP))
+        Assert.Equal("הלכות תפילה וברכת כהנים פרק ב-ד", Rambam3pereq(Day(#4/17/2024 12:00#), TP))
+        Assert.Equal("מ""ע ג, ד, ט", Rambam613(Day(#3/6/2025 12:00#), TP))
+        Assert.Equal("מ""ע ה", Rambam613(Day(#3/22/2025 12:00#), TP))
     End Sub
 
     <Fact>
