@@ -556,9 +556,9 @@ Module ModAstroFunction
                 Dim MyVar As Double = Molad(JD1, "Molad") - DeltaT(JD1) / 86400
                 Dim MoladDiff As Single = (HebDateToJd(MyHD, TP.nTimeZone) - MyVar)
                 ' The Moon transits about 48 minutes later each day, so the noon guess moves 48
-                ' minutes for each day since the molad. Ten days after it, the start moves 480
-                ' minutes, to about 20:00.
-                MyJd = MyJd + MoladDiff * 48 / 60 / 24
+                ' minutes for each day since the molad, taken within the day asked. Ten days after
+                ' it, the start is about 20:00; twenty days after it, about 04:00.
+                MyJd = SelJD + (FNW24(12 + MoladDiff * 48 / 60) - nSH) / 24
         End Select
         Select Case StarName
             Case Star_Sun : SeL_I = 8

@@ -1524,9 +1524,9 @@ Public Class cContent
         Dim s7 As String = JdToZman(Dd7, SP, DR.Item("ViewOption"), DR.Item("Lang"), "אשכנז", Details, RoundRule)
 
         ' A "Mukdam" detail, matched without regard to case, returns only the earlier of the two
-        ' times. This check runs before the IsTime test.
+        ' times of day. This check runs before the IsTime test.
         If Details.ToLower = "Mukdam".ToLower Then
-            If Dd1 < Dd7 Then Return s1 Else Return s7
+            If Dd1 - NJD_Start < Dd7 - NJD_End Then Return s1 Else Return s7
         End If
         ' If either side is not a time, the short form is forced.
         If Not IsTime(s1) Or Not IsTime(s7) Then ShortString = True

@@ -235,6 +235,9 @@ Partial Public Module ModHebDate
         Dim hour_24 As Short = IIf(HoursMol > 6, HoursMol - 6, HoursMol + 18)
         ' Read this before HoursMol is overwritten. The first 12 hours of the count are night.
         Dim DayΝight As String = IIf(HoursMol < 12, "ליל", "יום")
+        ' From 18:00 to midnight the Hebrew weekday is the next civil day, so the languages with no
+        ' night word name the civil weekday, the day before.
+        Dim CivilDayMol As Short = IIf(HoursMol < 6, (DayMol + 5) Mod 7 + 1, DayMol)
         HoursMol = hour_24
         If ucDaily = False Then
             moladText = "המולד "
@@ -243,7 +246,7 @@ Partial Public Module ModHebDate
                 Case 1, 5
                     moladText &= DayΝight & " " & WeekDayNameLang(DayMol, MyLanguage)
                 Case Else
-                    moladText &= WeekDayNameLang(DayMol, MyLanguage) & vbCrLf
+                    moladText &= WeekDayNameLang(CivilDayMol, MyLanguage) & vbCrLf
             End Select
             hhhhhhh = New DateTime(2000, 1, 1)
             hhhhhhh = hhhhhhh.AddHours(HoursMol)
@@ -256,7 +259,7 @@ Partial Public Module ModHebDate
                 Case 1, 5
                     moladText &= DayΝight & " " & WeekDayNameLang(DayMol, MyLanguage) & " "
                 Case Else
-                    moladText &= "will be on " & WeekDayNameLang(DayMol, MyLanguage) & " "
+                    moladText &= "will be on " & WeekDayNameLang(CivilDayMol, MyLanguage) & " "
             End Select
             hhhhhhh = New DateTime(2000, 1, 1)
             hhhhhhh = hhhhhhh.AddHours(HoursMol)

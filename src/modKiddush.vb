@@ -1289,15 +1289,7 @@ E:
         Dim Day As Short = 0
         Do
             Dim MoonParallax0 As Double = 0.7275 * MoonParallax(mloadSecond + Day, TP) - 0.5667
-            Dim sDay As Short = JdToHebDate(mloadSecond + Day, TP.nTimeZone).Day, DayAdd As Short
-            ' On a Hebrew day above 25 the moonset search starts one day earlier.
-            If sDay > 25 Then
-                DayAdd = -1
-            Else
-                DayAdd = 0
-            End If
-
-            Dim UTmoonset As Double = Set_Rise_JD(mloadSecond + Day + DayAdd, TP, "Moon", MoonParallax0, "Setting", "Nearest")
+            Dim UTmoonset As Double = Set_Rise_JD(mloadSecond + Day, TP, "Moon", MoonParallax0, "Setting", "Nearest")
             Dim ETsunset As Double = Set_Rise_JD(mloadSecond + Day, TP, "Sun", -0.833, "Setting", "Nearest")
             Dim SsunsetJ As String = JdToTime(ETsunset, TP.nTimeZone, "HH:mm:ss") & " " & Ldate(ETsunset, TP.nTimeZone, 0, "dd/mmm/yyyy")
             Dim HebSunSet As CSS.Hebrew_Date = JdToHebDate(ETsunset, TP.nTimeZone)

@@ -304,4 +304,32 @@ Public Class MoonAndContentTests
         Assert.Equal("---", R(7))
         Assert.Equal("16", R(4))
     End Sub
+
+    <Fact>
+    Public Sub Moon_Rise_Set_And_Transit_Are_The_Day_Asked_After_Mid_Month()
+        Dim G = OpenGate()
+        Dim J = Place(0)
+        Dim Events = Function(Y As Integer, M As Integer, D As Integer) {"Rising", "Setting", "Transit"}.Select(Function(E) JdToZman(Noon(G, Y, M, D), J, "Astronomy/Moon " & E, 1)).ToArray
+        Assert.Equal({"כ״ט 5:01", "כ״ט 17:52", "כ״ט 11:22"}, Events(2024, 4, 8))
+        Assert.Equal({"כ״ד 0:13", "כ״ד 14:02", "כ״ד 7:12"}, Events(2024, 10, 26))
+        ' A sighting on the 30th still takes that evening's moonset.
+        Dim Iyar = G.DataNewViews(5784, Place(20), 1).Rows(8)
+        Assert.Equal({"08-05-2024", "19:30:28"}, {Iyar(1).ToString, Iyar(2).ToString})
+    End Sub
+
+    <Fact>
+    Public Sub Mukdam_Gives_The_Earlier_Time_Of_Day_Of_The_Week()
+        Dim G = OpenGate()
+        Dim Z = G.ZmanimTable(Gate.M_Ashkenazi)
+        Dim Sunrise = New cContent().From_1_to_7_Fun(Noon(G, 2024, 4, 10), 2, Place(0), "Mukdam", Z, G.GetDtLocations(), 1, True, "")
+        Assert.Equal("5:13", Sunrise)
+    End Sub
+
+    <Fact>
+    Public Sub English_Molad_In_The_Evening_Names_The_Civil_Weekday()
+        OpenGate()
+        Assert.StartsWith("המולד Monday", ModHebDate.MoladString(5784, 8, cLanguage.English))
+        Assert.Contains("will be on Monday 22:57", ModHebDate.MoladString(5784, 8, cLanguage.English, True))
+        Assert.Contains("ליל שלישי 22:57", ModHebDate.MoladString(5784, 8, cLanguage.Hebrew))
+    End Sub
 End Class
