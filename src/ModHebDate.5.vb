@@ -722,6 +722,8 @@ Partial Public Module ModHebDate
                                 s1 &= " (שמות יב,א)"
                             End If
                         End If
+                        ' On Rosh Chodesh the first scroll was labelled above already.
+                        s1 = s1.Replace("Sefer A - Sefer A - ", "Sefer A - ").Replace("ספר א' - ספר א' - ", "ספר א' - ")
 
                     Case 2, 5
                         ' Monday & Thursdays

@@ -89,6 +89,13 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Kriat_Hatora_Labels_Each_Scroll_Once_On_Shabbat_Rosh_Chodesh_Shekalim()
+        OpenGate()
+        Assert.Equal("ספר א' - משפטים \ ספר ב' - ובראשי חדשיכם \ ספר ג' - שקלים (שמות ל,יא)", Kriah(#2/13/2021#, False))
+        Assert.Equal("Sefer A - Mishpatim / Sefer B - Bershe Chodsheichem / Sefer C - Shekalim (Shemot 30,11)", Kriah(#2/13/2021#, False, 0))
+    End Sub
+
+    <Fact>
     Public Sub Kriat_Hatora_Finds_The_Days_By_Their_Description()
         OpenGate()
         Assert.Equal("וביום השביעי (במדבר כט,לב)", Kriah(#10/23/2024#, False)) ' Hoshana Rabba
