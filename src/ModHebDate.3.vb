@@ -313,11 +313,7 @@ Partial Public Module ModHebDate
 
             Case "ניסן"
                 Select Case Hdate.Day
-                    Case 1 : If DayNamePro.Nesieem Then
-                            DayDescr = "ר״ח, ברכת האילנות, פרשת הנשיאים יום א׳"
-                        Else
-                            DayDescr = "ר״ח"
-                        End If
+                    Case 1 : If DayNamePro.Nesieem Then DayDescr &= ", ברכת האילנות, פרשת הנשיאים יום א׳"
                     Case 2 To 11 : If DayNamePro.Nesieem Then DayDescr = "פ. הנשיאים יום " & StringsFunctions.Gim(Hdate.Day, True)
                     ' When the 12th is Thursday, the 14th falls on Shabbat.
                     Case 12 : If Wd = 5 Then

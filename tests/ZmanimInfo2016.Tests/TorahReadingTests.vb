@@ -96,6 +96,12 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Kriat_Hatora_On_Shabbat_Rosh_Chodesh_Nisan()
+        OpenGate()
+        Assert.Equal("ספר א' - ויקרא \ ספר ב' - ובראשי חדשיכם \ ספר ג' - החודש (שמות יב,א)", Kriah(#3/17/2018#, False))
+    End Sub
+
+    <Fact>
     Public Sub Kriat_Hatora_Finds_The_Days_By_Their_Description()
         OpenGate()
         Assert.Equal("וביום השביעי (במדבר כט,לב)", Kriah(#10/23/2024#, False)) ' Hoshana Rabba
