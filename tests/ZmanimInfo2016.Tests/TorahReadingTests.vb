@@ -36,6 +36,12 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Parasha_Of_A_Special_Shabbat_In_English()
+        Assert.Equal("Vayikra/Zachor", DateObject(#3/19/2016#).Parasha(False, cLanguage.English))
+        Assert.Equal("Mishpatim/Shekalim", DateObject(#2/14/2015#).Parasha(True, cLanguage.English))
+    End Sub
+
+    <Fact>
     Public Sub Haftara_Follows_Each_Minhag()
         Dim C = DateObject(#11/20/2021#) ' Vayishlach
         Assert.Equal("הושע יא,ז", C.Haftara(False, cLanguage.Hebrew, cMinhag.Askenazim))
