@@ -160,6 +160,15 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Bechukotai_Weekday_Miketz_Maftir_And_Shemini_Atzeret_Haftarot()
+        Assert.Equal("ויקרא כו,י-כו,יג", Aliyot(#5/27/2024#, False)(2))
+        Assert.Equal("בראשית מד,יד-מד,יז", Aliyot(#12/16/2023#, False)(7))
+        Dim C = DateObject(#10/24/2024#) ' Shemini Atzeret abroad
+        Assert.Equal("I Kings 8:54-66", C.Haftara(True, cLanguage.English, cMinhag.Askenazim))
+        Assert.Equal("I Kings 8:54-9:1", C.Haftara(True, cLanguage.English, cMinhag.Sefardim))
+    End Sub
+
+    <Fact>
     Public Sub Israel_And_Abroad_Part_And_Meet_Again()
         OpenGate()
         Assert.Equal("מסעי", ModHebDate.Parasha(Heb(#7/30/2022#), False))
