@@ -36,6 +36,12 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Parasha_Of_A_Special_Shabbat_In_English()
+        Assert.Equal("Vayikra/Zachor", DateObject(#3/19/2016#).Parasha(False, cLanguage.English))
+        Assert.Equal("Mishpatim/Shekalim", DateObject(#2/14/2015#).Parasha(True, cLanguage.English))
+    End Sub
+
+    <Fact>
     Public Sub Haftara_Follows_Each_Minhag()
         Dim C = DateObject(#11/20/2021#) ' Vayishlach
         Assert.Equal("הושע יא,ז", C.Haftara(False, cLanguage.Hebrew, cMinhag.Askenazim))
@@ -89,6 +95,19 @@ Public Class TorahReadingTests
     End Sub
 
     <Fact>
+    Public Sub Kriat_Hatora_Labels_Each_Scroll_Once_On_Shabbat_Rosh_Chodesh_Shekalim()
+        OpenGate()
+        Assert.Equal("ספר א' - משפטים \ ספר ב' - ובראשי חדשיכם \ ספר ג' - שקלים (שמות ל,יא)", Kriah(#2/13/2021#, False))
+        Assert.Equal("Sefer A - Mishpatim / Sefer B - Bershe Chodsheichem / Sefer C - Shekalim (Shemot 30,11)", Kriah(#2/13/2021#, False, 0))
+    End Sub
+
+    <Fact>
+    Public Sub Kriat_Hatora_On_Shabbat_Rosh_Chodesh_Nisan()
+        OpenGate()
+        Assert.Equal("ספר א' - ויקרא \ ספר ב' - ובראשי חדשיכם \ ספר ג' - החודש (שמות יב,א)", Kriah(#3/17/2018#, False))
+    End Sub
+
+    <Fact>
     Public Sub Kriat_Hatora_Finds_The_Days_By_Their_Description()
         OpenGate()
         Assert.Equal("וביום השביעי (במדבר כט,לב)", Kriah(#10/23/2024#, False)) ' Hoshana Rabba
@@ -138,6 +157,15 @@ Public Class TorahReadingTests
         Dim SimchatTorah = Aliyot(#10/25/2024#, True)
         Assert.Equal("דברים לג,כז-לד,יב", SimchatTorah(5))
         Assert.Equal("בראשית א,א-ב,ג", SimchatTorah(6))
+    End Sub
+
+    <Fact>
+    Public Sub Bechukotai_Weekday_Miketz_Maftir_And_Shemini_Atzeret_Haftarot()
+        Assert.Equal("ויקרא כו,י-כו,יג", Aliyot(#5/27/2024#, False)(2))
+        Assert.Equal("בראשית מד,יד-מד,יז", Aliyot(#12/16/2023#, False)(7))
+        Dim C = DateObject(#10/24/2024#) ' Shemini Atzeret abroad
+        Assert.Equal("I Kings 8:54-66", C.Haftara(True, cLanguage.English, cMinhag.Askenazim))
+        Assert.Equal("I Kings 8:54-9:1", C.Haftara(True, cLanguage.English, cMinhag.Sefardim))
     End Sub
 
     <Fact>
