@@ -655,6 +655,11 @@ Partial Public Module ModHebDate
                             If s1.Contains("ספר ב") Then e1 = e1.Replace("ב", "ג")
                         End If
 
+                        ' a1 is the first scroll's label, left out when the Rosh Chodesh line above
+                        ' already put it on.
+                        Dim a1 As String = If(flgE, "Sefer A - ", "ספר א' - ")
+                        If s1.StartsWith(a1) Then a1 = ""
+
                         ' Special-Shabbat markers are matched differently by language. English
                         ' looks for a "/Name" suffix and removes it. Hebrew looks for the word
                         ' anywhere and removes it together with the space before it.
@@ -662,14 +667,14 @@ Partial Public Module ModHebDate
                             'Shekalim
                             If s1.Contains("/Shekalim") Then
                                 s1 = s1.Replace("/Shekalim", "")
-                                s1 = "Sefer A - " & s1 & vbCrLf & e1 & " Shekalim"
+                                s1 = a1 & s1 & vbCrLf & e1 & " Shekalim"
                                 s1 &= " (Shemot 30,11)"
                             End If
 
                             'Zachor
                             If s1.Contains("/Zachor") Then
                                 s1 = s1.Replace("/Zachor", "")
-                                s1 = "Sefer A - " & s1 & vbCrLf & e1 & " Zachor"
+                                s1 = a1 & s1 & vbCrLf & e1 & " Zachor"
                                 s1 &= " (Devarim 25,17)"
                             End If
 
@@ -677,7 +682,7 @@ Partial Public Module ModHebDate
 
                             If s1.Contains("/Parah") Then
                                 s1 = s1.Replace("/Parah", "")
-                                s1 = "Sefer A - " & s1 & vbCrLf & e1 & " Parah"
+                                s1 = a1 & s1 & vbCrLf & e1 & " Parah"
                                 s1 &= " (Bamidbar 19,1)"
                             End If
 
@@ -685,7 +690,7 @@ Partial Public Module ModHebDate
 
                             If s1.Contains("/Hachodesh") Then
                                 s1 = s1.Replace("/Hachodesh", "")
-                                s1 = "Sefer A - " & s1 & vbCrLf & e1 & " Hachodesh"
+                                s1 = a1 & s1 & vbCrLf & e1 & " Hachodesh"
                                 s1 &= " (Shemot 12,1)"
                             End If
 
@@ -696,14 +701,14 @@ Partial Public Module ModHebDate
                                 ' The word is removed with its leading space, and then a new line
                                 ' adds it back as the named scroll.
                                 s1 = s1.Replace(" שקלים", "")
-                                s1 = "ספר א' - " & s1 & vbCrLf & e1 & "שקלים"
+                                s1 = a1 & s1 & vbCrLf & e1 & "שקלים"
                                 s1 &= " (שמות ל,יא)"
                             End If
 
                             'זכור
                             If s1.Contains("זכור") Then
                                 s1 = s1.Replace(" זכור", "")
-                                s1 = "ספר א' - " & s1 & vbCrLf & e1 & "זכור"
+                                s1 = a1 & s1 & vbCrLf & e1 & "זכור"
                                 s1 &= " (דברים כה,יז)"
                             End If
 
@@ -711,19 +716,17 @@ Partial Public Module ModHebDate
 
                             If s1.Contains("פרה") Then
                                 s1 = s1.Replace(" פרה", "")
-                                s1 = "ספר א' - " & s1 & vbCrLf & e1 & "פרה"
+                                s1 = a1 & s1 & vbCrLf & e1 & "פרה"
                                 s1 &= " (במדבר יט,א)"
                             End If
 
                             'החודש
                             If s1.Contains("החודש") Then
                                 s1 = s1.Replace(" החודש", "")
-                                s1 = "ספר א' - " & s1 & vbCrLf & e1 & "החודש"
+                                s1 = a1 & s1 & vbCrLf & e1 & "החודש"
                                 s1 &= " (שמות יב,א)"
                             End If
                         End If
-                        ' On Rosh Chodesh the first scroll was labelled above already.
-                        s1 = s1.Replace("Sefer A - Sefer A - ", "Sefer A - ").Replace("ספר א' - ספר א' - ", "ספר א' - ")
 
                     Case 2, 5
                         ' Monday & Thursdays
