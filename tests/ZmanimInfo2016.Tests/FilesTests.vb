@@ -386,6 +386,33 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub Download_Shows_Its_Progress_Window_By_Default()
+        OpenGate()
+        Dim Src = PathOf("source.txt")
+        SaveUnicodeTextFile(Src, "שלום")
+        Assert.True(DownloadFile_To(New Uri(Src).AbsoluteUri, PathOf("from_file.txt")))
+        Assert.Equal("שלום" & vbCrLf, OpenUnicodeTextFile(PathOf("from_file.txt")))
+
+        Dim Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Free.Start()
+        Dim Address = "http://127.0.0.1:" & CType(Free.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        Free.Stop()
+        Using Server As New Net.HttpListener
+            Server.Prefixes.Add(Address)
+            Server.Start()
+            Dim Serve = Threading.Tasks.Task.Run(Sub()
+                                                     Dim C = Server.GetContext
+                                                     Dim Bytes = IO.File.ReadAllBytes(Src)
+                                                     C.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                                                     C.Response.Close()
+                                                 End Sub)
+            Assert.True(DownloadFile_To(Address & "source.txt", PathOf("from_server.txt")))
+            Serve.Wait()
+        End Using
+        Assert.Equal("שלום" & vbCrLf, OpenUnicodeTextFile(PathOf("from_server.txt")))
+    End Sub
+
+    <Fact>
     Public Sub Table_Helpers_Insert_Add_Swap_And_Copy()
         OpenGate()
         Dim Dt As New DataTable
