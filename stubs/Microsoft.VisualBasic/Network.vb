@@ -35,7 +35,6 @@ Namespace My
             End If
             Dim Request = Net.WebRequest.Create(address)
             Request.Timeout = connectionTimeout
-            If userName <> "" Then Request.Credentials = New Net.NetworkCredential(userName, password)
 
             Dim Window As Form = Nothing
             Dim Bar As New ProgressBar With {.Dock = DockStyle.Bottom}
