@@ -569,6 +569,8 @@ Module ModAstroFunction
         ' DeltaT here depends only on the year, so one value serves every pass unless the search
         ' crosses 1 January.
         Dim LDelta As Single = DeltaT(MyJd) / 86400
+        Dim DayShift As Short = 0, FirstFound As Double
+NeighbourTransit:
         For J As Short = 1 To SeL_I
             Lg = MyJd + LDelta
             Select Case StarName
@@ -589,7 +591,22 @@ Module ModAstroFunction
             If DAZ < 1 / 86400 Then Exit For
             MyJd = MyJd - Lm / 360.9856473
         Next J
+        ' A moon's transit on another date than the one asked gives way to the one a lunar day
+        ' toward that date; where that date has none, the next transit stands.
+        If StarName = Star_Moon And DayShift = 0 Then
+            DayShift = Math.Sign(LocalDayNumber(SelJD, TP) - LocalDayNumber(MyJd, TP)) : FirstFound = MyJd
+            If DayShift <> 0 Then MyJd += DayShift * 1.035 : GoTo NeighbourTransit
+        ElseIf DayShift = -1 And LocalDayNumber(MyJd, TP) < LocalDayNumber(SelJD, TP) Then
+            MyJd = FirstFound
+        End If
         Return MyJd
+    End Function
+    ''' <summary>
+    ''' The local civil day number of JD at the place, with the 1e-6 hour nudge that keeps an exact
+    ''' local midnight on its own date.
+    ''' </summary>
+    Private Function LocalDayNumber(JD As Double, TP As CSS.PlaceProperties) As Double
+        Return Int(JD + 0.000001 / 24 + 0.5 + Tz_Sm(TP) / 24)
     End Function
     ''' <summary>
     ''' Moves JD 10 minutes at a time toward azimuth 180 until it is crossed, then returns the new
@@ -673,6 +690,8 @@ Module ModAstroFunction
     Public Function Set_Rise_JD(selJD As Double, TP As CSS.PlaceProperties, StarName As String, Set_Rise_Angle As Single, SettingOrRising As String, Optional selRounding As String = Rounding_Nearest) As Double
         Dim SelIter As Short = 1
         Dim TransitJd As Double = Transit_JD(selJD, TP, StarName)
+        Dim DayShift As Short = 0, FirstFound As Double
+NeighbourTransit:
         Dim JD1 As Double = TransitJd + DeltaT(TransitJd) / 86400
 
         If Not Password_Is_True Then Return selJD
@@ -729,6 +748,15 @@ Module ModAstroFunction
                 Case "Rising" : TransitJd = TransitJd + Dp / 3600 / 24
             End Select
         Next I
+        ' A moon's rise found on the date before the one asked is taken from the next day's
+        ' transit, and a set found on the date after from the previous day's; where the date asked
+        ' has none, the next one stands.
+        If StarName = Star_Moon And DayShift = 0 Then
+            DayShift = Math.Sign(LocalDayNumber(selJD, TP) - LocalDayNumber(TransitJd, TP)) : FirstFound = TransitJd
+            If DayShift <> 0 Then TransitJd = Transit_JD(selJD + DayShift, TP, StarName) : GoTo NeighbourTransit
+        ElseIf DayShift = -1 And LocalDayNumber(TransitJd, TP) < LocalDayNumber(selJD, TP) Then
+            TransitJd = FirstFound
+        End If
         ' With the default Rounding_Nearest, this block is skipped and the time is returned
         ' unrounded.
         If selRounding <> Rounding_Nearest Then

@@ -597,14 +597,18 @@ A:
         ' 0.5667 = 0.124 degree.
         MoonParallaxDeltaT = 0.7275 * MoonParallax(ET, TP) - 0.5667
         UTmoonset = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Setting", "Nearest")
+        ' The lag, the viewing time and KR take the set that follows the date's transit, which in
+        ' the first half of a month falls after midnight, on the next date.
+        Dim UTmoonsetAfterTransit As Double = UTmoonset
+        If UTmoonset < Transit_JD(UTjd, TP, "Moon") Then UTmoonsetAfterTransit = Set_Rise_JD(UTjd + 1, TP, "Moon", MoonParallaxDeltaT, "Setting", "Nearest")
         UTsunrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Sun", -0.833, "Rising", "Nearest")
         UTmoonrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Rising", "Nearest")
-        RiseSetMag = (UTmoonset - UTsunset) * 24 * 60
+        RiseSetMag = (UTmoonsetAfterTransit - UTsunset) * 24 * 60
 
         ' Only a lag between 0 and 120 minutes yields a viewing time; otherwise 1e89 stands for
         ' none.
         If RiseSetMag < 120 And RiseSetMag > 0 Then
-            UTvision = UTsunset + (UTmoonset - UTsunset) * 4.0# / 9.0#
+            UTvision = UTsunset + (UTmoonsetAfterTransit - UTsunset) * 4.0# / 9.0#
         Else
             UTvision = 1.0E+89
         End If
@@ -622,7 +626,7 @@ A:
         ' from the right spherical triangle cos ArcL = cos ArcV x cos Daz.
         ArcL = ArcCosine(Cosine(DelMoonLong) * Cosine(MoonLatitudeDeltaT))
         ArcV = ArcCosine(Cosine(ArcL) / Cosine(Daz))
-        LAGs = (UTmoonset - UTsunset) * 24 * 60
+        LAGs = (UTmoonsetAfterTransit - UTsunset) * 24 * 60
         ' A huge lag comes from a missing moonset or sunset; 999 replaces it for display.
         If Math.Abs(LAGs) > 1.0E+06 Then LAGs = 999
 
@@ -676,7 +680,7 @@ A:
 
         ' Multiplying by 360 per day turns the sunset-to-moonset lag into degrees, one per four
         ' minutes; 48 minutes gives 12.
-        KR = Fnw1(UTmoonset - UTsunset) * 360
+        KR = Fnw1(UTmoonsetAfterTransit - UTsunset) * 360
 
         ETvision = UTvision + DeltaT(UTjd) / SecondInDay
         sSight = Sight(MoonLongitude0, L1, KR)

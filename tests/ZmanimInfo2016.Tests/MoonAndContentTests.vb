@@ -318,6 +318,24 @@ Public Class MoonAndContentTests
     End Sub
 
     <Fact>
+    Public Sub Moon_Rise_Set_And_Transit_Are_Each_The_One_On_The_Date_Asked()
+        Dim G = OpenGate()
+        Dim J = Place(0)
+        Dim Ev = Function(E As String, Y As Integer, M As Integer, D As Integer) JdToZman(Noon(G, Y, M, D), J, "Astronomy/Moon " & E, 1)
+        Assert.Equal("ט״ו 18:32", Ev("Rising", 2025, 1, 15)) ' not the evening before's
+        Assert.Equal("י׳ 3:12", Ev("Setting", 2025, 1, 10)) ' not the next morning's
+        Assert.Equal("ט״ו 0:12", Ev("Transit", 2025, 2, 13))
+        ' A date with no rise or transit gives the next one.
+        Assert.Equal("כ״ב 0:11", Ev("Rising", 2025, 1, 21))
+        Assert.Equal("ט״ז 0:28", Ev("Transit", 2025, 5, 13))
+        ' The current table shows that date's set, and its lag still runs from sunset to the set after the transit.
+        Dim L(54) As String, Ck(54) As Boolean
+        For i = 0 To 54 : Ck(i) = True : Next
+        Dim DT = G.CurrentMoonAndSunTable(Noon(G, 2025, 1, 10), J, L, Ck, 1)
+        Assert.Equal({"3:11:51", "688.0 minutes"}, {DT.Rows(51)(3).ToString, DT.Rows(44)(3).ToString})
+    End Sub
+
+    <Fact>
     Public Sub Mukdam_Gives_The_Earlier_Time_Of_Day_Of_The_Week()
         Dim G = OpenGate()
         Dim Z = G.ZmanimTable(Gate.M_Ashkenazi)
