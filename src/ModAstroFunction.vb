@@ -817,7 +817,7 @@ NeighbourTransit:
         End Select
         Q = HoursAngle(Dec1, TP.nLatitude, H0, 0)
         If Q = NoSetting Then
-            UTtransit = Q
+            UTsetting = Q
             UTrising = Q
             ' With no setting, N = 0 and only the transit fraction is refined.
             N = 0
@@ -855,8 +855,10 @@ NeighbourTransit:
             Next i
         Next count
         UTtransit = tbefore + M0(0)
-        UTrising = tbefore + M0(1)
-        UTsetting = tbefore + M0(2)
+        If N = 2 Then
+            UTrising = tbefore + M0(1)
+            UTsetting = tbefore + M0(2)
+        End If
     End Sub
 
     ''' <summary>

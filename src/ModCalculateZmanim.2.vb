@@ -325,7 +325,7 @@ Partial Public Module ModCalculateZmanim
 
         Catch ex As Exception
             ' An exception stops the loop, so the remaining rows keep their previous times.
-            If ShowMsgBox Then MsgBox(Str(ex.StackTrace) & vbCrLf & ex.Message & vbCrLf & "Calculate Zmanim")
+            If ShowMsgBox Then MsgBox(ex.StackTrace & vbCrLf & ex.Message & vbCrLf & "Calculate Zmanim")
         End Try
 
     End Sub

@@ -120,7 +120,7 @@ Public Module ModFiles
             Str &= vbCrLf
             For indCol = 0 To DV.Table.Columns.Count - 1
                 Dim s As String
-                If DV.Table.Columns(indCol).DataType Is GetType(Date) Then
+                If DV.Table.Columns(indCol).DataType Is GetType(Date) And Not IsDBNull(DV(indRow)(indCol)) Then
                     s = ConvertDateToString(DV(indRow)(indCol))
                 Else
                     s = DV(indRow)(indCol).ToString
@@ -986,7 +986,8 @@ Public Module ModFiles
             For columnInd = 0 To Heads.Length - 1
                 Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
                 ' A cell that is empty once its "^" characters are removed gets False in a Boolean
-                ' column and 0 in an Int16 column. Date columns are parsed in "dmy" order.
+                ' column, 0 in an Int16 column and "" in a String column; in other columns it stays
+                ' DBNull. Date columns are parsed in "dmy" order.
                 If SplitLine(columnInd).ToString.Replace("^", "") = "" Then
                     Select Case typenamee
                         Case "System.Boolean"
@@ -1010,7 +1011,7 @@ Public Module ModFiles
                         DR(columnInd) = SplitLine(columnInd)
                     End If
                 End If
-                DR(columnInd) = DR(columnInd).ToString
+                If typenamee = "System.String" Or Not IsDBNull(DR(columnInd)) Then DR(columnInd) = DR(columnInd).ToString
             Next
             Dt.Rows.Add(DR)
         Next
@@ -1186,7 +1187,7 @@ Public Module ModFiles
                     DR(columnInd) = SplitLine(columnInd)
                 Catch ex As Exception
                     If Heads(columnInd) = ColumnOfDouble Then
-                        DR(columnInd) = columnInd
+                        DR(columnInd) = DBNull.Value
                     End If
                 End Try
             Next
@@ -1247,7 +1248,7 @@ Public Module ModFiles
         Dim Tp1 As String() = Split(SplitText(0), vbTab)
         Dim Tp2 As String() = Split(SplitText(1), vbTab)
 
-        If Tp1.Length = Tp2.Length Then
+        If Tp1.Length = Tp2.Length And Not SplitText(0).StartsWith("<Table Name:>") Then
             AllText = "<Table Name:> blablabla" & vbCrLf & AllText
             SplitText = Split(AllText, vbCrLf)
         End If
@@ -1415,7 +1416,7 @@ Public Module ModFiles
                 For indCol = 0 To DT.Columns.Count - 1
 
                     Dim ColText As String
-                    If DT.Columns(indCol).DataType Is GetType(Date) Then
+                    If DT.Columns(indCol).DataType Is GetType(Date) And Not IsDBNull(DT.Rows(indRow)(indCol)) Then
                         ColText = ConvertDateToStr(DT.Rows(indRow)(indCol), "dmy")
                     Else
                         ColText = DT.Rows(indRow)(indCol).ToString
@@ -1460,7 +1461,7 @@ Public Module ModFiles
                 For indCol = 0 To DT.Columns.Count - 1
 
                     Dim ColText As String
-                    If DT.Columns(indCol).DataType Is GetType(Date) Then
+                    If DT.Columns(indCol).DataType Is GetType(Date) And Not IsDBNull(DT.Rows(indRow)(indCol)) Then
                         ColText = ConvertDateToStr(DT.Rows(indRow)(indCol), "dmy")
                     Else
                         ColText = DT.Rows(indRow)(indCol).ToString

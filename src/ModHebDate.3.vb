@@ -339,11 +339,17 @@ Partial Public Module ModHebDate
                             If Wd = 7 Then DayDescr = "ח׳ דפסח בשבת" Else DayDescr = "ח׳ דפסח"
                         Else : DayDescr = "אסרו חג"
                         End If
-                    ' Shown on the 27th unless it is Shabbat or Sunday. When the 27th is Sunday it
-                    ' is shown on Monday the 28th.
+                    ' Shown on the 27th unless it is Friday or Sunday. When the 27th is Friday it is
+                    ' shown on Thursday the 26th, and when it is Sunday on Monday the 28th.
+                    Case 26
+                        If DayNamePro.Zioni Then
+                            If Wd = 5 Then
+                                DayDescr = "יום הזכרון לשואה ולגבורה"
+                            End If
+                        End If
                     Case 27
                         If DayNamePro.Zioni Then
-                            If Wd <> 7 And Wd <> 1 Then
+                            If Wd <> 6 And Wd <> 1 Then
                                 DayDescr = "יום הזכרון לשואה ולגבורה"
                             End If
                         End If

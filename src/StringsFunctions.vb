@@ -312,7 +312,7 @@ Public Module StringsFunctions
     End Function
     Function UnicodeToHexEnecryption(t As String, Key() As Integer) As String
         UnicodeToHexEnecryption = ""
-        Dim I As Int16
+        Dim I As Integer
         Dim KeyIndex As Int16 = 0
         Dim s As String
         Dim OneIns As String
@@ -344,11 +344,12 @@ Public Module StringsFunctions
     Function TimeStrToTimeSpan(TimeStr As String) As TimeSpan
         TimeStr = TimeStr.ToLower
         Dim h As New TimeSpan()
-        Dim ToAdd As Int16 = 0
+        Dim ToAdd As Int16 = 0, Am As Boolean = TimeStr.Contains("a")
         If TimeStr.Contains("am") Then TimeStr = TimeStr.Replace("am", "")
         If TimeStr.Contains("a") Then TimeStr = TimeStr.Replace("a", "")
-        ' The pm or p suffix adds 12 to the hour, so 7:30 pm gives 19:30. Val ignores the space
-        ' left before the suffix. More than three parts give zero.
+        ' The pm or p suffix adds 12 to the hour, so 7:30 pm gives 19:30, while 12 pm stays 12:00
+        ' and 12 am is 0:00. Val ignores the space left before the suffix. More than three parts
+        ' give zero.
         If TimeStr.Contains("pm") Then
             TimeStr = TimeStr.Replace("pm", "")
             ToAdd = 12
@@ -359,6 +360,7 @@ Public Module StringsFunctions
         End If
         Dim strs() As String
         strs = TimeStr.Split(":")
+        If Val(strs(0)) = 12 And (ToAdd = 12 Or Am) Then ToAdd -= 12
         Select Case strs.Length
             Case 1
                 h = New TimeSpan(ToAdd + Val(strs(0)), 0, 0)

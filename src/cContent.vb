@@ -412,7 +412,7 @@ Public Class cContent
             If Not onlyShabatot Or JdToDay(Day_NJD, TP.nTimeZone + TP.nSummer) = 7 Then
                 DT.Rows.Add()
                 iLines += 1
-                If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(NJD, TP) Else TP.nSummer = SelDllClock
+                If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
                 CalculateZmanim(Day_NJD, dtZmanim, TP, dtLocations, -1)
                 DT.Rows(iLines - 1)(0) = iLines
                 DataLineCaption(iLines, dtZmanim, TP, DT, TextLanguage, dtLocations, Day_NJD, ShortTimeString, bAtLeastOneValueForTommorow, ValueForTommorowStr)
@@ -684,7 +684,7 @@ Public Class cContent
             DT.Rows(WeekDay - 1)(0) = WeekDayNameLang(WeekDay, TextLanguage)
             Day_NJD = FDay_NJD + WeekDay - 1
 
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(NJD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
             CalculateZmanim(Day_NJD, dtZmanim, TP, dtLocations, -1)
             DataLineCaption(WeekDay, dtZmanim, TP, DT, TextLanguage, dtLocations, Day_NJD, ShortTimeString)
         Next

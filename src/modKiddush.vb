@@ -631,8 +631,8 @@ A:
         If Math.Abs(LAGs) > 1.0E+06 Then LAGs = 999
 
         Dim DazMax As Double
-        ' Daz is capped at 20 from above only; negative values pass through unchanged.
-        If Daz < 20 Then
+        ' Daz is capped at 20 in size, on either side.
+        If Math.Abs(Daz) < 20 Then
             DazMax = Daz
         Else
             DazMax = 20
@@ -667,7 +667,7 @@ A:
         EclipHorizon = 180.0 - EclipHourAngle
 
         Dim ArcNM As Double, SineKerenAngle As Double
-        ArcNM = ArcCosine(Sine(SunPropertiesSunset.Altitude) * Sine(MoonAltitude) + Cosine(SunPropertiesSunset.Altitude) * Cosine(MoonAltitude) * Cosine(Daz))
+        ArcNM = ArcCosine(Sine(SunPropertiesSunset.Altitude) * Sine(MoonAltitudeDeltaT) + Cosine(SunPropertiesSunset.Altitude) * Cosine(MoonAltitudeDeltaT) * Cosine(Daz))
 
         SineKerenAngle = Sine(-Daz) * Cosine(SunPropertiesSunset.Altitude) / Sine(ArcNM)
         ' 999 marks a sine outside -1..1, which also catches the NaN or infinite ratio when ArcNM
@@ -1343,7 +1343,7 @@ E:
                     Dim LAGs As Single = (UTmoonset - ETsunset) * 24 * 60
                     If Math.Abs(LAGs) > 1.0E+06 Then LAGs = 999
                     Dim dDaz As Double
-                    If Daz < 20 Then dDaz = Daz Else dDaz = 20
+                    If Math.Abs(Daz) < 20 Then dDaz = Daz Else dDaz = 20
                     If ArcV > -0.0097 * dDaz ^ 2 - 0.0137 * Math.Abs(dDaz) + 10.3743 Or Math.Abs(L1) > 25 Then IndTest = "YES" Else IndTest = "NO "
 
                     Dim MoonZenith As Single = 90 - TP.nLatitude

@@ -105,10 +105,13 @@ Public Class CalendarTests
         Assert.Equal("מברכין החודש", HebDayDescription(H(5785, 1, 24), 7, False, "אשכנז", S))
         Dim C As New cHebrewDate("")
         Unlock()
-        ' Zioni adds the Israeli days: Yom Hashoah 5785 fell on Thursday 27 Nisan.
-        C.HebDate = H(5785, 7, 27)
+        ' Zioni adds the Israeli days: 27 Nisan 5785 was a Friday, so Yom Hashoah fell on
+        ' Thursday the 26th.
+        C.HebDate = H(5785, 7, 26)
         Assert.Equal("יום הזכרון לשואה ולגבורה", C.Description(2, False, True))
         Assert.Equal("", C.Description(2, False, False))
+        C.HebDate = H(5785, 7, 27)
+        Assert.Equal("", C.Description(2, False, True))
         ' The first row in sort order translates too; unknown text is kept.
         Dim First = dvDescriptionDictionary(0)
         Assert.Equal(First("English").ToString.Trim, Translate_Day_Description(First("Source").ToString, cLanguage.English))
@@ -287,6 +290,10 @@ Public Class CalendarTests
         Assert.Equal(New TimeSpan(5, 30, 30), StringToTimeSpan("5:30½"))
         Assert.Equal("01:02:03", TimeSpanToString(New TimeSpan(1, 2, 3)))
         Assert.True(IsTimeAmPm("5:30 PM"))
+        Assert.Equal(New TimeSpan(19, 30, 0), TimeStrToTimeSpan("7:30 pm"))
+        Assert.Equal(New TimeSpan(12, 30, 0), TimeStrToTimeSpan("12:30 pm"))
+        Assert.Equal(New TimeSpan(0, 15, 0), TimeStrToTimeSpan("12:15 am"))
+        Assert.Equal(4 * 40000, UnicodeToHexEnecryption(New String("א"c, 40000), {1, 2, 3}).Length)
         Assert.Equal(#3/5/2024#, ConvertStrToDate("05-03-24")) : Assert.Equal(#3/5/2024#, ConvertStrToDate("24-03-05", "ymd"))
         Assert.Equal("05-03-24|24-03-05", ConvertDateToStr(#3/5/2024#) & "|" & ConvertDateToStr(#3/5/2024#, "ymd"))
         Assert.Equal(" 5D0  41", StringsFunctions.UnicodeToHex("אA")) : Assert.Equal("אA", StringsFunctions.HexToUnicode(" 5D0  41"))

@@ -83,6 +83,21 @@ Public Class FilesTests
         OpenSimpleDataTable_Old(F, Opened)
         AssertTypes(Opened)
         AssertSample(Opened)
+
+        ' Empty numeric and date cells read back empty; a table of one column keeps its name.
+        Dim Empty As New DataTable("Empty")
+        Empty.Columns.Add("I", GetType(Int32)) : Empty.Columns.Add("D", GetType(Double)) : Empty.Columns.Add("T", GetType(Date))
+        Empty.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value)
+        SaveSimpleDataTable_Old(F, Empty)
+        OpenSimpleDataTable_Old(F, Opened)
+        Assert.All(Opened.Rows(0).ItemArray, Sub(V) Assert.IsType(Of DBNull)(V))
+        Dim One As New DataTable("One")
+        One.Columns.Add("A", GetType(String))
+        One.Rows.Add("x") : One.Rows.Add("y")
+        SaveSimpleDataTable_New(F, One)
+        OpenSimpleDataTable_New(F, Opened)
+        Assert.Equal("One", Opened.TableName)
+        Assert.Equal({"x", "y"}, Opened.Rows.Cast(Of DataRow).Take(2).Select(Function(R) R("A")))
     End Sub
 
     <Fact>
@@ -111,6 +126,9 @@ Public Class FilesTests
         Assert.Equal(GetType(Double), Dt.Columns("Count").DataType)
         Assert.Equal(GetType(Boolean), Dt.Columns("Flag").DataType)
         AssertSample(Dt)
+        Dim NoCount = Sample()
+        NoCount.Rows(1)("Count") = DBNull.Value
+        Assert.IsType(Of DBNull)(ConvertStringToDataTable_WithoutTab(ConvertDataTableToString_WithoutTab(NoCount), "Count").Rows(1)("Count"))
         Dt = ConvertStringToDataTable_WithTab(ConvertDataTableToString_WithTab(Sample))
         Assert.Equal(GetType(String), Dt.Columns("Count").DataType)
         AssertSample(Dt)
@@ -140,6 +158,10 @@ Public Class FilesTests
         Assert.Equal("Name" & vbTab & "Count" & vbTab & "Flag" & vbTab & "Note" & vbCrLf &
                      "שלום" & vbTab & "3" & vbTab & "True" & vbTab & "שורה 1<CR>שורה 2" & vbCrLf &
                      "עולם" & vbTab & "5" & vbTab & "False" & vbTab, ConvertDataViewToString(Sample.DefaultView))
+        Dim Dated As New DataTable
+        Dated.Columns.Add("T", GetType(Date))
+        Dated.Rows.Add(DBNull.Value)
+        Assert.Equal("T" & vbCrLf, ConvertDataViewToString(Dated.DefaultView))
     End Sub
 
     <Fact>

@@ -125,6 +125,10 @@ Public Class MoonAndContentTests
         Assert.InRange(Minutes(DT.Rows(47)(3)), Minutes("5:10"), Minutes("5:22")) ' sunrise
         Assert.InRange(Minutes(DT.Rows(48)(3)), Minutes("6:03"), Minutes("6:15")) ' moonrise
         Assert.InRange(Minutes(DT.Rows(51)(3)), Minutes("20:10"), Minutes("20:20")) ' moonset
+        ' The horn angle is the one at sunset, whatever the hour asked.
+        Dim Horn = Array.IndexOf(L, "Moon - Horn Angle")
+        Assert.Equal(G.CurrentMoonAndSunTable(Noon(G, 2024, 4, 14), Place(0), L, Ck, 1).Rows(Horn)(3),
+                     G.CurrentMoonAndSunTable(G.DateToJulDay(#4/14/2024 3:00:00 PM#, 2), Place(0), L, Ck, 1).Rows(Horn)(3))
         Ck(8) = False
         Assert.Equal(54, G.CurrentMoonAndSunTable(Noon(G, 2024, 4, 10), Place(0), L, Ck, 1).Rows.Count)
     End Sub
@@ -201,6 +205,14 @@ Public Class MoonAndContentTests
             Dim DT = C.Content_Weekly(Noon(G, 2024, 3, 27), Place(0), 1, Z, Loc, Key_Week)
             Assert.Equal(7, DT.Rows.Count)
             Assert.InRange(Minutes(DT.Rows(5)(3)) - Minutes(DT.Rows(4)(3)), 55, 65) ' sunrise
+            ' A sunset capped at 17:00 stays 17:00 on the clock on each day of the week.
+            Dim Capped = G.ZmanimTable(Gate.M_Ashkenazi)
+            Capped.Rows(11)("BaseTime_Properties") = "Sunset/0/-0.833/Unchecked/True/61200"
+            For Each T In {C.Content_Weekly(Noon(G, 2024, 3, 27), Place(0), 1, Capped, Loc, Key_Week),
+                           C.Content_SomeDays(Noon(G, 2024, 3, 27), Place(0), 1, Capped, Loc, &H2000000000000, 7)}
+                Dim Col = Enumerable.Range(1, T.Columns.Count - 1).First(Function(I) T.Rows(0)(I).ToString = "17:00")
+                Assert.All(T.Rows.Cast(Of DataRow), Sub(R) Assert.Equal("17:00", R(Col)))
+            Next
         Finally
             C.conSelClock = Saved
         End Try

@@ -245,6 +245,12 @@ Public Class ZmanimTests
         Assert.InRange(Minutes(Transit, TP), 16 * 60 + 30, 17 * 60)
         Assert.InRange(Setting - Rise, 0.4, 0.6)
         Assert.Equal(JdToCivilDate(Transit, 0).Day, JdToCivilDate(Transit_JD(JD, TP, "Sun"), 0).Day)
+        ' At 80 degrees north in midsummer the Sun neither rises nor sets, but it still transits.
+        Dim North = TP : North.nLatitude = 80
+        Dim SunSet, SunRise, SunTransit As Double
+        OLdRisingTransitSettingOLd(Noon(2024, 6, 21, North), North, SunSet, SunRise, SunTransit, "Sun", -0.833)
+        Assert.Equal({NoSetting, NoSetting}, {SunRise, SunSet})
+        Assert.InRange(SunTransit, Noon(2024, 6, 21, North) - 1, Noon(2024, 6, 21, North) + 1)
     End Sub
 
     <Fact>
