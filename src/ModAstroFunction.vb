@@ -408,9 +408,9 @@ Module ModAstroFunction
                 ' For example, Y = 900 gives T = -11 and 2177 - 5467 + 5336.1 = 2046.1 seconds.
                 DeltaT = 2177 + 497 * T + 44.1 * T ^ 2
                 Exit Function
-            Case 948 To 1619, Is > 2017
+            Case 948 To 1619, Is > 2020
                 DeltaT = 102 + 102 * T + 25.3 * T ^ 2
-                ' Only years above 2017 reach this line. For 2050, T = 0.5 gives 102 + 51 + 6.325
+                ' Only years above 2020 reach this line. For 2050, T = 0.5 gives 102 + 51 + 6.325
                 ' = 159.3, and 0.37 * (2050 - 2100) = -18.5, giving 140.8 seconds.
                 If Y > 2010 Then DeltaT = DeltaT + 0.37 * (Y - 2100)
                 Exit Function
@@ -913,7 +913,7 @@ NeighbourTransit:
     End Function
     Public Function Obliquity(ET As Double) As Double
         Dim T As Double = (ET - 2451545) / 36525
-        Return 23.4448466666667 - 0.0130041666666667 * T - 0.000000163888888888889 * (T ^ 2) + 0.000000503611111111111 * (T ^ 3)
+        Return 23.4392911111111 - 0.0130041666666667 * T - 0.000000163888888888889 * (T ^ 2) + 0.000000503611111111111 * (T ^ 3)
     End Function
     Public Function SunLongOld(ET As Double) As Double
         Static st As Double, sl7 As Double
@@ -1013,7 +1013,7 @@ NeighbourTransit:
         Return 1.02 / Tangent(StarAltitude + 10.3 / (StarAltitude + 5.11)) / 60
     End Function
     Public Function EarthRadius(Latitude As Single) As Double 'in kilometers
-        Return 6378.14 * (0.9983271 + 0.0016764 * Cosine(2 * Latitude) - 0.0000035 * Math.Cos(4 * Latitude))
+        Return 6378.14 * (0.9983271 + 0.0016764 * Cosine(2 * Latitude) - 0.0000035 * Cosine(4 * Latitude))
     End Function
     Public Sub SunData(ET As Double, TP As CSS.PlaceProperties, ByRef Star As CSS.StarData)
         If Math.Abs(ET) > 1.0E+20 Then Exit Sub

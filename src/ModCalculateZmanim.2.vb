@@ -1249,6 +1249,7 @@ Partial Public Module ModCalculateZmanim
                     ZmanimTableChangedDll = False
                 Catch ex As Exception
                     If ShowMsgBox Then MsgBox("ZmanimTable_Save_Or_Open" & vbNewLine & ex.Message)
+                    Return False
                 End Try
             Case OpenMode.Output
                 Try

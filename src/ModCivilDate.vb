@@ -571,7 +571,7 @@ EndFunc:
 
             Case "dd/mm/yy"
                 ' Lm holds the year, so Mod 100 gives a two-digit year.
-                Dim s As String = strLy & "/" & Strings.Format(Ld, "00") & "/" & (Lm Mod 100).ToString
+                Dim s As String = strLy & "/" & Strings.Format(Ld, "00") & "/" & Strings.Format(Lm Mod 100, "00")
                 Return s
             Case "dd-mm-yyyy"
                 Return strLy & "-" & Ld.ToString & "-" & StrLd
@@ -1076,7 +1076,7 @@ EndFunc:
                 Else
                     AddGeresh = True
                 End If
-                If TextLanguage = LanguageHebrew Or TextLanguage = LanguageHebrew Then
+                If TextLanguage = LanguageHebrew Or TextLanguage = 5 Then
                     JdToZmanHebrew = Gim(Dayha, AddGeresh)
                 Else
                     JdToZmanHebrew = Dayha.ToString

@@ -78,7 +78,7 @@ Public Module ModFiles
     ''' </summary>
     Public Function CheckFileDim(FI As System.IO.FileInfo, ByRef ImageSize As Drawing.Size) As Boolean
         Try
-            Dim f1 As String = "file:///" + FI.FullName.Replace(" ", "%2520")
+            Dim f1 As String = "file:///" + FI.FullName.Replace(" ", "%20")
             f1 = f1.Replace("\", "/")
 
             Dim info As System.Windows.Media.Imaging.BitmapFrame = System.Windows.Media.Imaging.BitmapFrame.Create(New Uri(f1), System.Windows.Media.Imaging.BitmapCreateOptions.DelayCreation, System.Windows.Media.Imaging.BitmapCacheOption.None)
@@ -174,14 +174,15 @@ Public Module ModFiles
             End Select
             ConStr = String.Format(ConStr, Filename)
 
-            Dim Conn1 As New OleDb.OleDbConnection(ConStr)
-            Conn1.Open()
+            Using Conn1 As New OleDb.OleDbConnection(ConStr)
+                Conn1.Open()
 
-            Dim dt As DataTable = Conn1.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
-            Dim TN As String = dt.Rows(0)("TABLE_NAME")
-            Conn1.Close()
+                Dim dt As DataTable = Conn1.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+                Dim TN As String = dt.Rows(0)("TABLE_NAME")
+                Conn1.Close()
 
-            Return TN
+                Return TN
+            End Using
         Catch ex As Exception
             Return ""
         End Try
@@ -367,6 +368,7 @@ Public Module ModFiles
             Return True
         Catch ex As Exception
             ex = ex
+            Conn.Close()
             Return False
         End Try
     End Function

@@ -107,7 +107,7 @@ Partial Public Module ModHebDate
                 If SpecialIndex >= 0 Then
                     .Rows(KriahCount)("הקורא") = "מפטיר " & SpecialMaftir
                     If bo.Item(SpecialIndex)("MafFc").ToString <> "" Then
-                        .Rows(KriahCount)("הקורא") = "מפטיר "
+                        .Rows(KriahCount)("הקורא") = "מפטיר " & SpecialMaftir
                         .Rows(KriahCount)("חומש") = GetChumash(bo, SpecialIndex, "Maftir", Eng)
 
                         .Rows(KriahCount)("מפרק") = bo.Item(SpecialIndex)("MafFc")

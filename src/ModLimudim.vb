@@ -114,9 +114,9 @@ Public Module ModLimudim
         If BeginingParsh.Length < 2 Then Return ""
 
         If Details.Trim() = "ספר" Then
-            ' When the week spans two books, both are returned: the ending book first, then the
-            ' beginning book.
-            If EndingParsh(2) = BeginingParsh(2) Then Return EndingParsh(2) Else Return EndingParsh(2) & "-" & BeginingParsh(2)
+            ' When the week spans two books, both are returned: the beginning book first, then the
+            ' ending book.
+            If EndingParsh(2) = BeginingParsh(2) Then Return EndingParsh(2) Else Return BeginingParsh(2) & "-" & EndingParsh(2)
         End If
 
         ' The book name is printed only once when the week stays in the same book.
@@ -504,13 +504,13 @@ Public Module ModLimudim
 
         Tmp = Replace(Tmp, "'", "")
         Tmp = Replace(Tmp, """", "")
-        Tmp = Replace(Tmp, "טבול יום", "טבו״י")
+        Tmp = Replace(Tmp, "טבול יום", "טבו""י")
         Tmp = Replace(Tmp, "מקוואות", "מקווא'")
         Tmp = Replace(Tmp, "מכשירין", "מכשיר'")
         Tmp = Replace(Tmp, "סנהדרין", "סנה'")
-        Tmp = Replace(Tmp, "בבא בתרא", "ב״ב")
-        Tmp = Replace(Tmp, "בבא מציעא", "ב״מ")
-        Tmp = Replace(Tmp, "בבא קמא", "ב״ק")
+        Tmp = Replace(Tmp, "בבא בתרא", "ב""ב")
+        Tmp = Replace(Tmp, "בבא מציעא", "ב""מ")
+        Tmp = Replace(Tmp, "בבא קמא", "ב""ק")
         Tmp = Tmp.Replace("״", "")
         Tmp = Tmp.Replace("׳", "")
         Return Tmp
@@ -619,7 +619,7 @@ Public Module ModLimudim
             Result.Pereq1 = CStr(MishnayotArr(k - 1).Pereq).Trim
             Result.Mishna1 = Gim(MishnayotArr(k - 1).NumMishnayot, False)
         Else
-            Result.Name1 = CStr(MishnayotArr(k).Name).Trim
+            Result.Name1 = CStr(MishnayotArr(k).Name).Trim.Replace("""", "״")
             Result.Pereq1 = CStr(MishnayotArr(k).Pereq).Trim
             Result.Mishna1 = Gim(tmp, False)
         End If

@@ -85,6 +85,7 @@ Public Module StringsFunctions
             html &= s
             I += 1
         Loop
+        rtb.Dispose()
         Dim rt As String
         rt = "<!DOCTYPE HTML PUBLIC "" -// W3C // DTD HTML 4.0 Transitional//EN"" >" & " "
         html = rt & html & String.Format("</span></div>{0}</body>{0}</html>", vbNewLine)
@@ -254,7 +255,7 @@ Public Module StringsFunctions
     Public Function ParsiNumbers(I As Int16) As String
         Dim PNum As String
         Dim ONum As String
-        PNum = "٠١٢٣٤٥٦٧٨٩"
+        PNum = "۰۱۲۳۴۵۶۷۸۹"
         Dim IStr As String = ""
         Dim IDig As String = ""
         Dim ID As Int16

@@ -31,7 +31,7 @@ Public Class cHebrewDate
                 Exit Property
             End If
 
-            If value.Month > ModHebDate.HebMonthsCount(value.Year) Then
+            If value.Month > ModHebDate.HebMonthsCount(value.Year) Or value.Month < 1 Then
                 If ShowMsgBox Then MsgBox(value.Month.ToString + " חודש לא חוקי")
                 Exit Property
             End If

@@ -1216,7 +1216,7 @@ E:
         dt0.Rows(4)(0) = "אחוז תאורה"
         dt0.Rows(4)(1) = Format(Light, "##0.0") & "%"
         dt0.Rows(4)(2) = "זווית קרני הירח"
-        dt0.Rows(4)(3) = Format(-PKeren, "##0.0")
+        dt0.Rows(4)(3) = Format(PKeren, "##0.0")
 
         dt0.Rows.Add()
         dt0.Rows(5)(0) = "רום השמש"

@@ -58,6 +58,7 @@ Public Module modLuchotChay
             LuchotChayErr = "OK"
             Return StringToTimeSpan(STR)
         Catch ex As Exception
+            LuchotChayErr = TableName & " " & ex.Message
             Return TimeSpan.FromTicks(0)
         End Try
     End Function

@@ -281,7 +281,7 @@ Public Class CalendarTests
         Assert.Equal("ט״ו|ה׳|תתק״ט|####", Gim(15) & "|" & Gim(5) & "|" & Gim(909) & "|" & Gim(10000))
         Assert.Equal(5785, ArcGim("ה׳תשפ״ה")) : Assert.Equal(15, ArcGimNoElef("ט״ו"))
         Assert.Equal("כ״ג|טז|י", Gim_0_to_99(23, True) & "|" & Gim_0_to_99(16, False) & "|" & Gim_0_to_99(10, True))
-        Assert.Equal("١٢٣", ParsiNumbers(123))
+        Assert.Equal("۱۲۳", ParsiNumbers(123))
     End Sub
 
     <Fact>

@@ -65,7 +65,7 @@ Public Class LimudimTestsA
         Assert.Equal("אבן העזר קי,א - קטז,סוף", Halacha_Yomit_Weekly(JdToHebDate(J(2020, 1, 5), 2), 2, ""))
         Dim Wrap = HebrewDate(5776, 13, 9, 0)
         Assert.Equal("חושן משפט תכו,א - אורח חיים ה,סוף", Halacha_Yomit_Weekly(Wrap, 2, ""))
-        Assert.Equal("אורח חיים-חושן משפט", Halacha_Yomit_Weekly(Wrap, 2, "ספר"))
+        Assert.Equal("חושן משפט-אורח חיים", Halacha_Yomit_Weekly(Wrap, 2, "ספר"))
     End Sub
 
     <Fact>

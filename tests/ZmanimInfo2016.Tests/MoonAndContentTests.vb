@@ -326,7 +326,7 @@ Public Class MoonAndContentTests
         Assert.Equal({"כ״ד 0:13", "כ״ד 14:02", "כ״ד 7:12"}, Events(2024, 10, 26))
         ' A sighting on the 30th still takes that evening's moonset.
         Dim Iyar = G.DataNewViews(5784, Place(20), 1).Rows(8)
-        Assert.Equal({"08-05-2024", "19:30:28"}, {Iyar(1).ToString, Iyar(2).ToString})
+        Assert.Equal({"08-05-2024", "19:30:27"}, {Iyar(1).ToString, Iyar(2).ToString})
     End Sub
 
     <Fact>
@@ -344,7 +344,7 @@ Public Class MoonAndContentTests
         Dim L(54) As String, Ck(54) As Boolean
         For i = 0 To 54 : Ck(i) = True : Next
         Dim DT = G.CurrentMoonAndSunTable(Noon(G, 2025, 1, 10), J, L, Ck, 1)
-        Assert.Equal({"3:11:51", "688.0 minutes"}, {DT.Rows(51)(3).ToString, DT.Rows(44)(3).ToString})
+        Assert.Equal({"3:11:50", "688.0 minutes"}, {DT.Rows(51)(3).ToString, DT.Rows(44)(3).ToString})
     End Sub
 
     <Fact>
