@@ -789,8 +789,9 @@ Partial Public Module ModCalculateZmanim
                 Case Av_FixedMinutes_After_Midnight
                     NJDTLD(JD, TP.nTimeZone, TP.nSummer, Year, Month, Day, fHour)
                     Dim f As Single = Av.Num / 60
-                    ' Num is minutes after local midnight. Example: Num 30 gives f = 0.5 hours.
-                    LDTNJD(RealSunSet_JD_File, TP.nTimeZone, TP.nSummer, Year, Month, Day, f)
+                    ' Num is minutes after local midnight. Example: Num 30 gives f = 0.5 hours. The
+                    ' summer offset of that time is taken off below, once.
+                    LDTNJD(RealSunSet_JD_File, TP.nTimeZone, 0, Year, Month, Day, f)
 
                     ' SelDllClock 2 means the summer offset is derived from the date. Any other
                     ' value is used directly as the offset in hours.

@@ -169,6 +169,14 @@ Public Class ZmanimTests
         Assert.Equal(MD + 0.5, Calc(JD, "Next Midnight", TP), 3)
         Assert.Equal(MD - 0.5, Calc(JD, "Last Midnight", TP), 3)
         Assert.Equal(30, Minutes(Calc(JD, "Fixed Minutes After Midnight/30", TP), TP), 3)
+        ' On the summer clock it is 00:30 on that clock.
+        Dim Summer = TP : Summer.nSummer = 1
+        SelDllClock = 1
+        Try
+            Assert.Equal(30, Minutes(Calc(JD, "Fixed Minutes After Midnight/30", Summer), Summer), 3)
+        Finally
+            SelDllClock = 0
+        End Try
         Assert.Equal(SS - 1, Calc(JD, "Yesterday Sunset/0/-0.833/Unchecked", TP), 2)
         Assert.Equal(JD, Calc(JD, "System Time", TP))
     End Sub
