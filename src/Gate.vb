@@ -16,7 +16,7 @@ Public Class Gate
     Public Const M_Kise_Rachamim As String = "Kise_Rachamim"
     Public Const M_Temanim As String = "Temanim"
 
-    Dim P As String = "٠١٢٣٤٥٦٧٨٩"
+    Dim ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Private clsContent1 As New cContent
 
     Private MyHebLocationName As String

@@ -23,7 +23,7 @@ Module ModAstroFunction
 
     Public Const Hef_Tokachinsky = "Tokachinsky"
     Public Const Hef_Fixed = "Fixed"
-    Dim P As String = "٠١٢٣٤٥٦٧٨٩"
+    Dim ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public dtTemp As New DataTable
 
     Public SelMoladotTimeMode As String = Hef_Fixed

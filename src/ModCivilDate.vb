@@ -33,7 +33,7 @@ Public Module ModCivilDate
     Public dtDescriptionDictionary As DataTable = New DataTable
     Public dvDescriptionDictionary As DataView = New DataView
 
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public Function DateToJD(MyDate As DateTime, TimeZone As Single) As Double
         Dim CurrentTimeSpan = MyDate.TimeOfDay
         Dim Hrs = CurrentTimeSpan.TotalHours
@@ -1173,8 +1173,7 @@ EndFunc:
                     If hd.Month = 1 And (hd.Day > 10 Or (hd.Day >= 15 And hd.Day <= 21)) Then
                         JdToZmanHebrew = "וזאת הברכה"
                     Else
-                        P = JdToZman(JD, TP, "Hebrew/Parasha", TextLanguage, SelNusach, Details, "Closest")
-                        JdToZmanHebrew = P
+                        JdToZmanHebrew = JdToZman(JD, TP, "Hebrew/Parasha", TextLanguage, SelNusach, Details, "Closest")
 
                     End If
 

@@ -1,5 +1,5 @@
 Public Module ModFiles
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
 
     Const sTab = "~~"
     Const sNewLine = ">>"

@@ -34,7 +34,7 @@ Partial Module ModHebDate
 
 #Region " str4by4 SimanStr"
 
-    Dim PPP As String = "٠١٢٣٤٥٦٧٨٩"
+    Dim ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
 
 #End Region
 

@@ -7,7 +7,7 @@ Public Module ModLimudim
     ''' <summary>
     ''' Arabic-Indic digits 0 to 9 in order, so each digit's index equals its value.
     ''' </summary>
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
 
 #End Region
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Apart from P, every member is a Const, so the keys can be read without creating a Vop.
+''' Apart from ArabicDigits, every member is a Const, so the keys can be read without creating a Vop.
 ''' </summary>
 Public Class Vop
     Public Const CurrentTime As String = "CurrentTime", BarMitzvaAfter As String = "Bar Mitzva After", BarMitzvaBefore As String = "Bar Mitzva Before"
@@ -12,10 +12,10 @@ Public Class Vop
 
     ''' <summary>
     ''' The character at index n is the Arabic-Indic glyph for digit n, so a digit d maps to
-    ''' P.Chars(d). It must stay exactly ten characters in this order. It is a private instance
+    ''' ArabicDigits.Chars(d). It must stay exactly ten characters in this order. It is a private instance
     ''' field, so only Vop members can reach it.
     ''' </summary>
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public Const Barech_Alenu As String = "Barech Alenu"
     Public Const Begin_Kiddush_3 As String = "Begin Kiddush 3"
     Public Const Begin_Kiddush_7 As String = "Begin Kiddush 7"

@@ -1,5 +1,5 @@
 Public Class cContent
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
 
     ''' <summary>
     ''' Visible = False signals that the run has finished.

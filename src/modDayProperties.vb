@@ -8,7 +8,7 @@ Public Module modDayProperties
     Friend Const Hg_Chag As String = "חג"
     Friend Const Hg_Chol As String = "חול"
     Friend Const Hg_CholHamoed As String = "חוה^מ"
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Private myHebCal As HebrewCalendar = New HebrewCalendar
     ''' <summary>
     ''' Result of checking one filter box in isLike. Relevant is False for an Indeterminate box, and

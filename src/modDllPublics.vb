@@ -102,7 +102,7 @@ Public Module modDllPublics
     ''' The separator has a space on each side, three characters in all.
     ''' </summary>
     Public Const sepString As String = " | "
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public ShortTimeString As Boolean = False
     Public Return_Midnight_If_No_Setting As Boolean = True
     Public NewIsraelSummerTime As Boolean = True

@@ -2,7 +2,7 @@ Module modFriendVariables
     ''' <summary>
     ''' Index n holds the Arabic-Indic digit n.
     ''' </summary>
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public Password_Is_True As Boolean = False
     ''' <summary>
     ''' Byte defaults to 0, so this reads as Dll_License_Stage_Free until assigned.

@@ -4,7 +4,7 @@
 ''' </summary>
 Module modKiddush
 
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Private Const SecondInDay As Double = 86400
 
     ''' <summary>

@@ -4,7 +4,7 @@ Public Module modMathematics
     Private Const PI As Double = 3.14159265358979
     Private Const PI2 As Double = 2 * PI
     Private Const rad As Double = 180 / PI
-    Private P As String = "٠١٢٣٤٥٦٧٨٩"
+    Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
 
 #Region "-New Convert----------------------"
     Public Function TicksToSeconds(Ticks As Long) As Long
