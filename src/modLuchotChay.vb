@@ -95,8 +95,7 @@ Public Module modLuchotChay
             If dsLuchotChay Is Nothing Then dsLuchotChay = New DataSet
             If dsLuchotChay.Tables.Contains(DT.TableName) Then dsLuchotChay.Tables.Remove(DT.TableName)
             dsLuchotChay.Tables.Add(DT)
-            Dim Luchot_Chay_File_Name = LuchotChayPath & DT.TableName & Luchot_Chay_Ext
-            SaveSimpleDataTable(Luchot_Chay_File_Name, DT)
+            SaveSimpleDataTable(LuchotChayPath & DT.TableName & Luchot_Chay_Ext, DT)
             Return True
         Catch ex As Exception
             MsgBox(DT.TableName & vbCrLf & ex.Message & vbCrLf & ex.StackTrace, , "Luchot_Chay_Add_Table_to_Dataset")
