@@ -4,8 +4,7 @@ Partial Public Module ModHebDate
     Private Function ParashaPereqToEnglish(ByVal str As String) As String
         Dim pereqnumberpos As Short = str.IndexOf("(")
         Dim pereqcharpos As Short = str.IndexOf(")")
-        Dim out As String = ""
-        Return out
+        Return ""
     End Function
 
     Public Function OnlyOneParasha(Hdate As CSS.Hebrew_Date, Chool As Boolean, TextLang As Byte) As String
@@ -28,9 +27,9 @@ Partial Public Module ModHebDate
 
         ' Any other TextLang value keeps the Hebrew text.
         Select Case TextLang
-            Case 1
+            Case cLanguage.Hebrew
                 ts = ChangeParashaName(ts, False)
-            Case 0
+            Case cLanguage.English
                 ts = ChangeParashaName(ts, True)
         End Select
 
@@ -49,8 +48,8 @@ Partial Public Module ModHebDate
         ts = ts.Replace(" שובה", "")
 
         Select Case TextLang
-            Case 1
-            Case 0
+            Case cLanguage.Hebrew
+            Case cLanguage.English
                 ts = ChangeParashaName(ts, True)
                 ' The converted name can still carry "/Shuvah". Only the TextLang 0 form drops it.
                 ts = ts.Replace("/Shuvah", "")
@@ -101,7 +100,7 @@ Partial Public Module ModHebDate
     End Function
 
     Public Function JdMolad(Hy As Short, Hm As Short) As Double
-        Dim cykle, metonMonth, y, m As Short, monthCount As Integer
+        Dim cykle, metonMonth, y As Short, monthCount As Integer
         Const Molad1 As Double = 347997.38287037
         Const avgMonthLength As Double = 29.53059413580247
         ' Counts the whole 19-year cycles before year Hy. Each cycle holds 235 months, so only the
@@ -123,7 +122,7 @@ Partial Public Module ModHebDate
     End Function
 
     Public Sub MoladLuah(ByRef Hy As Short, ByRef Hm As Short, ByRef DayMol As Short, ByRef HoursMol As Short, ByRef HelekMol As Short, ByRef DaysF1 As Double)
-        Dim cykle, metonMonth, y, m As Short, monthCount As Integer, daysF0 As Double
+        Dim cykle, metonMonth, y As Short, monthCount As Integer
         cykle = CShort(Int((Hy - 1) / 19))
         metonMonth = Hy - 1 - (cykle * 19)
         monthCount = 0
@@ -142,8 +141,7 @@ Partial Public Module ModHebDate
         PPlace.nSummer = 0
         DayMol = JdToDay(DaysF1 + 1.41666666 - 2, PPlace.nSummer + PPlace.nTimeZone)
         Dim fr As Double = Fnw1(DaysF1)
-        Dim fr1 As Short = Int(fr * 24)
-        HoursMol = fr1
+        HoursMol = Int(fr * 24)
         ' The assignment to Short rounds, so the remainder can come out as 1080. That value is
         ' carried into the next hour, and 24 hours are carried into the next day.
         HelekMol = ((fr - HoursMol / 24) * 24) * 1080
@@ -164,10 +162,10 @@ Partial Public Module ModHebDate
         Dim a() As String = {"", "חסד", "גבורה", "תפארת", "נצח", "הוד", "יסוד", "מלכות"}
         ' Gives the week of the count (1..7) and the day within it, where Mod 0 means the seventh
         ' day. Example: 8 gives week 2, day 1, so "חסד שבגבורה".
-        Dim sh As Short = Int((Num - 1) / 7) + 1
-        Dim ay As Short = Num Mod 7
-        If ay = 0 Then ay = 7
-        Return a(ay) & " שב" & a(sh)
+        Dim week As Short = Int((Num - 1) / 7) + 1
+        Dim dayInWeek As Short = Num Mod 7
+        If dayInWeek = 0 Then dayInWeek = 7
+        Return a(dayInWeek) & " שב" & a(week)
     End Function
 
     Public Function SphiratHaomer(Num As Short, נוסח As String) As String
@@ -180,12 +178,12 @@ Partial Public Module ModHebDate
                              "ארבעה עשר יום", "חמשה עשר יום", "ששה עשר יום", "שבעה עשר יום", "שמונה עשר יום", "תשעה עשר יום"}
         Dim s() As String = {"", "עשר", "עשרים", "שלושים", "ארבעים"}
         Dim u() As String = {"", "אחד", "שנים", "שלושה", "ארבעה", "חמשה", "ששה", "שבעה", "שמונה", "תשעה"}
-        Dim hy, hd, i, j As Short
+        Dim weeks, days, i As Short
         Dim hts, ht2, ht3, hts1 As String
         hts = "" : ht2 = "" : ht3 = "" : hts1 = " "
 
-        hy = Int(Num / 7)
-        hd = Num Mod 7
+        weeks = Int(Num / 7)
+        days = Num Mod 7
         hts = "היום "
         ' Numbers below 20 come whole from d(). Larger ones join tens and units, so 23 gives
         ' "עשרים ושלושה יום".
@@ -200,9 +198,9 @@ Partial Public Module ModHebDate
         ' Weeks are named from day 7 on. Example: 23 adds three weeks and two days.
         If Num > 6 Then
             ht2 = "שהם" & hts1
-            ht3 = w(hy) & hts1
-            If hd > 0 Then
-                ht3 = ht3 & "ו" & d(hd) & hts1
+            ht3 = w(weeks) & hts1
+            If days > 0 Then
+                ht3 = ht3 & "ו" & d(days) & hts1
             End If
         End If
         ' The rite decides where "לעומר" or "בעומר" stands. An unknown rite matches no case and
@@ -225,7 +223,7 @@ Partial Public Module ModHebDate
         Dim DayMol, HoursMol, HelekMol As Short
         Dim DaysF1 As Double
         MoladLuah(Hy, Hm, DayMol, HoursMol, HelekMol, DaysF1)
-        Dim mmmmmmm, hhhhhhh As Date
+        Dim moladTime As Date
         ' 18 parts make one minute (1080 per hour). Example: 793 parts give 44 minutes and 1 part.
         Dim chal_18 As Short = Int(HelekMol / 18)
         Dim chal_1 As Short = HelekMol - (chal_18 * 18)
@@ -234,7 +232,7 @@ Partial Public Module ModHebDate
         ' 0:mm.
         Dim hour_24 As Short = IIf(HoursMol > 6, HoursMol - 6, HoursMol + 18)
         ' Read this before HoursMol is overwritten. The first 12 hours of the count are night.
-        Dim DayΝight As String = IIf(HoursMol < 12, "ליל", "יום")
+        Dim DayNight As String = IIf(HoursMol < 12, "ליל", "יום")
         ' From 18:00 to midnight the Hebrew weekday is the next civil day, so the languages with no
         ' night word name the civil weekday, the day before.
         Dim CivilDayMol As Short = IIf(HoursMol < 6, (DayMol + 5) Mod 7 + 1, DayMol)
@@ -243,33 +241,33 @@ Partial Public Module ModHebDate
             moladText = "המולד "
             Select Case MyLanguage
                 ' Languages 1 and 5 put night/day before the weekday name.
-                Case 1, 5
-                    moladText &= DayΝight & " " & WeekDayNameLang(DayMol, MyLanguage)
+                Case cLanguage.Hebrew, cLanguage.Yiddish
+                    moladText &= DayNight & " " & WeekDayNameLang(DayMol, MyLanguage)
                 Case Else
                     moladText &= WeekDayNameLang(CivilDayMol, MyLanguage) & vbCrLf
             End Select
-            hhhhhhh = New DateTime(2000, 1, 1)
-            hhhhhhh = hhhhhhh.AddHours(HoursMol)
-            hhhhhhh = hhhhhhh.AddMinutes(chal_18)
-            moladText &= Format(hhhhhhh, " H:mm")
+            moladTime = New DateTime(2000, 1, 1)
+            moladTime = moladTime.AddHours(HoursMol)
+            moladTime = moladTime.AddMinutes(chal_18)
+            moladText &= Format(moladTime, " H:mm")
             moladText &= "  " & chal_1 & " חלק'"
         Else
             moladText = "המולד "
             Select Case MyLanguage
-                Case 1, 5
-                    moladText &= DayΝight & " " & WeekDayNameLang(DayMol, MyLanguage) & " "
+                Case cLanguage.Hebrew, cLanguage.Yiddish
+                    moladText &= DayNight & " " & WeekDayNameLang(DayMol, MyLanguage) & " "
                 Case Else
                     moladText &= "will be on " & WeekDayNameLang(CivilDayMol, MyLanguage) & " "
             End Select
-            hhhhhhh = New DateTime(2000, 1, 1)
-            hhhhhhh = hhhhhhh.AddHours(HoursMol)
-            hhhhhhh = hhhhhhh.AddMinutes(chal_18)
+            moladTime = New DateTime(2000, 1, 1)
+            moladTime = moladTime.AddHours(HoursMol)
+            moladTime = moladTime.AddMinutes(chal_18)
             Select Case MyLanguage
-                Case 1, 5
-                    moladText &= vbCrLf & "בשעה" & Format(hhhhhhh, " H:mm") & " "
+                Case cLanguage.Hebrew, cLanguage.Yiddish
+                    moladText &= vbCrLf & "בשעה" & Format(moladTime, " H:mm") & " "
                     moladText &= "ו - " & chal_1 & " חלקים"
                 Case Else
-                    moladText &= Format(hhhhhhh, "H:mm") & "o'clock "
+                    moladText &= Format(moladTime, "H:mm") & "o'clock "
                     moladText &= chal_1 & " chalakim"
             End Select
         End If
@@ -290,15 +288,15 @@ Partial Public Module ModHebDate
     End Function
 
     Function Begin_Kiddush_3(Hy As Short, Hm As Short, TP As CSS.PlaceProperties, MyLanguage As Byte) As CSS.Date_And_Message
-        Dim End_kiddush_1 As CSS.Date_And_Message
+        Dim kiddushStart As CSS.Date_And_Message
         Dim DayM As Double = JdMolad(Hy, Hm)
         DayM = DayM - MoladotTimeHef(DayM, SelMoladotTimeMode)
         ' The start is searched from three days after the molad.
         DayM = DayM + 3
         Dim wd, cy, cm, cd As Short
         Dim hs As Single
-        Dim ts, ts1, ts2 As String
-        Dim Rise, [Set] As Double, Rise3 As Single
+        Dim ts As String
+        Dim Rise, [Set] As Double, SetHrs As Single
         ' -0.833 degrees is the usual sun altitude for rise and set.
         Const sun As Single = -0.833
         Dim Flag As Boolean
@@ -312,27 +310,27 @@ Partial Public Module ModHebDate
             NJDTHD(DayM + 1, TP.nTimeZone, TP.nSummer, y, m, d, hs)
             ts = Hag(y, m, d, IsChool(TP))
             If ts = "חג" Then DayM += 1 : Flag = True
-            ' Convert after the pushes so that hs reflects the shifted moment. Rise3 receives the
+            ' Convert after the pushes so that hs reflects the shifted moment. SetHrs receives the
             ' local sunset hour.
             NJDTLD(DayM, TP.nTimeZone, TP.nSummer, cy, cm, cd, hs)
-            End_kiddush_1.dDate = CivilDate(cy, cm, cd, hs)
+            kiddushStart.dDate = CivilDate(cy, cm, cd, hs)
             Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
             [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
             Dim ah, am, ays As Short
-            NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, Rise3)
-            If hs < Rise3 Or Flag = True Then
-                End_kiddush_1.tText = "מברכין הלבנה בערב"
+            NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
+            If hs < SetHrs Or Flag = True Then
+                kiddushStart.tText = "מברכין הלבנה בערב"
                 Exit Do
             Else
-                Dim Mm As Short, ay As Double, wt As Single
+                Dim moonSet As Double, moonSetAlt As Single
                 ' The moonset altitude depends on the moon's parallax at DayM.
-                wt = 0.7275 * MoonParallax(DayM, TP) - 0.5667
-                ay = Set_Rise_JD(DayM, TP, "Moon", wt, "Setting", "Nearest")
-                If ay > DayM Then
+                moonSetAlt = 0.7275 * MoonParallax(DayM, TP) - 0.5667
+                moonSet = Set_Rise_JD(DayM, TP, "Moon", moonSetAlt, "Setting", "Nearest")
+                If moonSet > DayM Then
                     If Flag = True Then
-                        End_kiddush_1.tText = "מברכין הלבנה בערב"
+                        kiddushStart.tText = "מברכין הלבנה בערב"
                     Else
-                        End_kiddush_1.tText = "מברכין הלבנה בערב החל מ-" & Format(HoursToDate(hs), "H:mm")
+                        kiddushStart.tText = "מברכין הלבנה בערב החל מ-" & Format(HoursToDate(hs), "H:mm")
                     End If
                     Exit Do
                 End If
@@ -341,20 +339,20 @@ Partial Public Module ModHebDate
             ' pass.
             DayM = DayM + 0.5
         Loop
-        Return End_kiddush_1
+        Return kiddushStart
     End Function
 
     Function Begin_Kiddush_7(Hy As Short, Hm As Short, TP As CSS.PlaceProperties, MyLanguage As Byte) As CSS.Date_And_Message
-        Dim End_kiddush_1 As CSS.Date_And_Message
+        Dim kiddushStart As CSS.Date_And_Message
         Dim DayM As Double = JdMolad(Hy, Hm)
         DayM = DayM - MoladotTimeHef(DayM, SelMoladotTimeMode)
         ' Same rules as Begin_Kiddush_3, fixed at seven days after the molad, with no retry.
         DayM = DayM + 7
         Dim wd, cy, cm, cd As Short
         Dim hs As Single
-        Dim ts, ts1, ts2 As String
+        Dim ts As String
         wd = JdToDay(DayM, TP.nSummer + TP.nTimeZone)
-        Dim Rise, [Set] As Double, Rise3 As Single
+        Dim Rise, [Set] As Double, SetHrs As Single
         Const sun As Single = -0.833
         Dim Flag As Boolean = False
         If wd = 6 Then DayM += 1 : Flag = True
@@ -363,21 +361,21 @@ Partial Public Module ModHebDate
         ts = Hag(y, m, d, IsChool(TP))
         If ts = "חג" Then DayM += 1 : Flag = True
         NJDTLD(DayM, TP.nTimeZone, TP.nSummer, cy, cm, cd, hs)
-        End_kiddush_1.dDate = CivilDate(cy, cm, cd, hs)
+        kiddushStart.dDate = CivilDate(cy, cm, cd, hs)
         Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
         [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
         Dim ah, am, ays As Short
-        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, Rise3)
-        If hs < Rise3 Then
-            End_kiddush_1.tText = "מברכין הלבנה בערב"
+        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
+        If hs < SetHrs Then
+            kiddushStart.tText = "מברכין הלבנה בערב"
         Else
             If Flag = True Then
-                End_kiddush_1.tText = "מברכין הלבנה בערב"
+                kiddushStart.tText = "מברכין הלבנה בערב"
             Else
-                End_kiddush_1.tText = "מברכין הלבנה בערב החל מ-" & Format(HoursToDate(hs), "H:mm")
+                kiddushStart.tText = "מברכין הלבנה בערב החל מ-" & Format(HoursToDate(hs), "H:mm")
             End If
         End If
-        Return End_kiddush_1
+        Return kiddushStart
     End Function
 
     Function End_Kiddush(Hy As Short, Hm As Short, TP As CSS.PlaceProperties, MyLanguage As Byte) As CSS.Date_And_Message
@@ -390,17 +388,17 @@ Partial Public Module ModHebDate
         wd = JdToDay(DayM, TP.nSummer + TP.nTimeZone)
         Dim hs As Single
         NJDTLD(DayM, TP.nTimeZone, TP.nSummer, cy, cm, cd, hs)
-        Dim Rise, [Set] As Double, Rise3 As Single
+        Dim Rise, [Set] As Double, SetHrs As Single
         Const sun As Single = -0.833
         Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
         [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
         Dim ah, am, ays, ah1, ah2, ah3 As Short
         Dim HALOT_SHACHAR As Single
-        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, Rise3)
+        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
         NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, HALOT_SHACHAR)
         ' After sunset the limit is given as a time that night. On weekday 6 the date moves back
         ' one day and the text becomes "all night".
-        If hs > Rise3 Then
+        If hs > SetHrs Then
             If wd = 6 Then
                 End_Kiddush.tText = "ס^ז קידוש לבנה כל הלילה"
                 DayM = DayM - 1
@@ -440,15 +438,15 @@ Partial Public Module ModHebDate
         wd = JdToDay(DayM, TP.nSummer + TP.nTimeZone)
         Dim hs As Single
         NJDTLD(DayM, TP.nTimeZone, TP.nSummer, cy, cm, cd, hs)
-        Dim Rise, [Set] As Double, Rise3 As Single
+        Dim Rise, [Set] As Double, SetHrs As Single
         Const sun As Single = -0.833
         Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
         [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
         Dim ah, am, ays, ah1, ah2, ah3 As Short
         Dim HALOT_SHACHAR As Single
-        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, Rise3)
+        NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
         NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, HALOT_SHACHAR)
-        If hs > Rise3 Then
+        If hs > SetHrs Then
             If wd = 6 Then
                 End_Kiddush_15.tText = "ס^ז קידוש לבנה כל הלילה"
                 DayM = DayM - 1
@@ -539,8 +537,7 @@ Module modHilulot
     Public Const Hl_TzadikName As String = "שם הצדיק"
 
     Public Function OpenHilulotFile(filename As String) As DataTable
-        Dim dt As DataTable = ModFiles.ImportFromExcel(filename, "")
-        Return dt
+        Return ModFiles.ImportFromExcel(filename, "")
     End Function
 
 
