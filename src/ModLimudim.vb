@@ -264,7 +264,6 @@ Public Module ModLimudim
                 End Select
         End Select
 
-        Dim front As Boolean = False
         Tikun(3) = Heb_KVZ_H(HeadYear)
         Tikun(4) = Heb_KVZ_H(HeadDecade)
         Tikun(5) = Heb_KVZ_H(HeadCentury)
@@ -552,7 +551,6 @@ Public Module ModLimudim
         Dim MJD, j As Int32
         Dim MyHebDate As Hebrew_Date
         Dim tmp As Int16
-        Dim TStr As String
         Dim List() As String
         Dim i As Int16
         Dim s, m, h As Int16
@@ -561,8 +559,7 @@ Public Module ModLimudim
         If MishnayotArr(0).Name = "" Then
             CCMishnayot = 0 : StartMishnayot = 0
 
-            TStr = My.Resources.res_Fixed_Texts_Dll.Mishnayot_Num
-            List = Split(TStr, vbCrLf)
+            List = Split(My.Resources.res_Fixed_Texts_Dll.Mishnayot_Num, vbCrLf)
             For i = 0 To List.Length - 1
                 If List(i).Trim = "<END>" Then Exit For
                 LineString = List(i)
@@ -615,16 +612,16 @@ Public Module ModLimudim
         ' tmp = 0 means the pair straddles a chapter boundary. The first mishna is then the last
         ' one of chapter k-1, and the second is mishna 1 of chapter k.
         If tmp = 0 Then
-            Result.Name1 = CStr(MishnayotArr(k - 1).Name).Trim.Replace("""", "״")
-            Result.Pereq1 = CStr(MishnayotArr(k - 1).Pereq).Trim
+            Result.Name1 = MishnayotArr(k - 1).Name.Trim.Replace("""", "״")
+            Result.Pereq1 = MishnayotArr(k - 1).Pereq.Trim
             Result.Mishna1 = Gim(MishnayotArr(k - 1).NumMishnayot, False)
         Else
-            Result.Name1 = CStr(MishnayotArr(k).Name).Trim.Replace("""", "״")
-            Result.Pereq1 = CStr(MishnayotArr(k).Pereq).Trim
+            Result.Name1 = MishnayotArr(k).Name.Trim.Replace("""", "״")
+            Result.Pereq1 = MishnayotArr(k).Pereq.Trim
             Result.Mishna1 = Gim(tmp, False)
         End If
-        Result.Name2 = CStr(MishnayotArr(k).Name).Trim.Replace("""", "״")
-        Result.Pereq2 = CStr(MishnayotArr(k).Pereq).Trim
+        Result.Name2 = MishnayotArr(k).Name.Trim.Replace("""", "״")
+        Result.Pereq2 = MishnayotArr(k).Pereq.Trim
         Result.Mishna2 = Gim(tmp + 1, False)
 
         Return Result
@@ -915,8 +912,7 @@ Public Module ModLimudim
     Friend Function TargumMasechet(ByVal Masechet_Name As String) As String
         Static SearchField As DataTable
         Static viewPerson As DataView
-        Dim ou As Int16,
-        TStr2 As String
+        Dim ou As Int16
 
         If SearchField Is Nothing Then
 
@@ -929,8 +925,7 @@ Public Module ModLimudim
         ou = viewPerson.Find(Masechet_Name)
         ' A name missing from the table comes back unchanged.
         If Not ou = -1 Then
-            TStr2 = viewPerson.Item(ou).Item("English")
-            Return TStr2
+            Return viewPerson.Item(ou).Item("English")
         Else : Return Masechet_Name
         End If
 
@@ -1402,7 +1397,6 @@ Public Module ModLimudim
         Static TanyaMaurbet(13, 32) As String
         Dim i As Int16, j As Int16
         Dim str() As String
-        Dim str1 As String
         Dim tmpStr() As String
         If FirstTanya = False Then
             FirstTanya = True
@@ -1414,7 +1408,6 @@ Public Module ModLimudim
                 str = Split(tmpStr(i), Chr(9))
                 For j = 1 To 12
                     TanyaPshuta(j, i) = str(j - 1)
-                    str1 = TanyaPshuta(j, i)
 
                 Next
             Next
