@@ -338,7 +338,7 @@ Public Module ModLimudim
                                   Optional ByVal PirkeEngStr As String = "Pirke Avoth", Optional ByVal From8PesachOnShabbat As Boolean = False) As String
         Dim Str As String = PirkeAvotHeb(JD, TimeZone, Ashkenzi, From8PesachOnShabbat)
         Select Case Lang
-            Case 0
+            Case cLanguage.English
                 Str = Str.Replace("פרקי אבות", PirkeEngStr)
 
                 For i As Int32 = 1 To 6
@@ -774,7 +774,7 @@ Public Module ModLimudim
             Case Else : Return ""
         End Select
         Select Case lang
-            Case 1 : Return "תהילים " & Gim(FirstTehilim, False) & "-" & Gim(FirstTehilim + 4, False)
+            Case cLanguage.Hebrew : Return "תהילים " & Gim(FirstTehilim, False) & "-" & Gim(FirstTehilim + 4, False)
             Case Else : Return "Psalms" & " " & FirstTehilim.ToString & "-" & (FirstTehilim + 4).ToString
         End Select
 
@@ -862,7 +862,7 @@ Public Module ModLimudim
         ' Label for the day's portion: day 1 is the first portion, days 2 to 6 use the weekday
         ' name, and day 7 is the seventh.
         Select Case MyWeekDay
-            Case 2 To 6 : w = WeekDayNameLang(MyWeekDay, 1)
+            Case 2 To 6 : w = WeekDayNameLang(MyWeekDay, cLanguage.Hebrew)
             Case 1 : w = "פרשה ראשונה"
             Case 7 : w = "שביעי"
         End Select
@@ -890,8 +890,8 @@ Public Module ModLimudim
         Dim Tmp As Int32 = JdToDay(JD, TP.nTimeZone + TP.nSummer)
 
         ' Pages for day 1 and day 7 of the week that holds JD.
-        Dim StrD1 As StringAndNumber = DafYomi(JD + 1 - Tmp, TP, True, 1)
-        Dim StrD7 As StringAndNumber = DafYomi(JD + 7 - Tmp, TP, True, 1)
+        Dim StrD1 As StringAndNumber = DafYomi(JD + 1 - Tmp, TP, True, cLanguage.Hebrew)
+        Dim StrD7 As StringAndNumber = DafYomi(JD + 7 - Tmp, TP, True, cLanguage.Hebrew)
 
         Select Case Details
 
@@ -1091,7 +1091,7 @@ Public Module ModLimudim
 
         ' Abbreviated names are expanded both for the long form and before translation into
         ' English.
-        If Longly Or TextLanguage = 0 Then
+        If Longly Or TextLanguage = cLanguage.English Then
             MasechetString = MasechetString.Replace("ב״מ", "בבא מציעא")
             MasechetString = MasechetString.Replace("ב״ק", "בבא קמא")
             MasechetString = MasechetString.Replace("ב״ב", "בבא בתרא")
@@ -1099,7 +1099,7 @@ Public Module ModLimudim
             MasechetString = MasechetString.Replace("ע״ז", "עבודה זרה")
         End If
 
-        If TextLanguage = 0 Then MasechetString = TargumMasechet(MasechetString)
+        If TextLanguage = cLanguage.English Then MasechetString = TargumMasechet(MasechetString)
         Return New StringAndNumber With {.Str = MasechetString, .Num = CShort(MasechetCountInSimman)}
 
 
@@ -1273,7 +1273,7 @@ Public Module ModLimudim
             End If
             i += 1
         Loop
-        If TextLanguage = 0 Then MasechetString = TargumMasechet(MasechetString)
+        If TextLanguage = cLanguage.English Then MasechetString = TargumMasechet(MasechetString)
 
         CurDafYomi.Str = MasechetString : CurDafYomi.Num = MasechetCountInSimman
         ' Bool is set when the page is the last one of its tractate.
