@@ -168,8 +168,8 @@ Public Module ModLimudim
         Dim DifferenceDays As Int32 = SelectedJd - HalachaYomitJd2
 
         ' The daily form uses no week shift; each day has its own row.
-        Dim Jdaf As Int32 = DifferenceDays Mod HalachaYomitListRows
-        Dim Cols() As String = HalachaYomitList(Jdaf).Split(Chr(9))
+        Dim Row As Int32 = DifferenceDays Mod HalachaYomitListRows
+        Dim Cols() As String = HalachaYomitList(Row).Split(Chr(9))
         If Cols.Length < 2 Then Return ""
         Select Case Details
             Case "סימן"
@@ -553,7 +553,7 @@ Public Module ModLimudim
         Dim tmp As Int16
         Dim List() As String
         Dim i As Int16
-        Dim s, m, h As Int16
+        Dim y, m, d As Int16
         Dim CurTime As Single
 
         If MishnayotArr(0).Name = "" Then
@@ -587,8 +587,8 @@ Public Module ModLimudim
 
         ' Converting to a local date and back drops the time of day, so every moment of one local
         ' day gives the same day number.
-        NJDTLD(JD, TimeZone, 0, s, m, h, CurTime)
-        LDTNJD(myJD, 0, 0, s, m, h, 0)
+        NJDTLD(JD, TimeZone, 0, y, m, d, CurTime)
+        LDTNJD(myJD, 0, 0, y, m, d, 0)
         MyHebDate = HebrewDate(5765, 1, 21, 0)
         CurJD = HebDateToJd(MyHebDate, 0)
 
@@ -634,14 +634,14 @@ Public Module ModLimudim
         Const GivenNow As Boolean = True
         Dim TehilimList() As String = Split(My.Resources.res_Fixed_Texts_Dll.maquve, vbCrLf)
         Dim tshuvaJD As Double = 2457803.5
-        Dim sd As Int16, sh As Int16, ss As Int16
+        Dim y As Int16, m As Int16, d As Int16
         Dim TT As Single
         Dim TehilimArrIdx As Int32
         Dim TempJD As Double
 
         ' Converting to a local date and back normalises jd to local midnight.
-        NJDTLD(jd, tp.nTimeZone, tp.nSummer, sd, sh, ss, TT)
-        LDTNJD(jd, 0.0, 0.0, sd, sh, ss, 0.0)
+        NJDTLD(jd, tp.nTimeZone, tp.nSummer, y, m, d, TT)
+        LDTNJD(jd, 0.0, 0.0, y, m, d, 0.0)
         TempJD = tshuvaJD
         ' The anchor day itself is allowed. Only earlier dates return this text.
         If jd < tshuvaJD Then Return "לא חושב"
@@ -867,15 +867,15 @@ Public Module ModLimudim
             Case 7 : w = "שביעי"
         End Select
 
-        Dim tmpDafYomiHeb As Hebrew_Date
-        With tmpDafYomiHeb
+        Dim ShabbatHebDate As Hebrew_Date
+        With ShabbatHebDate
             .Day = Hd
             .Hours = 0.0
             .Month = Hm
             .Year = Hy
 
         End With
-        Dim ou As String = Parasha(tmpDafYomiHeb, IsChool(TP), False)
+        Dim ou As String = Parasha(ShabbatHebDate, IsChool(TP), False)
         Dim ch As Int16 = InStr(ou, "שבת")
         If ch > 0 And ch > 2 Then ou = Left(ou, ch - 2)
 
@@ -887,11 +887,11 @@ Public Module ModLimudim
         Dim TStr As String
 
         If Not Password_Is_True Then Return ""
-        Dim Tmp As Int32 = JdToDay(JD, TP.nTimeZone + TP.nSummer)
+        Dim MyWeekDay As Int32 = JdToDay(JD, TP.nTimeZone + TP.nSummer)
 
         ' Pages for day 1 and day 7 of the week that holds JD.
-        Dim StrD1 As StringAndNumber = DafYomi(JD + 1 - Tmp, TP, True, cLanguage.Hebrew)
-        Dim StrD7 As StringAndNumber = DafYomi(JD + 7 - Tmp, TP, True, cLanguage.Hebrew)
+        Dim StrD1 As StringAndNumber = DafYomi(JD + 1 - MyWeekDay, TP, True, cLanguage.Hebrew)
+        Dim StrD7 As StringAndNumber = DafYomi(JD + 7 - MyWeekDay, TP, True, cLanguage.Hebrew)
 
         Select Case Details
 
@@ -910,22 +910,22 @@ Public Module ModLimudim
 
 
     Friend Function TargumMasechet(ByVal Masechet_Name As String) As String
-        Static SearchField As DataTable
-        Static viewPerson As DataView
-        Dim ou As Int16
+        Static ShasTable As DataTable
+        Static ShasView As DataView
+        Dim RowIndex As Int16
 
-        If SearchField Is Nothing Then
+        If ShasTable Is Nothing Then
 
-            SearchField = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Shas_Names)
-            viewPerson = SearchField.DefaultView
+            ShasTable = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Shas_Names)
+            ShasView = ShasTable.DefaultView
             ' DataView.Find searches the sort column, so the sort must be set before any lookup.
-            viewPerson.Sort = "Object Name"
+            ShasView.Sort = "Object Name"
 
         End If
-        ou = viewPerson.Find(Masechet_Name)
+        RowIndex = ShasView.Find(Masechet_Name)
         ' A name missing from the table comes back unchanged.
-        If Not ou = -1 Then
-            Return viewPerson.Item(ou).Item("English")
+        If Not RowIndex = -1 Then
+            Return ShasView.Item(RowIndex).Item("English")
         Else : Return Masechet_Name
         End If
 
@@ -939,115 +939,115 @@ Public Module ModLimudim
         Dim MasechetCountInSimman As Int32
         Dim StartJd1923, Difference, Num, DayJD As Double
         Dim MasechetString As String
-        Dim tmp1, i As Int32
-        Dim S, M1, H As Int16
+        Dim DaysBefore, i As Int32
+        Dim y, m, d As Int16
         Dim CurTime As Single
 
 
         If Not Password_Is_True Then Return New StringAndNumber With {.Num = 0, .Str = ""}
 
-        Static M() As Book = New Book(37) {}
+        Static Masechtot() As Book = New Book(37) {}
 
         If JD < 2423673.4169 Then Return New StringAndNumber With {.Str = "לא נהג"}
 
-        NJDTLD(JD, Tp.nTimeZone, Tp.nSummer, S, M1, H, CurTime)
-        LDTNJD(DayJD, 0.0, 0.0, S, M1, H, 0.0)
+        NJDTLD(JD, Tp.nTimeZone, Tp.nSummer, y, m, d, CurTime)
+        LDTNJD(DayJD, 0.0, 0.0, y, m, d, 0.0)
 
         If Not FirstLoop Then
             FirstLoop = True
 
             For i = 1 To 37
-                M(i).PageNum1 = False
+                Masechtot(i).PageNum1 = False
             Next
 
-            M(0).Name = "תלמוד בבלי"
-            M(0).NumberPages = 37
-            M(1).Name = "ברכות"
-            M(1).NumberPages = 64
-            M(2).Name = "שבת"
-            M(2).NumberPages = 157
-            M(3).Name = "עירובין"
-            M(3).NumberPages = 105
-            M(4).Name = "פסחים"
-            M(4).NumberPages = 121
-            M(5).Name = "שקלים"
-            M(5).NumberPages = 22
-            M(6).Name = "יומא"
-            M(6).NumberPages = 88
-            M(7).Name = "סוכה"
-            M(7).NumberPages = 56
-            M(8).Name = "ביצה"
-            M(8).NumberPages = 40
-            M(9).Name = "ראש השנה"
-            M(9).NumberPages = 35
-            M(10).Name = "תענית"
-            M(10).NumberPages = 31
-            M(11).Name = "מגילה"
-            M(11).NumberPages = 32
-            M(12).Name = "מועד קטן"
-            M(12).NumberPages = 29
-            M(13).Name = "חגיגה"
-            M(13).NumberPages = 27
-            M(14).Name = "יבמות"
-            M(14).NumberPages = 122
-            M(15).Name = "כתובות"
-            M(15).NumberPages = 112
-            M(16).Name = "נדרים"
-            M(16).NumberPages = 91
-            M(17).Name = "נזיר"
-            M(17).NumberPages = 66
-            M(18).Name = "סוטה"
-            M(18).NumberPages = 49
-            M(19).Name = "גיטין"
-            M(19).NumberPages = 90
-            M(20).Name = "קידושין"
-            M(20).NumberPages = 82
-            M(21).Name = "ב״ק"
-            M(21).NumberPages = 119
-            M(22).Name = "ב״מ"
-            M(22).NumberPages = 119
-            M(23).Name = "ב״ב"
-            M(23).NumberPages = 176
-            M(24).Name = "סנה'"
-            M(24).NumberPages = 113
-            M(25).Name = "מכות"
-            M(25).NumberPages = 24
-            M(26).Name = "שבועות"
-            M(26).NumberPages = 49
-            M(27).Name = "ע״ז"
-            M(27).NumberPages = 76
-            M(28).Name = "הוריות"
-            M(28).NumberPages = 14
-            M(29).Name = "זבחים"
-            M(29).NumberPages = 120
-            M(30).Name = "מנחות"
-            M(30).NumberPages = 110
-            M(31).Name = "חולין"
-            M(31).NumberPages = 142
-            M(32).Name = "בכורות"
-            M(32).NumberPages = 61
-            M(33).Name = "ערכין"
-            M(33).NumberPages = 34
-            M(34).Name = "תמורה"
-            M(34).NumberPages = 34
-            M(35).Name = "כריתות"
-            M(35).NumberPages = 28
-            M(36).Name = "מעילה"
-            M(36).NumberPages = 37
-            M(37).Name = "נידה"
-            M(37).NumberPages = 73
+            Masechtot(0).Name = "תלמוד בבלי"
+            Masechtot(0).NumberPages = 37
+            Masechtot(1).Name = "ברכות"
+            Masechtot(1).NumberPages = 64
+            Masechtot(2).Name = "שבת"
+            Masechtot(2).NumberPages = 157
+            Masechtot(3).Name = "עירובין"
+            Masechtot(3).NumberPages = 105
+            Masechtot(4).Name = "פסחים"
+            Masechtot(4).NumberPages = 121
+            Masechtot(5).Name = "שקלים"
+            Masechtot(5).NumberPages = 22
+            Masechtot(6).Name = "יומא"
+            Masechtot(6).NumberPages = 88
+            Masechtot(7).Name = "סוכה"
+            Masechtot(7).NumberPages = 56
+            Masechtot(8).Name = "ביצה"
+            Masechtot(8).NumberPages = 40
+            Masechtot(9).Name = "ראש השנה"
+            Masechtot(9).NumberPages = 35
+            Masechtot(10).Name = "תענית"
+            Masechtot(10).NumberPages = 31
+            Masechtot(11).Name = "מגילה"
+            Masechtot(11).NumberPages = 32
+            Masechtot(12).Name = "מועד קטן"
+            Masechtot(12).NumberPages = 29
+            Masechtot(13).Name = "חגיגה"
+            Masechtot(13).NumberPages = 27
+            Masechtot(14).Name = "יבמות"
+            Masechtot(14).NumberPages = 122
+            Masechtot(15).Name = "כתובות"
+            Masechtot(15).NumberPages = 112
+            Masechtot(16).Name = "נדרים"
+            Masechtot(16).NumberPages = 91
+            Masechtot(17).Name = "נזיר"
+            Masechtot(17).NumberPages = 66
+            Masechtot(18).Name = "סוטה"
+            Masechtot(18).NumberPages = 49
+            Masechtot(19).Name = "גיטין"
+            Masechtot(19).NumberPages = 90
+            Masechtot(20).Name = "קידושין"
+            Masechtot(20).NumberPages = 82
+            Masechtot(21).Name = "ב״ק"
+            Masechtot(21).NumberPages = 119
+            Masechtot(22).Name = "ב״מ"
+            Masechtot(22).NumberPages = 119
+            Masechtot(23).Name = "ב״ב"
+            Masechtot(23).NumberPages = 176
+            Masechtot(24).Name = "סנה'"
+            Masechtot(24).NumberPages = 113
+            Masechtot(25).Name = "מכות"
+            Masechtot(25).NumberPages = 24
+            Masechtot(26).Name = "שבועות"
+            Masechtot(26).NumberPages = 49
+            Masechtot(27).Name = "ע״ז"
+            Masechtot(27).NumberPages = 76
+            Masechtot(28).Name = "הוריות"
+            Masechtot(28).NumberPages = 14
+            Masechtot(29).Name = "זבחים"
+            Masechtot(29).NumberPages = 120
+            Masechtot(30).Name = "מנחות"
+            Masechtot(30).NumberPages = 110
+            Masechtot(31).Name = "חולין"
+            Masechtot(31).NumberPages = 142
+            Masechtot(32).Name = "בכורות"
+            Masechtot(32).NumberPages = 61
+            Masechtot(33).Name = "ערכין"
+            Masechtot(33).NumberPages = 34
+            Masechtot(34).Name = "תמורה"
+            Masechtot(34).NumberPages = 34
+            Masechtot(35).Name = "כריתות"
+            Masechtot(35).NumberPages = 28
+            Masechtot(36).Name = "מעילה"
+            Masechtot(36).NumberPages = 37
+            Masechtot(37).Name = "נידה"
+            Masechtot(37).NumberPages = 73
 
         End If
 
         ' Shekalim is counted as 22 pages after this date and 13 before it. The total is therefore
         ' rebuilt on every call, not only on first load.
-        If JD > 2442587.4167 Then M(5).NumberPages = 22 Else M(5).NumberPages = 13
+        If JD > 2442587.4167 Then Masechtot(5).NumberPages = 22 Else Masechtot(5).NumberPages = 13
         CountDaf = 0
 
-        For i = 1 To M(0).NumberPages
+        For i = 1 To Masechtot(0).NumberPages
             ' Each tractate gives NumberPages - 1 days because the count starts at page 2.
             ' Example: Berachot with 64 pages takes 63 days, pages 2 to 64.
-            CountDaf += M(i).NumberPages - 1
+            CountDaf += Masechtot(i).NumberPages - 1
         Next
         If JD > 2442587.4167 Then
             StartJd1923 = HebDateToJd(HebrewDate(5735, 10, 15, 0), 0)
@@ -1064,13 +1064,13 @@ Public Module ModLimudim
         Num = Difference Mod CountDaf
         If Num <= 0 Then Num += CountDaf
 
-        tmp1 = 0
+        DaysBefore = 0
         i = 1
         Do
-            If tmp1 + M(i).NumberPages - 1 >= Num Then
+            If DaysBefore + Masechtot(i).NumberPages - 1 >= Num Then
                 ' The +1 turns the offset within the tractate into a page number that starts at 2.
-                MasechetCountInSimman = Num - tmp1 + 1
-                MasechetString = M(i).Name
+                MasechetCountInSimman = Num - DaysBefore + 1
+                MasechetString = Masechtot(i).Name
                 ' Meila's pages are shared with three short tractates: 23 to 25 show Kinnim, 26 to
                 ' 33 Tamid, and 34 and up Middot.
                 If MasechetString = "מעילה" Then
@@ -1084,7 +1084,7 @@ Public Module ModLimudim
                 End If
                 Exit Do
             End If
-            tmp1 += M(i).NumberPages - 1
+            DaysBefore += Masechtot(i).NumberPages - 1
             i += 1
         Loop
 
@@ -1124,7 +1124,7 @@ Public Module ModLimudim
         If Not Password_Is_True Then Return New StringAndNumberAndBoolean With {.Num = 0, .Str = "", .Bool = False}
 
         MasechetString = "" 'return empty in case of empty page num
-        Static M() As Book = New Book(39) {}
+        Static Masechtot() As Book = New Book(39) {}
 
         NJDTHD(JD, Tp.nTimeZone, Tp.nSummer, Hy, Hm, Hd, CurTime)
         ' Subtracting the local time of day moves JD back to local midnight.
@@ -1133,92 +1133,92 @@ Public Module ModLimudim
         If Not FirstLoop Then
             FirstLoop = True
             For i = 1 To 39
-                M(i).PageNum1 = False
+                Masechtot(i).PageNum1 = False
             Next
-            M(0).Name = "תלמוד ירושלמי"
-            M(0).NumberPages = 39
-            M(1).Name = "ברכות"
-            M(1).NumberPages = 68
-            M(2).Name = "פאה"
-            M(2).NumberPages = 37
-            M(3).Name = "דמאי"
-            M(3).NumberPages = 34
-            M(4).Name = "כלאים"
-            M(4).NumberPages = 44
-            M(5).Name = "שביעית"
-            M(5).NumberPages = 31
-            M(6).Name = "תרומות"
-            M(6).NumberPages = 59
-            M(7).Name = "מעשרות"
-            M(7).NumberPages = 26
-            M(8).Name = "מעשר שני"
-            M(8).NumberPages = 33
-            M(9).Name = "חלה"
-            M(9).NumberPages = 28
-            M(10).Name = "ערלה"
-            M(10).NumberPages = 20
-            M(11).Name = "ביכורים"
-            M(11).NumberPages = 13
-            M(12).Name = "שבת"
-            M(12).NumberPages = 92
-            M(13).Name = "עירובין"
-            M(13).NumberPages = 65
-            M(14).Name = "פסחים"
-            M(14).NumberPages = 71
-            M(15).Name = "ביצה"
-            M(15).NumberPages = 22
-            M(16).Name = "ראש השנה"
-            M(16).NumberPages = 22
-            M(17).Name = "יומא"
-            M(17).NumberPages = 42
-            M(18).Name = "סוכה"
-            M(18).NumberPages = 26
-            M(19).Name = "תענית"
-            M(19).NumberPages = 26
-            M(20).Name = "שקלים"
-            M(20).NumberPages = 33
-            M(21).Name = "מגילה"
-            M(21).NumberPages = 34
-            M(22).Name = "חגיגה"
-            M(22).NumberPages = 22
-            M(23).Name = "מועד קטן"
-            M(23).NumberPages = 19
-            M(24).Name = "יבמות"
-            M(24).NumberPages = 85
-            M(25).Name = "כתובות"
-            M(25).NumberPages = 72
-            M(26).Name = "סוטה"
-            M(26).NumberPages = 47
-            M(27).Name = "נדרים"
-            M(27).NumberPages = 40
-            M(28).Name = "נזיר"
-            M(28).NumberPages = 47
-            M(29).Name = "גיטין"
-            M(29).NumberPages = 54
-            M(30).Name = "קידושין"
-            M(30).NumberPages = 48
-            M(31).Name = "בבא קמא"
-            M(31).NumberPages = 44
-            M(32).Name = "בבא מציעא"
-            M(32).NumberPages = 37
-            M(33).Name = "בבא בתרא"
-            M(33).NumberPages = 34
-            M(34).Name = "שבועות"
-            M(34).NumberPages = 44
-            M(35).Name = "מכות"
-            M(35).NumberPages = 9
-            M(36).Name = "סנהדרין"
-            M(36).NumberPages = 57
-            M(37).Name = "עבודה זרה"
-            M(37).NumberPages = 37
-            M(38).Name = "הוריות"
-            M(38).NumberPages = 19
-            M(39).Name = "נדה"
-            M(39).NumberPages = 13
+            Masechtot(0).Name = "תלמוד ירושלמי"
+            Masechtot(0).NumberPages = 39
+            Masechtot(1).Name = "ברכות"
+            Masechtot(1).NumberPages = 68
+            Masechtot(2).Name = "פאה"
+            Masechtot(2).NumberPages = 37
+            Masechtot(3).Name = "דמאי"
+            Masechtot(3).NumberPages = 34
+            Masechtot(4).Name = "כלאים"
+            Masechtot(4).NumberPages = 44
+            Masechtot(5).Name = "שביעית"
+            Masechtot(5).NumberPages = 31
+            Masechtot(6).Name = "תרומות"
+            Masechtot(6).NumberPages = 59
+            Masechtot(7).Name = "מעשרות"
+            Masechtot(7).NumberPages = 26
+            Masechtot(8).Name = "מעשר שני"
+            Masechtot(8).NumberPages = 33
+            Masechtot(9).Name = "חלה"
+            Masechtot(9).NumberPages = 28
+            Masechtot(10).Name = "ערלה"
+            Masechtot(10).NumberPages = 20
+            Masechtot(11).Name = "ביכורים"
+            Masechtot(11).NumberPages = 13
+            Masechtot(12).Name = "שבת"
+            Masechtot(12).NumberPages = 92
+            Masechtot(13).Name = "עירובין"
+            Masechtot(13).NumberPages = 65
+            Masechtot(14).Name = "פסחים"
+            Masechtot(14).NumberPages = 71
+            Masechtot(15).Name = "ביצה"
+            Masechtot(15).NumberPages = 22
+            Masechtot(16).Name = "ראש השנה"
+            Masechtot(16).NumberPages = 22
+            Masechtot(17).Name = "יומא"
+            Masechtot(17).NumberPages = 42
+            Masechtot(18).Name = "סוכה"
+            Masechtot(18).NumberPages = 26
+            Masechtot(19).Name = "תענית"
+            Masechtot(19).NumberPages = 26
+            Masechtot(20).Name = "שקלים"
+            Masechtot(20).NumberPages = 33
+            Masechtot(21).Name = "מגילה"
+            Masechtot(21).NumberPages = 34
+            Masechtot(22).Name = "חגיגה"
+            Masechtot(22).NumberPages = 22
+            Masechtot(23).Name = "מועד קטן"
+            Masechtot(23).NumberPages = 19
+            Masechtot(24).Name = "יבמות"
+            Masechtot(24).NumberPages = 85
+            Masechtot(25).Name = "כתובות"
+            Masechtot(25).NumberPages = 72
+            Masechtot(26).Name = "סוטה"
+            Masechtot(26).NumberPages = 47
+            Masechtot(27).Name = "נדרים"
+            Masechtot(27).NumberPages = 40
+            Masechtot(28).Name = "נזיר"
+            Masechtot(28).NumberPages = 47
+            Masechtot(29).Name = "גיטין"
+            Masechtot(29).NumberPages = 54
+            Masechtot(30).Name = "קידושין"
+            Masechtot(30).NumberPages = 48
+            Masechtot(31).Name = "בבא קמא"
+            Masechtot(31).NumberPages = 44
+            Masechtot(32).Name = "בבא מציעא"
+            Masechtot(32).NumberPages = 37
+            Masechtot(33).Name = "בבא בתרא"
+            Masechtot(33).NumberPages = 34
+            Masechtot(34).Name = "שבועות"
+            Masechtot(34).NumberPages = 44
+            Masechtot(35).Name = "מכות"
+            Masechtot(35).NumberPages = 9
+            Masechtot(36).Name = "סנהדרין"
+            Masechtot(36).NumberPages = 57
+            Masechtot(37).Name = "עבודה זרה"
+            Masechtot(37).NumberPages = 37
+            Masechtot(38).Name = "הוריות"
+            Masechtot(38).NumberPages = 19
+            Masechtot(39).Name = "נדה"
+            Masechtot(39).NumberPages = 13
             CountDaf = 0
             For i = 1 To 39
                 ' Unlike the Bavli count, every page counts here, starting from page 1.
-                CountDaf += M(i).NumberPages
+                CountDaf += Masechtot(i).NumberPages
             Next
         End If
 
@@ -1264,11 +1264,11 @@ Public Module ModLimudim
         dfrom = 0
         i = 1
         Do
-            If dfrom + M(i).NumberPages < num Then
-                dfrom = dfrom + M(i).NumberPages
+            If dfrom + Masechtot(i).NumberPages < num Then
+                dfrom = dfrom + Masechtot(i).NumberPages
             Else
                 MasechetCountInSimman = num - dfrom
-                MasechetString = M(i).Name
+                MasechetString = Masechtot(i).Name
                 Exit Do
             End If
             i += 1
@@ -1277,7 +1277,7 @@ Public Module ModLimudim
 
         CurDafYomi.Str = MasechetString : CurDafYomi.Num = MasechetCountInSimman
         ' Bool is set when the page is the last one of its tractate.
-        If MasechetCountInSimman = M(i).NumberPages Then CurDafYomi.Bool = True
+        If MasechetCountInSimman = Masechtot(i).NumberPages Then CurDafYomi.Bool = True
         Return CurDafYomi
 
 
@@ -1293,10 +1293,10 @@ Public Module ModLimudim
         Static ShortLawsList() As String
         Dim StartJd3 As Double
         Dim TPnum As Int16
-        Dim hh, mm, ss As Int16, TT As Single
+        Dim Hy, Hm, Hd As Int16, TT As Single
         If Not Password_Is_True Then Return ""
 
-        NJDTHD(JD, TP.nTimeZone, TP.nSummer, hh, mm, ss, TT)
+        NJDTHD(JD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, TT)
         StartJd3 = HebDateToJd(HebrewDate(5766, 11, 13, TT), TP.nSummer + TP.nTimeZone)
         ' TT gives the anchor the same time of day as JD, so the difference is a whole number of
         ' days. JD = anchor + 1 gives row 0, and the anchor day itself wraps to row 338.
@@ -1315,19 +1315,19 @@ Public Module ModLimudim
 #End Region
 
     Public Function Rambam613(ByVal JD As Double, ByVal TP As PlaceProperties) As String
-        Static Loaded1 As Boolean
+        Static Loaded As Boolean
         Static ShortLawsList() As String
         Dim StartJd3 As Double
         Dim TPnum As Int16
-        Dim hh, mm, ss As Int16, TT As Single
+        Dim Hy, Hm, Hd As Int16, TT As Single
         If Not Password_Is_True Then Return " "
 
-        NJDTHD(JD, TP.nTimeZone, TP.nSummer, hh, mm, ss, TT)
+        NJDTHD(JD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, TT)
         StartJd3 = HebDateToJd(HebrewDate(5766, 11, 13, TT), TP.nSummer + TP.nTimeZone)
         TPnum = CInt(JD - StartJd3 - 1) Mod 339
         If TPnum < 0 Then TPnum += 339
-        If Not Loaded1 Then
-            Loaded1 = True
+        If Not Loaded Then
+            Loaded = True
             ShortLawsList = Split(My.Resources.res_Fixed_Texts_Dll.Rambam_613, vbCrLf)
         End If
         Return ShortLawsList(TPnum).Replace("^", """")
@@ -1338,27 +1338,27 @@ Public Module ModLimudim
 
     Public Function Rambam1pereq(ByVal JD As Double, ByVal TP As PlaceProperties) As String
 
-        Static Loaded2 As Boolean
+        Static Loaded As Boolean
         Static ListofRambam_1_Pereq() As String
         Dim BeginningText As String
         Dim StartJd2 As Double
         Dim TPnum As Int16
 
-        Dim hh, mm, ss As Int16
+        Dim Hy, Hm, Hd As Int16
         Dim CurTime As Single
 
         If Not Password_Is_True Then Return ""
 
         BeginningText = ""
 
-        NJDTHD(JD, TP.nTimeZone, TP.nSummer, hh, mm, ss, CurTime)
+        NJDTHD(JD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, CurTime)
         StartJd2 = HebDateToJd(HebrewDate(5766, 11, 13, CurTime), TP.nSummer + TP.nTimeZone)
         ' Same anchor as the three-chapter track, but on a 1017-day cycle, so the resource needs
         ' at least 1017 lines.
         TPnum = CInt(JD - StartJd2 - 1) Mod 1017
         If TPnum < 0 Then TPnum += 1017
-        If Not Loaded2 Then
-            Loaded2 = True
+        If Not Loaded Then
+            Loaded = True
             ListofRambam_1_Pereq = Split(My.Resources.res_Fixed_Texts_Dll.Rambam_1_Pereq, vbCrLf)
             Dim p As Int16
             For p = 0 To 1016
