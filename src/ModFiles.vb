@@ -143,7 +143,6 @@ Public Module ModFiles
     ''' </summary>
     Friend Function Get_String_From_Url(URL_address As String) As String
         Try
-            Dim s As String = ""
             Using client As New System.Net.WebClient
                 Return client.DownloadString(URL_address)
             End Using
@@ -197,7 +196,6 @@ Public Module ModFiles
 
         Dim StrHeads As String = ""
         Dim StrLine As String = ""
-        Dim StrUpdate As String = ""
         Dim Conn As New OleDb.OleDbConnection
         Try
             Dim ConStr As String = ""
@@ -296,7 +294,6 @@ Public Module ModFiles
 
         Dim StrHeads As String = ""
         Dim StrLine As String = ""
-        Dim StrUpdate As String = ""
         Dim Conn As New OleDb.OleDbConnection
         Try
             Dim ConStr As String = ""
@@ -333,13 +330,11 @@ Public Module ModFiles
             Dim StrIns As String = ""
             Dim StrValues As String = ""
             Dim StrWhere As String = ""
-            Dim StrIndex As String = ""
             For ind1 As Integer = 0 To Dt.Rows.Count - 1
                 Dim R As DataRow = Dt.Rows(ind1)
                 StrIns = ""
                 StrValues = ""
                 StrWhere = ""
-                StrIndex = ""
                 Dim Values As New List(Of String)
 
                 For Col1 As Short = 0 To Dt.Columns.Count - 1
@@ -467,9 +462,6 @@ Public Module ModFiles
 
 
         Dim msTemp As DataTable
-        Dim StartRow As Int16 = 0
-
-        Dim Col As Int16
 
         Dim iCount = NewBook.Worksheets.Count
         For indexT As Int16 = 0 To DS1.Tables.Count - 1
@@ -546,12 +538,10 @@ Public Module ModFiles
             Next
 
             ExcelSheet.Columns.AutoFit()
-            Dim errornumber As Boolean = False
             Try
                 Dim dur As System.IO.FileStream = System.IO.File.OpenWrite(filename)
                 dur.Close()
             Catch ex As Exception
-                errornumber = False
 
             End Try
             If System.IO.File.Exists(filename) Then System.IO.File.Delete(filename)
@@ -559,7 +549,6 @@ Public Module ModFiles
             NewBook.SaveAs(filename, ExcelApp.XlFileFormat.xlExcel8)
             NewBook.Close()
             ExcelApp.Workbooks.Close()
-            errornumber = False
             Return True
         Catch e As Exception
             MsgBox(e.Message)
@@ -616,14 +605,12 @@ Public Module ModFiles
             Clipboard.SetText(" ")
             ExcelSheet.Columns.AutoFit()
             ExcelSheet.Name = dt1.TableName
-            Dim errornumber As Boolean = False
 
 
             Try
                 Dim dur As System.IO.FileStream = System.IO.File.OpenWrite(filename)
                 dur.Close()
             Catch ex As Exception
-                errornumber = False
 
             End Try
 
@@ -1570,8 +1557,6 @@ Public Module ModFiles
             DR = Dt.NewRow
 
             For columnInd = 0 To UBound(Heads)
-                Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
-
                 DR(columnInd) = SplitLine(columnInd)
             Next
             Rowind = Rowind
