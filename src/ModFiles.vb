@@ -474,7 +474,7 @@ Public Module ModFiles
             For c = 0 To msTemp.Columns.Count - 1
                 With ExcelSheet
                     Value1 = msTemp.Columns(c).ColumnName
-                    .Cells(1, c + 1).Value = CStr(Value1)
+                    .Cells(1, c + 1).Value = Value1
                 End With
             Next c
 
@@ -482,7 +482,7 @@ Public Module ModFiles
                 For c = 0 To msTemp.Columns.Count - 1
                     With ExcelSheet
                         Value1 = msTemp.Rows(r)(c).ToString
-                        .Cells(2 + r, c + 1).Value = CStr(Value1)
+                        .Cells(2 + r, c + 1).Value = Value1
                     End With
                 Next c
 
@@ -774,7 +774,7 @@ Public Module ModFiles
         Dim DataArr(DT.Rows.Count, DT.Columns.Count - 1) As String
 
         For col As Integer = 0 To DT.Columns.Count - 1
-            DataArr(0, col) = DT.Columns(col).ColumnName.ToString.Replace(vbCrLf, " ")
+            DataArr(0, col) = DT.Columns(col).ColumnName.Replace(vbCrLf, " ")
         Next
         For row As Integer = 0 To DT.Rows.Count - 1
             For col As Integer = 0 To DT.Columns.Count - 1
@@ -977,7 +977,7 @@ Public Module ModFiles
                 ' A cell that is empty once its "^" characters are removed gets False in a Boolean
                 ' column, 0 in an Int16 column and "" in a String column; in other columns it stays
                 ' DBNull. Date columns are parsed in "dmy" order.
-                If SplitLine(columnInd).ToString.Replace("^", "") = "" Then
+                If SplitLine(columnInd).Replace("^", "") = "" Then
                     Select Case typenamee
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
@@ -1284,7 +1284,7 @@ Public Module ModFiles
                 Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
                 ' For an empty cell, a Boolean column gets False and an Int16 column gets 0. Cells
                 ' of other types are left DBNull.
-                If SplitLine(columnInd).ToString = "" Then
+                If SplitLine(columnInd) = "" Then
                     Select Case typenamee
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
@@ -1613,7 +1613,7 @@ Public Module ModFiles
 
             For columnInd = 0 To UBound(Heads)
                 Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
-                If SplitLine(columnInd).ToString = "" Then
+                If SplitLine(columnInd) = "" Then
                     Select Case typenamee
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
