@@ -830,9 +830,7 @@ Public Module ModFiles
                 End If
             End If
 
-            Dim t As Type = Type.GetType("System.String")
-
-            Dt.Columns.Add(Heads(columnInd), t)
+            Dt.Columns.Add(Heads(columnInd), Type.GetType("System.String"))
         Next
 
         For Rowind = 1 To SplitText.Length - 1
@@ -1243,8 +1241,7 @@ Public Module ModFiles
         End If
 
 
-        Dim TableName As String = SplitText(0).Replace("<Table Name:>", "")
-        Dt.TableName = TableName
+        Dt.TableName = SplitText(0).Replace("<Table Name:>", "")
 
         Dim Heads As String() = Split(SplitText(1), vbTab)
         Dim TypesLines As String() = Split(SplitText(2), vbTab)
@@ -1345,8 +1342,7 @@ Public Module ModFiles
         Dim indCol, indRow As Short
         For indCol = 0 To DT.Columns.Count - 1
             StrHeadCols &= DT.Columns(indCol).ColumnName
-            Dim tp As String = DT.Columns(indCol).DataType.Name
-            StrTypeCol &= tp
+            StrTypeCol &= DT.Columns(indCol).DataType.Name
             If indCol < DT.Columns.Count - 1 Then
                 StrHeadCols &= vbTab
                 StrTypeCol &= vbTab
@@ -1543,8 +1539,7 @@ Public Module ModFiles
                     Heads(columnInd) &= "A"
                 End If
             End If
-            Dim t As Type = Type.GetType("System.String")
-            Dt.Columns.Add(Heads(columnInd), t)
+            Dt.Columns.Add(Heads(columnInd), Type.GetType("System.String"))
         Next
 
         For Rowind = 1 To SplitText.Length - 1
@@ -1573,8 +1568,7 @@ Public Module ModFiles
         Dim Dt As New DataTable
         Dim SplitText = Split(AllText, vbCrLf)
 
-        Dim TableName As String = SplitText(0).Replace("<Table Name:>", "")
-        Dt.TableName = TableName
+        Dt.TableName = SplitText(0).Replace("<Table Name:>", "")
 
         Dim Heads As String() = Split(SplitText(1), vbTab)
         Dim SecondLine As String() = Split(SplitText(2), vbTab)
@@ -1653,8 +1647,7 @@ Public Module ModFiles
         Dim indCol, indRow As Short
         For indCol = 0 To DT.Columns.Count - 1
             StrHeadCols &= DT.Columns(indCol).ColumnName
-            Dim tp As String = DT.Columns(indCol).DataType.Name
-            StrTypeCol &= tp
+            StrTypeCol &= DT.Columns(indCol).DataType.Name
             If indCol < DT.Columns.Count - 1 Then
                 StrHeadCols &= vbTab
                 StrTypeCol &= vbTab
@@ -1687,8 +1680,7 @@ Public Module ModFiles
         Return AllText
     End Function
     Sub SaveSimpleDataTable(Filename As String, DT As DataTable)
-        Dim Str As String = ConvertDataTableToString(DT)
-        SaveUnicodeTextFile(Filename, Str)
+        SaveUnicodeTextFile(Filename, ConvertDataTableToString(DT))
     End Sub
 
     ''' <summary>
@@ -1702,9 +1694,7 @@ Public Module ModFiles
             Return Dt
         End If
 
-        Dt = ConvertTextToDataTable(Str)
-
-        Return Dt
+        Return ConvertTextToDataTable(Str)
     End Function
 
     Public Sub OpenSimpleDataTable(Filename As String, ByRef DT As DataTable)
@@ -1765,9 +1755,7 @@ L0:
     End Sub
 
     Public Function ListAllDrives() As String()
-        Dim Drives() As String = System.IO.Directory.GetLogicalDrives
-
-        Return Drives
+        Return System.IO.Directory.GetLogicalDrives
 
     End Function
     ''' <summary>
