@@ -461,7 +461,7 @@ Public Module ModFiles
         Dim ExcelSheet As Microsoft.Office.Interop.Excel.Worksheet
 
 
-        Dim msTemp As DataTable
+        Dim Tbl As DataTable
 
         Dim iCount = NewBook.Worksheets.Count
         For indexT As Int16 = 0 To DS1.Tables.Count - 1
@@ -469,19 +469,19 @@ Public Module ModFiles
             ExcelSheet = NewBook.Worksheets(1 + indexT)
             ExcelSheet.Name = DS1.Tables(indexT).TableName
 
-            msTemp = DS1.Tables(indexT)
+            Tbl = DS1.Tables(indexT)
             Dim r As Integer, Value1 As String
-            For c = 0 To msTemp.Columns.Count - 1
+            For c = 0 To Tbl.Columns.Count - 1
                 With ExcelSheet
-                    Value1 = msTemp.Columns(c).ColumnName
+                    Value1 = Tbl.Columns(c).ColumnName
                     .Cells(1, c + 1).Value = Value1
                 End With
             Next c
 
-            For r = 0 To msTemp.Rows.Count - 1
-                For c = 0 To msTemp.Columns.Count - 1
+            For r = 0 To Tbl.Rows.Count - 1
+                For c = 0 To Tbl.Columns.Count - 1
                     With ExcelSheet
-                        Value1 = msTemp.Rows(r)(c).ToString
+                        Value1 = Tbl.Rows(r)(c).ToString
                         .Cells(2 + r, c + 1).Value = Value1
                     End With
                 Next c
@@ -539,8 +539,8 @@ Public Module ModFiles
 
             ExcelSheet.Columns.AutoFit()
             Try
-                Dim dur As System.IO.FileStream = System.IO.File.OpenWrite(filename)
-                dur.Close()
+                Dim TestStream As System.IO.FileStream = System.IO.File.OpenWrite(filename)
+                TestStream.Close()
             Catch ex As Exception
 
             End Try
@@ -608,8 +608,8 @@ Public Module ModFiles
 
 
             Try
-                Dim dur As System.IO.FileStream = System.IO.File.OpenWrite(filename)
-                dur.Close()
+                Dim TestStream As System.IO.FileStream = System.IO.File.OpenWrite(filename)
+                TestStream.Close()
             Catch ex As Exception
 
             End Try
@@ -935,7 +935,7 @@ Public Module ModFiles
         If SplitText.Length = 1 Then Return Nothing
 
         Dim Heads As String() = Split(SplitText(0), vbTab)
-        Dim tp1 As String() = Split(SplitText(1), vbTab)
+        Dim TypesLines As String() = Split(SplitText(1), vbTab)
 
         Dim columnInd As Short
         Dim Rowind As Short
@@ -952,7 +952,7 @@ Public Module ModFiles
             Dim t As Type = Type.GetType("System.String")
 
             Try
-                t = Type.GetType("System." & tp1(columnInd))
+                t = Type.GetType("System." & TypesLines(columnInd))
             Catch ex As Exception
                 t = Type.GetType("System.String")
             End Try
@@ -971,12 +971,12 @@ Public Module ModFiles
             DR = Dt.NewRow
 
             For columnInd = 0 To Heads.Length - 1
-                Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
+                Dim ColTypeName As String = Dt.Columns(columnInd).DataType.ToString
                 ' A cell that is empty once its "^" characters are removed gets False in a Boolean
                 ' column, 0 in an Int16 column and "" in a String column; in other columns it stays
                 ' DBNull. Date columns are parsed in "dmy" order.
                 If SplitLine(columnInd).Replace("^", "") = "" Then
-                    Select Case typenamee
+                    Select Case ColTypeName
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
                             DR(columnInd) = CType(SplitLine(columnInd), Boolean)
@@ -998,7 +998,7 @@ Public Module ModFiles
                         DR(columnInd) = SplitLine(columnInd)
                     End If
                 End If
-                If typenamee = "System.String" Or Not IsDBNull(DR(columnInd)) Then DR(columnInd) = DR(columnInd).ToString
+                If ColTypeName = "System.String" Or Not IsDBNull(DR(columnInd)) Then DR(columnInd) = DR(columnInd).ToString
             Next
             Dt.Rows.Add(DR)
         Next
@@ -1232,10 +1232,10 @@ Public Module ModFiles
         Dim Dt As New DataTable
         Dim SplitText As String() = Split(AllText, vbCrLf)
 
-        Dim Tp1 As String() = Split(SplitText(0), vbTab)
-        Dim Tp2 As String() = Split(SplitText(1), vbTab)
+        Dim FirstLine As String() = Split(SplitText(0), vbTab)
+        Dim SecondLine As String() = Split(SplitText(1), vbTab)
 
-        If Tp1.Length = Tp2.Length And Not SplitText(0).StartsWith("<Table Name:>") Then
+        If FirstLine.Length = SecondLine.Length And Not SplitText(0).StartsWith("<Table Name:>") Then
             AllText = "<Table Name:> blablabla" & vbCrLf & AllText
             SplitText = Split(AllText, vbCrLf)
         End If
@@ -1278,11 +1278,11 @@ Public Module ModFiles
             DR = Dt.NewRow
 
             For columnInd = 0 To UBound(Heads)
-                Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
+                Dim ColTypeName As String = Dt.Columns(columnInd).DataType.ToString
                 ' For an empty cell, a Boolean column gets False and an Int16 column gets 0. Cells
                 ' of other types are left DBNull.
                 If SplitLine(columnInd) = "" Then
-                    Select Case typenamee
+                    Select Case ColTypeName
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
                             DR(columnInd) = CType(SplitLine(columnInd), Boolean)
@@ -1606,9 +1606,9 @@ Public Module ModFiles
             DR = Dt.NewRow
 
             For columnInd = 0 To UBound(Heads)
-                Dim typenamee As String = Dt.Columns(columnInd).DataType.ToString
+                Dim ColTypeName As String = Dt.Columns(columnInd).DataType.ToString
                 If SplitLine(columnInd) = "" Then
-                    Select Case typenamee
+                    Select Case ColTypeName
                         Case "System.Boolean"
                             SplitLine(columnInd) = "False"
                             DR(columnInd) = CType(SplitLine(columnInd), Boolean)
@@ -1797,64 +1797,64 @@ L0:
     Public Function NewID(ind As Integer, ByRef selDV As DataView, ID_Field As String) As String
         If ind = -1 Then Return "0"
 
-        Dim newval As String = ""
-        Dim uperid As String, lowerid As String
+        Dim ThisID As String = ""
+        Dim IncrementedID As String, NextID As String
         Dim v1 As Integer, v2 As Integer
         Dim i1 As Int16
 
-        newval = selDV(ind)(ID_Field)
+        ThisID = selDV(ind)(ID_Field)
         If ind < selDV.Count - 1 Then
             'NOT last position
-            lowerid = selDV(ind + 1)(ID_Field)
+            NextID = selDV(ind + 1)(ID_Field)
             ' Both IDs are right-padded with "0" to the same length before digits are compared.
             ' Example: "1" and "15" compare as "10" and "15".
-            If newval.Length < lowerid.Length Then
-                newval &= StrDup(lowerid.Length - newval.Length, "0")
+            If ThisID.Length < NextID.Length Then
+                ThisID &= StrDup(NextID.Length - ThisID.Length, "0")
             End If
-            If newval.Length > lowerid.Length Then
-                lowerid &= StrDup(newval.Length - lowerid.Length, "0")
+            If ThisID.Length > NextID.Length Then
+                NextID &= StrDup(ThisID.Length - NextID.Length, "0")
 
             End If
             Do
-                For i1 = 0 To newval.Length - 1
-                    v1 = Val(newval.Chars(i1))
-                    v2 = Val(lowerid.Chars(i1))
+                For i1 = 0 To ThisID.Length - 1
+                    v1 = Val(ThisID.Chars(i1))
+                    v2 = Val(NextID.Chars(i1))
                     ' A gap of at least 2 at position i1 leaves room for the midpoint digit.
                     ' Example: "10" and "14" give v1=0 and v2=4 at i1=1, so the midpoint is
                     ' Int(4/2)=2 and the result is "12".
                     If v2 - v1 > 1 Then
-                        Dim Str2 = Left(newval, i1)
+                        Dim left1 = Left(ThisID, i1)
                         Dim middle1 As String = Chr(48 + Int((v2 + v1) / 2))
-                        Dim right1 = StrDup(newval.Length - i1 - 1, "0")
+                        Dim right1 = StrDup(ThisID.Length - i1 - 1, "0")
                         ' The padded IDs are written back and committed with EndEdit, so both rows
                         ' have the same length as the returned ID.
-                        selDV(ind)(ID_Field) = newval
+                        selDV(ind)(ID_Field) = ThisID
                         selDV(ind).EndEdit()
-                        selDV(ind + 1)(ID_Field) = lowerid
+                        selDV(ind + 1)(ID_Field) = NextID
                         selDV(ind + 1).EndEdit()
-                        Return Str2 & middle1 & right1
+                        Return left1 & middle1 & right1
 
                     End If
                 Next
                 ' With no gap, "0" is appended to the lower ID and "9" to the upper one. The new
                 ' last position then always has a gap of 9, so the next pass returns. Example:
                 ' "12" and "13" become "120" and "139", which gives "124".
-                newval &= "0"
-                lowerid &= "9"
+                ThisID &= "0"
+                NextID &= "9"
             Loop
         Else
 
-            selDV(ind)(ID_Field) = newval
+            selDV(ind)(ID_Field) = ThisID
             selDV(ind).EndEdit()
 
             ' For the last row the ID is incremented if its length stays the same; otherwise "0"
             ' is appended. "19" gives "20", and "99" gives "990", which still sorts after "99" as
             ' a string. CLng needs the ID to be all digits.
-            uperid = (CLng(newval) + 1).ToString
-            If uperid.Length = newval.Length Then
-                Return uperid
+            IncrementedID = (CLng(ThisID) + 1).ToString
+            If IncrementedID.Length = ThisID.Length Then
+                Return IncrementedID
             Else
-                Return newval & "0"
+                Return ThisID & "0"
             End If
         End If
 
@@ -1925,18 +1925,18 @@ L0:
 
         If Str.Trim.Length = 0 Then Exit Sub
         Dim FS As System.IO.FileStream
-        Dim SR As System.IO.StreamWriter
+        Dim SW As System.IO.StreamWriter
 
         Do
             Try
 
 
                 FS = New System.IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write)
-                SR = New System.IO.StreamWriter(FS)
-                SR.Write(Str & vbCrLf)
-                SR.Close()
+                SW = New System.IO.StreamWriter(FS)
+                SW.Write(Str & vbCrLf)
+                SW.Close()
                 FS.Close()
-                SR = Nothing
+                SW = Nothing
                 FS = Nothing
             Catch ex As Exception
                 If ShowMsgBox Then
@@ -1960,18 +1960,18 @@ L0:
     ''' </summary>
     Public Function FileList(Path As String, Ext As String) As String()
 
-        Dim x As String = ""
+        Dim FoundFile As String = ""
         ChDir(Path)
-        x = Dir("*." & Ext)
+        FoundFile = Dir("*." & Ext)
         Dim ind As Int16
-        Dim FileNames As String() = {x}
+        Dim FileNames As String() = {FoundFile}
 
-        Do While x <> ""
-            x = Dir()
-            If x = Nothing Then Exit Do
+        Do While FoundFile <> ""
+            FoundFile = Dir()
+            If FoundFile = Nothing Then Exit Do
             ind += 1
             ReDim Preserve FileNames(ind)
-            FileNames(ind) = x
+            FileNames(ind) = FoundFile
 
         Loop
         Return FileNames
