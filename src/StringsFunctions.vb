@@ -102,13 +102,11 @@ Public Module StringsFunctions
     End Function
     Function StringToTime(Str As String) As Date
         Dim T() As String
-        Dim a As Date
         T = Split(Str, ":")
         ' The date part is always 1 January 2000. Without a colon the result is midnight;
         ' otherwise three parts are expected.
         If T.Length = 1 Then Return New Date(2000, 1, 1, 0, 0, 0)
-        a = New Date(2000, 1, 1, Val(T(0)), Val(T(1)), Val(T(2)))
-        Return a
+        Return New Date(2000, 1, 1, Val(T(0)), Val(T(1)), Val(T(2)))
     End Function
     Function IsTime(Str As String) As Boolean
         Dim Split() As String
@@ -249,8 +247,7 @@ Public Module StringsFunctions
     Function TimeSpanToString(TS As TimeSpan) As String
         ' Only the time of day survives the Date conversion, so 25 hours shows 01:00:00. A
         ' negative span is outside Date's range and raises an exception.
-        Dim T1 As New Date(TS.Ticks)
-        TimeSpanToString = Format(T1, "HH:mm:ss")
+        TimeSpanToString = Format(New Date(TS.Ticks), "HH:mm:ss")
     End Function
     Public Function ParsiNumbers(I As Int16) As String
         Dim PNum As String
@@ -276,7 +273,7 @@ Public Module StringsFunctions
                 If .Length >= 2 AndAlso .Substring(.Length - 2, 2) = vbCrLf Then
                     Return .Substring(0, .Length - 2)
                 Else
-                    Return .ToString
+                    Return Str
                 End If
             End With
         Catch ex As Exception
@@ -590,7 +587,7 @@ Public Module StringsFunctions
     ''' geresh the result is ה׳תשפ״ד.
     ''' </summary>
     Public Function Gim(Number As Int16, Optional WithGeresh As Boolean = True) As String
-        Dim I, V, N, Tk, Tr, [Is] As Int16
+        Dim I, V, N, Tk, Tr As Int16
         Dim M(22) As String
         Dim S As String = ""
         Dim ISneg As Int16
@@ -642,8 +639,7 @@ Public Module StringsFunctions
             V = M(I)
             If V > 0 Then
                 If Tr >= V Then
-                    [Is] = I
-                    S = S + Mid(HebLetters, [Is], 1)
+                    S = S + Mid(HebLetters, I, 1)
                     Tr = Tr - V
                 End If
             End If
