@@ -138,17 +138,17 @@ Public Module StringsFunctions
     End Function
     'HasTimeInDataRow
     Function HasTimeInDataRow(selRow As DataRow) As Boolean
-        Dim my As String
-        Dim MyStrs() As String
+        Dim CellText As String
+        Dim Parts() As String
         For i = 0 To selRow.Table.Columns.Count - 1
-            my = selRow.Item(i).ToString
-            If my <> "" Then
-                MyStrs = Microsoft.VisualBasic.Split(my, ":")
-                If MyStrs.Length > 1 Then
+            CellText = selRow.Item(i).ToString
+            If CellText <> "" Then
+                Parts = Microsoft.VisualBasic.Split(CellText, ":")
+                If Parts.Length > 1 Then
                     Dim ok As Boolean
                     ok = True
-                    For MyInt As Int16 = 0 To MyStrs.Length - 1
-                        ok = ok And IsNumeric(MyStrs(MyInt))
+                    For j As Int16 = 0 To Parts.Length - 1
+                        ok = ok And IsNumeric(Parts(j))
                     Next
                     If ok Then Return ok
                 End If
@@ -212,37 +212,37 @@ Public Module StringsFunctions
     End Function
     Function StringToTimeSpan(Str As String) As TimeSpan
         Dim T() As String
-        Dim a As TimeSpan
+        Dim Result As TimeSpan
         T = Split(Str, ":")
         Dim HasFra As Boolean = True
         Select Case T.Length
             Case 2
                 HasFra = HasFraction(T(1))
                 If Not HasFra Then
-                    a = New TimeSpan(Val(T(0)), Val(T(1)), 0)
+                    Result = New TimeSpan(Val(T(0)), Val(T(1)), 0)
                 ElseIf HasFra = True Then
-                    Dim Sec As String
+                    Dim Fraction As String
                     Dim Min As Int16
                     ' The fraction sign must be the last character. It adds 15, 30 or 45 seconds,
                     ' so 5:30½ gives 5:30:30. Other part counts give zero.
-                    Sec = Right(T(1), 1)
-                    Min = Val(T(1).Replace(Sec, ""))
-                    Select Case Sec
+                    Fraction = Right(T(1), 1)
+                    Min = Val(T(1).Replace(Fraction, ""))
+                    Select Case Fraction
                         Case "¼"
-                            a = New TimeSpan(Val(T(0)), Min, 15)
+                            Result = New TimeSpan(Val(T(0)), Min, 15)
                         Case "½"
-                            a = New TimeSpan(Val(T(0)), Min, 30)
+                            Result = New TimeSpan(Val(T(0)), Min, 30)
                         Case "¾"
-                            a = New TimeSpan(Val(T(0)), Min, 45)
+                            Result = New TimeSpan(Val(T(0)), Min, 45)
                         Case Else
                     End Select
                 End If
             Case 3
-                a = New TimeSpan(Val(T(0)), Val(T(1)), Val(T(2)))
+                Result = New TimeSpan(Val(T(0)), Val(T(1)), Val(T(2)))
             Case Else
-                a = New TimeSpan(0)
+                Result = New TimeSpan(0)
         End Select
-        Return a
+        Return Result
     End Function
     Function TimeSpanToString(TS As TimeSpan) As String
         ' Only the time of day survives the Date conversion, so 25 hours shows 01:00:00. A
@@ -341,7 +341,7 @@ Public Module StringsFunctions
     End Function
     Function TimeStrToTimeSpan(TimeStr As String) As TimeSpan
         TimeStr = TimeStr.ToLower
-        Dim h As New TimeSpan()
+        Dim Result As New TimeSpan()
         Dim ToAdd As Int16 = 0, Am As Boolean = TimeStr.Contains("a")
         If TimeStr.Contains("am") Then TimeStr = TimeStr.Replace("am", "")
         If TimeStr.Contains("a") Then TimeStr = TimeStr.Replace("a", "")
@@ -361,15 +361,15 @@ Public Module StringsFunctions
         If Val(strs(0)) = 12 And (ToAdd = 12 Or Am) Then ToAdd -= 12
         Select Case strs.Length
             Case 1
-                h = New TimeSpan(ToAdd + Val(strs(0)), 0, 0)
+                Result = New TimeSpan(ToAdd + Val(strs(0)), 0, 0)
             Case 2
-                h = New TimeSpan((ToAdd + Val(strs(0))), Val(strs(1)), 0)
+                Result = New TimeSpan((ToAdd + Val(strs(0))), Val(strs(1)), 0)
             Case 3
-                h = New TimeSpan(ToAdd + Val(strs(0)), Val(strs(1)), Val(strs(2)))
+                Result = New TimeSpan(ToAdd + Val(strs(0)), Val(strs(1)), Val(strs(2)))
             Case Else
-                h = New TimeSpan(0)
+                Result = New TimeSpan(0)
         End Select
-        Return h
+        Return Result
     End Function
     Function HexToUnicode(H As String) As String
         Dim I As Int16
