@@ -41,7 +41,7 @@ Module modKiddush
         Static PrevLongTMoon As Double, PrevETM As Double
         Dim E2 As Double, CorrA As Double, CorrL As Double, CorrM As Double, Del_A As Double
         Dim k As Short, sDist As String
-        Dim Del_Lp As Double
+        Dim EFactor As Double
 
         ' One-entry cache: a repeat call with the same ET returns the stored value. Before the
         ' first computation the cache holds ET 0 and result 0, so a first call with ET = 0 returns
@@ -141,16 +141,16 @@ A:
             sDist = Mid(Args(k), 40, 9)
 
             ' Terms with M are scaled by E once per unit of |nM|. Only nM from -2 to 2 is handled,
-            ' and Del_Lp is not reset per row, so a row outside that range would reuse the
+            ' and EFactor is not reset per row, so a row outside that range would reuse the
             ' previous row's factor.
             Select Case nM
 
                 Case 0
-                    Del_Lp = 1.0
+                    EFactor = 1.0
                 Case 1, -1
-                    Del_Lp = E
+                    EFactor = E
                 Case 2, -2
-                    Del_Lp = E ^ 2
+                    EFactor = E ^ 2
 
             End Select
 
@@ -158,7 +158,7 @@ A:
             sm = nD * D + nM * M + nMp * Mp + nF * f
             ' Amplitudes are millionths of a degree; the first row alone can add up to 6.288774
             ' degrees.
-            Del_S = Del_S + SinCoef * Math.Sin(sm) * Del_Lp
+            Del_S = Del_S + SinCoef * Math.Sin(sm) * EFactor
 
         Next
 
@@ -183,7 +183,7 @@ A:
         Static PrevLatTMoon As Double, PrevETB As Double
         Dim E2 As Double, CorrA As Double, CorrL As Double, CorrM As Double, Del_A As Double, MoonLatT As Double
         Dim k As Short
-        Dim Del_Lp As Double
+        Dim EFactor As Double
 
         If ET = PrevETB Then
             MoonLatitude = PrevLatTMoon
@@ -278,16 +278,16 @@ A:
 
             Select Case nM
                 Case 0
-                    Del_Lp = 1.0
+                    EFactor = 1.0
                 Case 1, -1
-                    Del_Lp = E
+                    EFactor = E
                 Case 2, -2
-                    Del_Lp = E ^ 2
+                    EFactor = E ^ 2
             End Select
 
             Dim sm As Double
             sm = nD * D + nM * M + nMp * Mp + nF * f
-            Del_B = Del_B + SinCoef * Math.Sin(sm) * Del_Lp
+            Del_B = Del_B + SinCoef * Math.Sin(sm) * EFactor
         Next
 
         Del_A = -2235.0 * Math.Sin(Lp) + 382.0 * Math.Sin(CorrM) + 175.0 * Math.Sin(CorrA - f) + 175.0 * Math.Sin(CorrA + f) + 127.0 * Math.Sin(Lp - Mp) - 115.0 * Math.Sin(Lp + Mp)
@@ -336,7 +336,7 @@ A:
         Static PrevDistT As Double, PrevETM As Double
         Dim E2 As Double
         Dim k As Short
-        Dim Del_Lp As Double
+        Dim EFactor As Double
 
         If ET = PrevETM Then
             MoonDistance = PrevDistT
@@ -430,16 +430,16 @@ A:
 
             Select Case nM
                 Case 0
-                    Del_Lp = 1.0
+                    EFactor = 1.0
                 Case 1, -1
-                    Del_Lp = E
+                    EFactor = E
                 Case 2, -2
-                    Del_Lp = E ^ 2
+                    EFactor = E ^ 2
             End Select
 
             Dim sm As Double
             sm = nD * D + nM * M + nMp * Mp + nF * f
-            DelR = DelR + CosCoef * Math.Cos(sm) * Del_Lp
+            DelR = DelR + CosCoef * Math.Cos(sm) * EFactor
         Next
 
         ' DelR is in thousandths of a kilometre. The first row at full strength, -20905355, moves
@@ -567,7 +567,7 @@ A:
 
         Dim sJd As Double, UTjd As Double
         Dim sYear As Short, sMonth As Short, sDay As Short, sHour As Single
-        Dim SunLambda As Double, MoonParallaxDeltaT As Double, RiseSetMag As Single
+        Dim SunLambda As Double, MoonRiseSetAltitude As Double, LagMinutes As Single
         Dim MoonLongitudeDeltaT As Double, MoonLatitudeDeltaT As Double, MoonRightAscensionDeltaT As Double, MoonDeclinationDeltaT As Double
         Dim GeoMoonAltitudeDeltaT As Double, MoonParallax1DeltaT As Double, MoonRefractionDeltaT As Double, MoonAltitudeDeltaT As Double, MoonAzimuthDeltaT As Double
         Dim SunPropertiesSunset As CSS.StarData
@@ -595,19 +595,19 @@ A:
         UTsunset = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Sun", -0.833, "Setting", "Nearest")
         ' The Moon's target altitude follows its parallax: 0.95 degree gives 0.7275 x 0.95 -
         ' 0.5667 = 0.124 degree.
-        MoonParallaxDeltaT = 0.7275 * MoonParallax(ET, TP) - 0.5667
-        UTmoonset = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Setting", "Nearest")
+        MoonRiseSetAltitude = 0.7275 * MoonParallax(ET, TP) - 0.5667
+        UTmoonset = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonRiseSetAltitude, "Setting", "Nearest")
         ' The lag, the viewing time and KR take the set that follows the date's transit, which in
         ' the first half of a month falls after midnight, on the next date.
         Dim UTmoonsetAfterTransit As Double = UTmoonset
-        If UTmoonset < Transit_JD(UTjd, TP, "Moon") Then UTmoonsetAfterTransit = Set_Rise_JD(UTjd + 1, TP, "Moon", MoonParallaxDeltaT, "Setting", "Nearest")
+        If UTmoonset < Transit_JD(UTjd, TP, "Moon") Then UTmoonsetAfterTransit = Set_Rise_JD(UTjd + 1, TP, "Moon", MoonRiseSetAltitude, "Setting", "Nearest")
         UTsunrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Sun", -0.833, "Rising", "Nearest")
-        UTmoonrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonParallaxDeltaT, "Rising", "Nearest")
-        RiseSetMag = (UTmoonsetAfterTransit - UTsunset) * 24 * 60
+        UTmoonrise = ModAstroFunction.Set_Rise_JD(UTjd, TP, "Moon", MoonRiseSetAltitude, "Rising", "Nearest")
+        LagMinutes = (UTmoonsetAfterTransit - UTsunset) * 24 * 60
 
         ' Only a lag between 0 and 120 minutes yields a viewing time; otherwise 1e89 stands for
         ' none.
-        If RiseSetMag < 120 And RiseSetMag > 0 Then
+        If LagMinutes < 120 And LagMinutes > 0 Then
             UTvision = UTsunset + (UTmoonsetAfterTransit - UTsunset) * 4.0# / 9.0#
         Else
             UTvision = 1.0E+89
@@ -1279,42 +1279,42 @@ E:
 
         RealMolad = Molad(ET, "Molad") - DeltaT(ET) / SecondInDay
 
-        Dim NJDMOLed As Double, Y1 As Integer, M1 As Integer, D1 As Integer, MyHedm0 As Double
+        Dim NJDMOLed As Double, Y1 As Integer, M1 As Integer, D1 As Integer, MoladHour As Double
         NJDMOLed = RealMolad
         ' The conjunction is turned into a local calendar date and back at 12:00, so each
         ' candidate day is searched from local noon.
-        NJDTLD(NJDMOLed, TP.nTimeZone, TP.nSummer, Y1, M1, D1, MyHedm0)
-        Dim mloadSecond As Double
-        LDTNJD(mloadSecond, TP.nTimeZone, TP.nSummer, Y1, M1, D1, 12)
+        NJDTLD(NJDMOLed, TP.nTimeZone, TP.nSummer, Y1, M1, D1, MoladHour)
+        Dim MoladDateNoon As Double
+        LDTNJD(MoladDateNoon, TP.nTimeZone, TP.nSummer, Y1, M1, D1, 12)
 
         Dim MoonLongitude_0 As Double, MoonRightAscension_0 As Double, MoonDeclination_0 As Double
         Dim GeoMoonAltitude_0 As Double, ParallaxMoon As Double, MoonRefraction_0 As Double
 
         Dim Day As Short = 0
         Do
-            Dim MoonParallax0 As Double = 0.7275 * MoonParallax(mloadSecond + Day, TP) - 0.5667
-            Dim UTmoonset As Double = Set_Rise_JD(mloadSecond + Day, TP, "Moon", MoonParallax0, "Setting", "Nearest")
-            Dim ETsunset As Double = Set_Rise_JD(mloadSecond + Day, TP, "Sun", -0.833, "Setting", "Nearest")
-            Dim SsunsetJ As String = JdToTime(ETsunset, TP.nTimeZone, "HH:mm:ss") & " " & Ldate(ETsunset, TP.nTimeZone, 0, "dd/mmm/yyyy")
-            Dim HebSunSet As CSS.Hebrew_Date = JdToHebDate(ETsunset, TP.nTimeZone)
+            Dim MoonSetAltitude As Double = 0.7275 * MoonParallax(MoladDateNoon + Day, TP) - 0.5667
+            Dim UTmoonset As Double = Set_Rise_JD(MoladDateNoon + Day, TP, "Moon", MoonSetAltitude, "Setting", "Nearest")
+            Dim UTsunset As Double = Set_Rise_JD(MoladDateNoon + Day, TP, "Sun", -0.833, "Setting", "Nearest")
+            Dim SsunsetJ As String = JdToTime(UTsunset, TP.nTimeZone, "HH:mm:ss") & " " & Ldate(UTsunset, TP.nTimeZone, 0, "dd/mmm/yyyy")
+            Dim HebSunSet As CSS.Hebrew_Date = JdToHebDate(UTsunset, TP.nTimeZone)
             Dim SmoonsetJ As String = JdToTime(UTmoonset, TP.nTimeZone, "HH:mm:ss") & " " & Ldate(UTmoonset, TP.nTimeZone, 0, "dd/mmm/yyyy")
             Dim HebMoonSet As CSS.Hebrew_Date = JdToHebDate(UTmoonset, TP.nTimeZone)
             ' Values above 1e50 from Set_Rise_JD are taken as no event. The sub then returns with
             ' the outputs unset or left from an earlier pass.
-            If UTmoonset > 10 ^ 50 Or ETsunset > 10 ^ 50 Then Exit Sub
+            If UTmoonset > 10 ^ 50 Or UTsunset > 10 ^ 50 Then Exit Sub
 
             ' Moonset before sunset leaves no evening window, and the next day is tried with no
             ' cap. Only evenings where the Moon outlasts the Sun count toward the Day > 3 limit.
-            If UTmoonset < ETsunset Then
+            If UTmoonset < UTsunset Then
                 Day += 1
             Else
 
                 ' The best time is four ninths of the way from sunset to moonset; a 45-minute lag
                 ' gives 20 minutes after sunset.
-                UTvision = ETsunset + (UTmoonset - ETsunset) * 4.0# / 9.0#
+                UTvision = UTsunset + (UTmoonset - UTsunset) * 4.0# / 9.0#
                 Dim SUTV As String = JdToTime(UTvision, TP.nTimeZone, "HH:mm:ss")
                 Dim HebUTvision As CSS.Hebrew_Date = JdToHebDate(UTvision, TP.nTimeZone)
-                KR = Fnw1(UTmoonset - ETsunset) * 360
+                KR = Fnw1(UTmoonset - UTsunset) * 360
 
                 ' Position functions take ephemeris time, so DeltaT (seconds) is added back to the
                 ' UT vision time.
@@ -1340,11 +1340,11 @@ E:
                     ArcV = MoonAltitude - SunAltitude
                     Daz = SunAzimuth - MoonAzimuth
                     ArcL = ArcCosine((Cosine(Daz)) * (Cosine(ArcV)))
-                    Dim LAGs As Single = (UTmoonset - ETsunset) * 24 * 60
+                    Dim LAGs As Single = (UTmoonset - UTsunset) * 24 * 60
                     If Math.Abs(LAGs) > 1.0E+06 Then LAGs = 999
-                    Dim dDaz As Double
-                    If Math.Abs(Daz) < 20 Then dDaz = Daz Else dDaz = 20
-                    If ArcV > -0.0097 * dDaz ^ 2 - 0.0137 * Math.Abs(dDaz) + 10.3743 Or Math.Abs(L1) > 25 Then IndTest = "YES" Else IndTest = "NO "
+                    Dim DazMax As Double
+                    If Math.Abs(Daz) < 20 Then DazMax = Daz Else DazMax = 20
+                    If ArcV > -0.0097 * DazMax ^ 2 - 0.0137 * Math.Abs(DazMax) + 10.3743 Or Math.Abs(L1) > 25 Then IndTest = "YES" Else IndTest = "NO "
 
                     Dim MoonZenith As Single = 90 - TP.nLatitude
                     Dim HourAngl As Double, MoonDelta As Double, EclipLong As Double, Obli As Double
@@ -1454,14 +1454,14 @@ E:
         Dim s As String = " "
         If (d < 0) Then d = -(d) : s = "-"
         Dim dd As Short = Int(d)
-        Dim Ss As Single = 60.0 * (d - Int(d))
-        Dim m As Short = Int(Ss)
-        Dim Mn As Short = CInt(60.0 * (Ss - m))
+        Dim MinFrac As Single = 60.0 * (d - Int(d))
+        Dim m As Short = Int(MinFrac)
+        Dim Secs As Short = CInt(60.0 * (MinFrac - m))
 
         ' Rounding carries upward: 10.99999 gives 59 minutes and 59.96 seconds, which rounds to 60
         ' and carries through to 11°00'00".
-        If Mn = 60 Then
-            Mn = 0
+        If Secs = 60 Then
+            Secs = 0
             m = m + 1
         End If
 
@@ -1473,14 +1473,14 @@ E:
         Dim dds As String = Trim(Str(dd))
         If Len(dds) = 2 Then dds = "" & dds
         If Len(dds) = 3 Then dds = "" & dds
-        Dim Ss0 As String = Trim(Str(m))
-        If Len(Ss0) = 1 Then Ss0 = "0" & Ss0
-        Dim Ss1 As String = ""
-        If Ss1 = " 00'" Then Ss1 = "    "
-        Ss1 = Trim(Str(Mn))
-        If Len(Ss1) = 1 Then Ss1 = "0" & Ss1
+        Dim MinText As String = Trim(Str(m))
+        If Len(MinText) = 1 Then MinText = "0" & MinText
+        Dim SecText As String = ""
+        If SecText = " 00'" Then SecText = "    "
+        SecText = Trim(Str(Secs))
+        If Len(SecText) = 1 Then SecText = "0" & SecText
         If s = "-" Then d = -(d)
-        DecimalToMinSec = s & dds & Chr(176) & Ss0 & "'" & Ss1 & Chr(34)
+        DecimalToMinSec = s & dds & Chr(176) & MinText & "'" & SecText & Chr(34)
 
     End Function
 
