@@ -39,7 +39,7 @@ Module modKiddush
         Static SinCoef As Long
         Static Del_S As Double, Lp As Double, D As Double, M As Double, Mp As Double, f As Double, E As Double, T As Double
         Static PrevLongTMoon As Double, PrevETM As Double
-        Dim E2 As Double, CorrA As Double, CorrL As Double, CorrM As Double, Del_A As Double
+        Dim CorrA As Double, CorrL As Double, Del_A As Double
         Dim k As Short, sDist As String
         Dim EFactor As Double
 
@@ -123,10 +123,8 @@ Module modKiddush
         Args(60) = "60  2    0   -1    -2          0            8752"
 
 A:
-        E2 = E ^ 2
         CorrA = DegToRad(Fnw360(119.75 + 131.849 * T))
         CorrL = DegToRad(Fnw360(53.09 + 479264.29 * T))
-        CorrM = DegToRad(Fnw360(313.45 + 481266.484 * T))
 
         Del_S = 0.0
         For k = 1 To 60
@@ -181,7 +179,7 @@ A:
         Static SinCoef As Long
         Static Del_B As Double, Lp As Double, D As Double, M As Double, Mp As Double, f As Double, E As Double, T As Double
         Static PrevLatTMoon As Double, PrevETB As Double
-        Dim E2 As Double, CorrA As Double, CorrL As Double, CorrM As Double, Del_A As Double, MoonLatT As Double
+        Dim CorrA As Double, CorrM As Double, Del_A As Double
         Dim k As Short
         Dim EFactor As Double
 
@@ -261,9 +259,7 @@ A:
         Args(60) = "      107   2  -2   0   1"
 
 A:
-        E2 = E ^ 2
         CorrA = DegToRad(Fnw360(119.75 + 131.849 * T))
-        CorrL = DegToRad(Fnw360(53.09 + 479264.29 * T))
         CorrM = DegToRad(Fnw360(313.45 + 481266.484 * T))
 
         Del_B = 0.0
@@ -295,8 +291,7 @@ A:
 
         ' Amplitudes are millionths of a degree, so the result is latitude in degrees; 5128122
         ' alone gives 5.128122.
-        MoonLatT = Del_B / 1000000
-        MoonLatitude = MoonLatT
+        MoonLatitude = Del_B / 1000000
 
         PrevETB = ET
         PrevLatTMoon = MoonLatitude
@@ -334,7 +329,6 @@ A:
         Static CosCoef As Long
         Static DelR As Double, Lp As Double, D As Double, M As Double, Mp As Double, f As Double, E As Double, T As Double
         Static PrevDistT As Double, PrevETM As Double
-        Dim E2 As Double
         Dim k As Short
         Dim EFactor As Double
 
@@ -415,7 +409,6 @@ A:
         Args(60) = "60  2    0   -1    -2          0            8752"
 
 A:
-        E2 = E ^ 2
         DelR = 0.0
 
         For k = 1 To 60
@@ -565,7 +558,7 @@ A:
 
     Sub MoonAndSunData(ByVal ET As Double, ByRef MoonLongitude0 As Double, ByRef MoonLatitude0 As Double, ByRef MoonRightAscension0 As Double, ByRef MoonDeclination0 As Double, ByRef MoonAzimuth As Double, ByRef UTsunsetGeo As Double, ByRef UTsunriseGeo As Double, ByRef ArcV As Double, ByRef Daz As Double, ByRef ArcL As Double, ByRef LAGs As Double, ByRef MoonKerenA As Double, ByRef EclipHorizon As Double, ByRef RealMolad As Double, ByRef UTmoonset As Double, ByRef UTsunset As Double, ByRef UTsunrise As Double, ByRef UTmoonrise As Double, ByRef UTvision As Double, ByRef KR As Double, ByRef L1 As Double, ByRef Light As Single, ByRef IndianTest As String, ByRef sSight As String, ByRef GeoMoonAltitude As Double, ByRef MoonParallax1 As Double, ByRef MoonRefraction As Double, ByRef MoonAltitude As Double, ByRef SunProperties As CSS.StarData, ByVal TP As CSS.PlaceProperties)
 
-        Dim sJd As Double, UTjd As Double
+        Dim UTjd As Double
         Dim sYear As Short, sMonth As Short, sDay As Short, sHour As Single
         Dim SunLambda As Double, MoonRiseSetAltitude As Double, LagMinutes As Single
         Dim MoonLongitudeDeltaT As Double, MoonLatitudeDeltaT As Double, MoonRightAscensionDeltaT As Double, MoonDeclinationDeltaT As Double
@@ -573,8 +566,7 @@ A:
         Dim SunPropertiesSunset As CSS.StarData
         Dim DelMoonLong As Double, EclipHourAngle As Double, ETvision As Double
 
-        sJd = ET
-        ModCivilDate.NJDTLD(sJd, TP.nTimeZone, TP.nSummer, sYear, sMonth, sDay, sHour)
+        ModCivilDate.NJDTLD(ET, TP.nTimeZone, TP.nSummer, sYear, sMonth, sDay, sHour)
         ' DeltaT is in seconds; dividing by SecondInDay converts it to days and turns ET into UT
         ' for the rise and set searches.
         UTjd = ET - DeltaT(ET) / SecondInDay
@@ -1279,11 +1271,10 @@ E:
 
         RealMolad = Molad(ET, "Molad") - DeltaT(ET) / SecondInDay
 
-        Dim NJDMOLed As Double, Y1 As Integer, M1 As Integer, D1 As Integer, MoladHour As Double
-        NJDMOLed = RealMolad
+        Dim Y1 As Integer, M1 As Integer, D1 As Integer, MoladHour As Double
         ' The conjunction is turned into a local calendar date and back at 12:00, so each
         ' candidate day is searched from local noon.
-        NJDTLD(NJDMOLed, TP.nTimeZone, TP.nSummer, Y1, M1, D1, MoladHour)
+        NJDTLD(RealMolad, TP.nTimeZone, TP.nSummer, Y1, M1, D1, MoladHour)
         Dim MoladDateNoon As Double
         LDTNJD(MoladDateNoon, TP.nTimeZone, TP.nSummer, Y1, M1, D1, 12)
 
