@@ -748,9 +748,9 @@ E:
         Dim HebDate As CSS.Hebrew_Date
         HebDate = JdToHebDate(NJD, TP.nTimeZone + TP.nSummer)
         Select Case InterfaceLang
-            Case 1
+            Case cLanguage.Hebrew
                 mydt.TableName = "נתוני השמש  והירח ל" & TP.HebName & " " & Gim(HebDate.Day, True) & " " & HebMonthNameHeb(HebDate.Year, HebDate.Month, False) & " " & Gim(HebDate.Year, True)
-            Case 0
+            Case cLanguage.English
                 mydt.TableName = "Sun & Moon Data for " & TP.EngName & " " & HebDate.Day.ToString & "/" & HebMonthNameFrench(HebDate.Year, HebDate.Month) & "/" & HebDate.Year.ToString
         End Select
 
@@ -811,7 +811,7 @@ E:
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "זמן אזורי"
-        c3 = JdToZman(NJD, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(NJD, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Zone Time"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
@@ -917,7 +917,7 @@ E:
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "חצות היום"
-        c3 = JdToZman(Midday, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(Midday, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Midday"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
@@ -952,7 +952,7 @@ E:
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "שקיעה גאומטרית של החמה"
-        c3 = JdToZman(rUTsunsetGeo, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTsunsetGeo, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Geometric Sunset"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
@@ -1062,28 +1062,28 @@ E:
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "זריחת השמש"
-        c3 = JdToZman(rUTsunrise, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTsunrise, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Sunrise"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "זריחת הירח"
         c2 = ""
-        c3 = JdToZman(rUTmoonrise, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTmoonrise, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Moon rise"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "שקיעת השמש"
-        c3 = JdToZman(rUTsunset, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTsunset, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Sunset"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "הזמן המיטבי"
-        c3 = JdToZman(rUTvision, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTvision, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "best time (for first sighting of  the New Moon)"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
         c1 = "שקיעת הירח"
-        c3 = JdToZman(rUTmoonset, TP, "Time/24h with seconds", 0, "אשכנז", "", "Closest")
+        c3 = JdToZman(rUTmoonset, TP, "Time/24h with seconds", cLanguage.English, "אשכנז", "", "Closest")
         c4 = "Moonset"
         SSS(i0, c1, c2, c3, c4, mydt, CheckedList, ListStr)
 
@@ -1109,9 +1109,9 @@ E:
 
         ' Only 0 and 1 set a table name; any other value leaves it empty.
         Select Case InterfaceLang
-            Case 1
+            Case cLanguage.Hebrew
                 mydt.TableName = "הראיות הראשונות לשנת " & Gim(Hyear, True) & ". בזמן הזה ר''ח אינם נקבעים לפי הראייה, אלא לפי הלוח הקבוע!"
-            Case 0
+            Case cLanguage.English
                 mydt.TableName = "First Sightings at best time acc to Rambam, in indicated Hebrew year"
         End Select
 
@@ -1156,9 +1156,9 @@ E:
         Dim mydt As New DataTable
 
         Select Case InterfaceLang
-            Case 1
+            Case cLanguage.Hebrew
                 mydt.TableName = "הזמן המיטבי בחודש  " & HebMonthNameHeb(Hyear, Hmonth, False) & " " & Gim(Hyear, True) & " ל" & TP.HebName
-            Case 0
+            Case cLanguage.English
                 mydt.TableName = "Best view new moon  " & HebMonthNameFrench(Hyear, Hmonth) & " " & Hyear.ToString & " ל" & TP.EngName
         End Select
         Dim dt0 As DataTable = mydt
@@ -1180,7 +1180,7 @@ E:
         dt0.Rows(0)(3) = Ldate(ETvision, TP.nTimeZone, TP.nSummer, "dd/mmm/yyyy")
         dt0.Rows.Add()
         dt0.Rows(1)(0) = "יום בשבוע"
-        dt0.Rows(1)(1) = "יום " & WeekDayNameLang(NjdToDay(ETvision, TP), 1)
+        dt0.Rows(1)(1) = "יום " & WeekDayNameLang(NjdToDay(ETvision, TP), cLanguage.Hebrew)
         dt0.Rows(1)(2) = "זווית אופק-מילקה"
         dt0.Rows(1)(3) = Format(PH, "###.00")
         dt0.Rows.Add()
@@ -1188,7 +1188,7 @@ E:
         ' SelDllClock 2 selects AutoSummerTime for the vision time; any other value is used
         ' directly as the summer offset. Rows 0 and 1 above were written with the nSummer passed
         ' in.
-        If SelDllClock = 2 Then
+        If SelDllClock = cClock.Auto Then
             TP.nSummer = AutoSummerTime(ETvision, TP)
         Else
             TP.nSummer = SelDllClock
@@ -1381,7 +1381,7 @@ E:
         Dim dr As DataRow = DT.Rows(IMonth - 1), i As Short
         For i = 0 To 21 : dr.Item(i) = "" : Next
 
-        If SelDllClock = 2 Then
+        If SelDllClock = cClock.Auto Then
             TP.nSummer = AutoSummerTime(UTvision, TP)
         Else
             TP.nSummer = SelDllClock
@@ -1390,8 +1390,8 @@ E:
         dr.Item(0) = " " & HebMonthNameHeb(Hyear, IMonth, False)
         dr.Item(1) = Ldate(UTvision, TP.nTimeZone, TP.nSummer, "xxx")
         dr.Item(2) = JdToLongTime(UTvision, TP.nTimeZone + TP.nSummer)
-        dr.Item(3) = JdToZman(UTvision, TP, "Hebrew/Day && Month", 0, "אשכנז", "", "Closest")
-        dr.Item(4) = WeekDayNameLang(JdToDay(UTvision, TP.nTimeZone + TP.nSummer), 1)
+        dr.Item(3) = JdToZman(UTvision, TP, "Hebrew/Day && Month", cLanguage.English, "אשכנז", "", "Closest")
+        dr.Item(4) = WeekDayNameLang(JdToDay(UTvision, TP.nTimeZone + TP.nSummer), cLanguage.Hebrew)
         dr.Item(5) = Format(L1, "###0.00")
         dr.Item(6) = Format(KR, "###0.00")
         dr.Item(7) = Format(KR + L1, "###0.00")
