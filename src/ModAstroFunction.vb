@@ -34,7 +34,7 @@ Module ModAstroFunction
     ''' </summary>
     Public Function MoladotTimeHef(Jd As Double, MoladotTimeMode As String) As Double
         Dim nTransit As Double
-        Dim NOldSunRise As Double
+        Dim ClockNoon As Double
         Dim NSunRise As Double
         Dim nSY, nSM, nSD As Short
         Dim nSH As Double
@@ -42,11 +42,11 @@ Module ModAstroFunction
         Select Case MoladotTimeMode
             Case Hef_Tokachinsky
                 NJDTLD(Jd, TP.nTimeZone, 0, nSY, nSM, nSD, nSH)
-                ' NOldSunRise receives 12:00 local of the date of Jd.
-                LDTNJD(NOldSunRise, TP.nTimeZone, 0, nSY, nSM, nSD, 12)
-                nTransit = Transit_JD(NOldSunRise, TP, Star_Sun)
-                Dim k2 As Single = (NOldSunRise - nTransit) * 24 * 60
-                Return NOldSunRise - nTransit
+                ' ClockNoon receives 12:00 local of the date of Jd.
+                LDTNJD(ClockNoon, TP.nTimeZone, 0, nSY, nSM, nSD, 12)
+                nTransit = Transit_JD(ClockNoon, TP, Star_Sun)
+                Dim k2 As Single = (ClockNoon - nTransit) * 24 * 60
+                Return ClockNoon - nTransit
             Case Else
                 Return 1 / 24 / 60 * 21
         End Select
@@ -360,9 +360,9 @@ Module ModAstroFunction
     End Function
     Public Function DeltaT(JD As Double) As Single
         Static nt(2010) As Single
-        Static dt As Int16
-        Static Y, YR As Int16
-        Static TK As Single, T As Single
+        Static nD As Int16
+        Static Y, nM As Int16
+        Static nH As Single, T As Single
         ' The static table is filled once, on the first call, detected by nt(1620) still being 0.
         ' Only even years from 1620 to 2010 are stored, and odd years are averaged below.
         If nt(1620) = 0 Then
@@ -401,7 +401,7 @@ Module ModAstroFunction
         ' Only the universal-time year Y is used, so the result is constant within a year and
         ' jumps at 1 January. The result is in seconds, and every caller divides by 86400 to get
         ' days.
-        NJDTLD(JD, 0, 0, Y, YR, dt, TK)
+        NJDTLD(JD, 0, 0, Y, nM, nD, nH)
         T = (Y - 2000) / 100
         Select Case Y
             Case Is < 948
@@ -484,8 +484,8 @@ Module ModAstroFunction
                 Dim MyHD As CSS.Hebrew_Date = JdToHebDate(SelJD, TP.nTimeZone + TP.nSummer)
                 Dim MyHD1 As CSS.Hebrew_Date = HebrewDate(MyHD.Year, MyHD.Month, EreBMolad, 12)
                 Dim JD1 As Double = HebDateToJd(MyHD1, TP.nTimeZone)
-                Dim MyVar As Double = Molad(JD1, "Molad") - DeltaT(JD1) / 86400
-                Dim MoladDiff As Single = (HebDateToJd(MyHD, TP.nTimeZone) - MyVar)
+                Dim MoladUT As Double = Molad(JD1, "Molad") - DeltaT(JD1) / 86400
+                Dim MoladDiff As Single = (HebDateToJd(MyHD, TP.nTimeZone) - MoladUT)
                 MyJd = MyJd + MoladDiff * 48 / 60 / 24
         End Select
         Select Case StarName
@@ -548,13 +548,13 @@ Module ModAstroFunction
             Case Star_Moon 'find correction for moon
                 Dim EreBMolad As Integer = 3
                 Dim MyHD As CSS.Hebrew_Date = JdToHebDate(SelJD, TP.nTimeZone + TP.nSummer)
-                ' The molad is taken from the 3rd of the current Hebrew month at hour 12. MyVar is
+                ' The molad is taken from the 3rd of the current Hebrew month at hour 12. MoladUT is
                 ' that molad less DeltaT seconds, and MoladDiff is the days from it to the
                 ' selected date.
                 Dim MyHD1 As CSS.Hebrew_Date = HebrewDate(MyHD.Year, MyHD.Month, EreBMolad, 12)
                 Dim JD1 As Double = HebDateToJd(MyHD1, TP.nTimeZone)
-                Dim MyVar As Double = Molad(JD1, "Molad") - DeltaT(JD1) / 86400
-                Dim MoladDiff As Single = (HebDateToJd(MyHD, TP.nTimeZone) - MyVar)
+                Dim MoladUT As Double = Molad(JD1, "Molad") - DeltaT(JD1) / 86400
+                Dim MoladDiff As Single = (HebDateToJd(MyHD, TP.nTimeZone) - MoladUT)
                 ' The Moon transits about 48 minutes later each day, so the noon guess moves 48
                 ' minutes for each day since the molad, taken within the day asked. Ten days after
                 ' it, the start is about 20:00; twenty days after it, about 04:00.
@@ -587,8 +587,8 @@ NeighbourTransit:
             ' into days. For example, 15 degrees is 0.041553 days, just under one hour. Iteration
             ' stops once a step is under one second. For the Moon this rate ignores its own
             ' motion, so more passes are needed.
-            Dim DAZ As Single = Math.Abs(Lm / 360.9856473)
-            If DAZ < 1 / 86400 Then Exit For
+            Dim StepDays As Single = Math.Abs(Lm / 360.9856473)
+            If StepDays < 1 / 86400 Then Exit For
             MyJd = MyJd - Lm / 360.9856473
         Next J
         ' A moon's transit on another date than the one asked gives way to the one a lunar day
@@ -613,19 +613,19 @@ NeighbourTransit:
     ''' offset from 180 in Azimuth_Diff. There is no step limit.
     ''' </summary>
     Private Sub ReduceDiff(ByRef JD As Double, ByRef Azimuth_Diff As Double, TP As CSS.PlaceProperties)
-        Dim sign As Int16
+        Dim StepMinutes As Int16
         Dim Az As Double
-        Dim Bl As Boolean = False
-        If Azimuth_Diff > 0 Then sign = -10 Else sign = 10
+        Dim Crossed As Boolean = False
+        If Azimuth_Diff > 0 Then StepMinutes = -10 Else StepMinutes = 10
         Do
-            JD = JD + sign / 60 / 24
+            JD = JD + StepMinutes / 60 / 24
             Az = StarAzimuth(JD, TP, Star_Moon)
-            If sign < 0 Then
-                Bl = Az < 180
+            If StepMinutes < 0 Then
+                Crossed = Az < 180
             Else
-                Bl = Az > 180
+                Crossed = Az > 180
             End If
-        Loop Until Bl
+        Loop Until Crossed
         Azimuth_Diff = Az - 180
     End Sub
 
@@ -663,7 +663,7 @@ NeighbourTransit:
     ''' so 1 degree off moves about 1.0146 days. The search stops within 1/86400 degree.
     ''' </summary>
     Public Function TkufaReal(Lyear As Short, num As Int32, TP As CSS.PlaceProperties) As Double
-        Dim tk2, tk3 As Double
+        Dim TkufaET, SunLon As Double
         Dim cd1 As CSS.Civil_Date
         Select Case num
             Case 0 : cd1 = CivilDate(Lyear, 3, 20, 12)
@@ -671,21 +671,21 @@ NeighbourTransit:
             Case 2 : cd1 = CivilDate(Lyear, 9, 20, 12)
             Case 3 : cd1 = CivilDate(Lyear, 12, 20, 12)
         End Select
-        Dim tk1 As Double = CivilDateToJD(cd1, TP.nSummer + TP.nTimeZone)
+        Dim StartUT As Double = CivilDateToJD(cd1, TP.nSummer + TP.nTimeZone)
         ' The search runs in dynamical time, and the same DeltaT is removed at the end to return
         ' UT.
-        tk2 = tk1 + DeltaT(tk1) / 86400
+        TkufaET = StartUT + DeltaT(StartUT) / 86400
         Do
-            tk3 = SunLong(tk2)
+            SunLon = SunLong(TkufaET)
             ' Longitudes above 300 become negative, so the March target of 0 is approached from
             ' 359.x as -0.x instead of across a 359 degree gap. The targets 90, 180 and 270 lie
             ' below 300 and are unaffected.
-            If tk3 > 300 Then tk3 = tk3 - 360
-            Dim tk4 As Double = tk3 - Fnw360(num * 90)
-            tk2 = tk2 - tk4 / 0.98564743
-            If Math.Abs(tk4) <= 1 / 86400 Then Exit Do
+            If SunLon > 300 Then SunLon = SunLon - 360
+            Dim LonDiff As Double = SunLon - Fnw360(num * 90)
+            TkufaET = TkufaET - LonDiff / 0.98564743
+            If Math.Abs(LonDiff) <= 1 / 86400 Then Exit Do
         Loop
-        Return tk2 - DeltaT(tk1) / 86400
+        Return TkufaET - DeltaT(StartUT) / 86400
     End Function
     Public Function Set_Rise_JD(selJD As Double, TP As CSS.PlaceProperties, StarName As String, Set_Rise_Angle As Single, SettingOrRising As String, Optional selRounding As String = Rounding_Nearest) As Double
         Dim SelIter As Short = 1
@@ -778,8 +778,8 @@ NeighbourTransit:
     End Function
     Public Sub OLdRisingTransitSettingOLd(UT As Double, TP As CSS.PlaceProperties, ByRef UTsetting As Double, ByRef UTrising As Double, ByRef UTtransit As Double, Mode As String, RiseSetAltitude As Single)
         If Not Password_Is_True Then Return
-        Dim DecA, DecU, Ra0, Ra1, Ra2, Dec0, Dec1, Dec2 As Double
-        Dim M0(2), T0, Q, B, az_rs As Double
+        Dim RaInterp, DecInterp, Ra0, Ra1, Ra2, Dec0, Dec1, Dec2 As Double
+        Dim M0(2), T0, Q, B, Alt As Double
         Dim S0, SP, H0 As Double
         Dim i, count, N, nSY, nSM, nSD As Short
         Dim nSH As Single
@@ -836,19 +836,19 @@ NeighbourTransit:
             For i = 0 To N
                 S0 = Fnw360(GST0 + 360.9856473 * M0(i))
                 T0 = M0(i) + DeltaT(UT) / 86400
-                ' Right ascension (into DecA) and declination are interpolated over the three days
+                ' Right ascension (into RaInterp) and declination are interpolated over the three days
                 ' around TZero at fraction T0, which includes DeltaT.
-                DecA = Yinterpolation(T0, Ra0, Ra1, Ra2)
-                DecU = Yinterpolation(T0, Dec0, Dec1, Dec2)
-                SP = S0 - TP.nLongitude - DecA
-                az_rs = Altitude(SP, DecU, TP.nLatitude)
+                RaInterp = Yinterpolation(T0, Ra0, Ra1, Ra2)
+                DecInterp = Yinterpolation(T0, Dec0, Dec1, Dec2)
+                SP = S0 - TP.nLongitude - RaInterp
+                Alt = Altitude(SP, DecInterp, TP.nLatitude)
                 ' Transit is corrected by minus the hour angle over 360. Rising and setting are
                 ' corrected by (altitude - H0) / (360 cos dec cos lat sin H). There are two passes
                 ' in all.
                 If i = 0 Then
                     B = -SP / 360
                 Else
-                    B = (az_rs - H0) / (360 * Cosine(DecU) * Cosine(TP.nLatitude) * Sine(SP))
+                    B = (Alt - H0) / (360 * Cosine(DecInterp) * Cosine(TP.nLatitude) * Sine(SP))
                 End If
                 M0(i) = M0(i) + B
                 M0(i) = X0to1(M0(i))
@@ -899,16 +899,16 @@ NeighbourTransit:
     ''' last input and result are cached in statics, so a repeated UT skips the polynomial.
     ''' </summary>
     Public Function Sidereal(UT As Double) As Double
-        Static StL As Double, JD0 As Double, T As Double
+        Static LastUT As Double, LastSidereal As Double, T As Double
         Dim UO As Double
-        If StL = UT Then
-            Sidereal = JD0
+        If LastUT = UT Then
+            Sidereal = LastSidereal
             Exit Function
         End If
         T = (UT - 2451545) / 36525
         UO = 280.46061837 + 360.98564736629 * (UT - 2451545) + 0.000387933 * T ^ 2 - T ^ 3 / 38710000
         UO = Fnw360(UO)
-        StL = UT : JD0 = UO
+        LastUT = UT : LastSidereal = UO
         Return UO
     End Function
     Public Function Obliquity(ET As Double) As Double
@@ -916,9 +916,9 @@ NeighbourTransit:
         Return 23.4392911111111 - 0.0130041666666667 * T - 0.000000163888888888889 * (T ^ 2) + 0.000000503611111111111 * (T ^ 3)
     End Function
     Public Function SunLongOld(ET As Double) As Double
-        Static st As Double, sl7 As Double
+        Static LastResult As Double, LastET As Double
         Dim T As Double, l1 As Double, m1 As Double
-        If sl7 = ET Then SunLongOld = st : Exit Function
+        If LastET = ET Then SunLongOld = LastResult : Exit Function
         T = (ET - 2451545) / 36525
         l1 = 280.46646 + 36000.76983 * T + 0.0003032 * T * T
         m1 = 357.52911 + 35999.05029 * T - 0.0001559 * T ^ 2 - 0.00000048 * T ^ 3
@@ -928,8 +928,8 @@ NeighbourTransit:
         Dim l2 As Double = l1 + de
         o = 125.04 - 1934.136 * T
         Dim om As Double = l2 - 0.00569 - 0.00478 * Sine(o)
-        st = Fnw360(om) : sl7 = ET
-        Return st
+        LastResult = Fnw360(om) : LastET = ET
+        Return LastResult
     End Function
     ''' <summary>
     ''' Solar longitude from days since 2451545. The terms are in radians and converted at the end
