@@ -35,7 +35,6 @@ Module ModAstroFunction
     Public Function MoladotTimeHef(Jd As Double, MoladotTimeMode As String) As Double
         Dim nTransit As Double
         Dim ClockNoon As Double
-        Dim NSunRise As Double
         Dim nSY, nSM, nSD As Short
         Dim nSH As Double
         Dim TP = PlaceDataByNumber(0)
@@ -45,7 +44,6 @@ Module ModAstroFunction
                 ' ClockNoon receives 12:00 local of the date of Jd.
                 LDTNJD(ClockNoon, TP.nTimeZone, 0, nSY, nSM, nSD, 12)
                 nTransit = Transit_JD(ClockNoon, TP, Star_Sun)
-                Dim k2 As Single = (ClockNoon - nTransit) * 24 * 60
                 Return ClockNoon - nTransit
             Case Else
                 Return 1 / 24 / 60 * 21
@@ -648,7 +646,6 @@ NeighbourTransit:
     ''' hours, and the base is 7 days earlier than in TkufaRavAda.
     ''' </summary>
     Public Function TkufatShemuel(Hy As Short, Num As Short) As Double
-        Dim TkufaDate(0 To 3) As Double
         Const QuarterTekupah As Double = 365.25
         Const QuarterDif As Double = QuarterTekupah / 4
         Const TekupahStartingJulian As Double = 348167.166666667
