@@ -12,7 +12,6 @@ Public Module modRef
 
         daysOn0N = julianN - julian0 + 1
         Dim daysFrom0 As Integer = julianSel - julian0
-        Dim daysToN As Integer = julianN - julianSel
         Dim daysLeft As Integer = daysOn0N - 1 - daysFrom0
 
         Return (Value0 * daysLeft + ValueN * (daysOn0N - 1 - daysLeft)) / (daysOn0N - 1)
