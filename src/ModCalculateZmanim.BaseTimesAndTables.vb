@@ -201,7 +201,7 @@ Partial Public Module ModCalculateZmanim
             ' Without the password flag nothing is calculated, and UTtimeArr keeps its earlier
             ' values.
             If Password_Is_True = False Then Exit Sub
-            Dim i As Int16, Sm As Int16, SelectZman_Low_range As Int16, SelectZman_High_range As Int16
+            Dim i As Int16, SelectZman_Low_range As Int16, SelectZman_High_range As Int16
 
             If Sel_Zman = -1 Then
                 SelectZman_Low_range = 0
@@ -223,7 +223,6 @@ Partial Public Module ModCalculateZmanim
                 If dr("ZmanDisplay") = True Then
 
                     If dr("Earliest") = False Then
-                        Dim Not_Found As Int16 = 7
                         Dim iSpecial_Day As Byte = CByte(Val(dr("Special_Day").ToString))
                         Select Case iSpecial_Day
 
@@ -430,14 +429,11 @@ Partial Public Module ModCalculateZmanim
     End Function
 
     Public Function Convert_BaseTime_To_String(Av As CSS.BaseTime) As String
-        Dim Str As String
         ' Six "/" fields: Type/Num/Altitude/ThreeState/HasMaxTime/MaxTimeSeconds. Example:
         ' "Sunrise/0/-0.833/Unchecked/False/0". The parser reads the last two only when all six
         ' are present.
-        Str = Av.Type & "/" & Av.Num.ToString & "/" & Av.SetOrRiseAltitude.ToString & "/" &
+        Return Av.Type & "/" & Av.Num.ToString & "/" & Av.SetOrRiseAltitude.ToString & "/" &
         Av.ConsiderLocationAlt.ToString & "/" & Av.HasMaxTime.ToString & "/" & Av.MaxTimeSeconds.ToString
-
-        Return Str
 
     End Function
 
@@ -538,8 +534,7 @@ Partial Public Module ModCalculateZmanim
         ' Language 0 returns the input unchanged. Otherwise the string is reparsed, so fields the
         ' type ignores return as defaults.
         If MyInterfaceLanguage = 0 Then Return Str
-        Dim Av As BaseTime = Convert_String_To_BaseTime(Str)
-        Return Convert_BaseTime_To_Hebrew_String(Av)
+        Return Convert_BaseTime_To_Hebrew_String(Convert_String_To_BaseTime(Str))
     End Function
 
     Public Function Convert_String_To_BaseTime(ByVal Str As String) As CSS.BaseTime
@@ -674,7 +669,6 @@ Partial Public Module ModCalculateZmanim
                     Av.SetOrRiseAltitude = Av.SetOrRiseAltitude
                 End If
             End If
-            Dim StringAltHeight As Single = TP.iHeight
 
             Select Case Av.Type
                 Case Av_SpecialSunrise, Av_SpecialSunSet
@@ -768,7 +762,6 @@ Partial Public Module ModCalculateZmanim
                         Sun = RealSunRise_JD_File
                     End If
                 Case Av_LastMidnight, Av_NextMidnight
-                    Dim ZeroHour As Double
                     Dim transitJD1 As Double, transitJD2 As Double
                     Dim LastMidnight As Double   'in julian days
 
@@ -803,8 +796,7 @@ Partial Public Module ModCalculateZmanim
                     Sun = RealSunSet_JD_File - TP.nSummer / 24
 
                 Case Av_Midday
-                    Dim Noon As Double = Transit_JD(JD, TP, "Sun", False)
-                    Sun = Noon
+                    Sun = Transit_JD(JD, TP, "Sun", False)
 
                 Case Av_RealSunrise
                     Sun = LuchotChay_Sunrise_or_sunset(TP, JD, Av_Sunrise)
@@ -872,8 +864,6 @@ Partial Public Module ModCalculateZmanim
                     Dim BaseTime1 As BaseTime = Av
                     BaseTime1.Type = ModCalculateZmanim.Av_Sunset
 
-                    Dim PlaceName As String = TP.HebName
-
                     Sun = CalcBaseTime(JD - 1, BaseTime1, TP)
 
 
@@ -888,7 +878,6 @@ Partial Public Module ModCalculateZmanim
                     Sun = CalcBaseTime(JD, BaseTime1, TP) + Av.Num / 60 / 24
                 Case Av_Dawn_Minutes_as_Degrees, Av_Nightfall_Minutes_as_Degrees
 
-                    Dim Av2 As BaseTime = Av
                     Dim Num As Single = Av.Num
                     Dim Alt As Single = Av.SetOrRiseAltitude
                     Alt -= AltDifference(TP, Av)
@@ -1345,7 +1334,6 @@ Partial Public Module ModCalculateZmanim
         Dim EndTime As BaseTime = New BaseTime
         Dim StartTime As BaseTime = New BaseTime
 
-        Dim dr As DataRow = dtZmanim.Rows(SelectZmanIndex)
         Try
             Dim drZmanim As DataRow = dtZmanim.Rows(SelectZmanIndex)
 
