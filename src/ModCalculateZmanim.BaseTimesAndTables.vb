@@ -95,7 +95,7 @@ Partial Public Module ModCalculateZmanim
         If Str Is Nothing Then
             Return 0
 
-        ElseIf Str.ToString = "" Then
+        ElseIf Str = "" Then
             Return 0
         End If
 
@@ -134,7 +134,7 @@ Partial Public Module ModCalculateZmanim
         If Str Is Nothing Then
             Return 0
 
-        ElseIf Str.ToString = "" Then
+        ElseIf Str = "" Then
             Return 0
         End If
 
@@ -232,7 +232,7 @@ Partial Public Module ModCalculateZmanim
                                 ' today runs 1 (Sunday) to 7 (Shabbat), matching the Zman_ codes.
                                 ' The shift stays inside the current week and can be negative.
                                 ' Example: Monday requested on Thursday gives 2 - 5 = -3.
-                                AddDays = CShort(iSpecial_Day - today)
+                                AddDays = iSpecial_Day - today
                             Case Zman_Erev_Shabat
                                 AddDays = CShort(6 - today)
                             Case Zman_Shabat
@@ -240,7 +240,7 @@ Partial Public Module ModCalculateZmanim
                             Case Zman_Last_Shabat
                                 ' This is the Shabbat before the current week's Sunday. Example:
                                 ' Tuesday (3) gives -3.
-                                AddDays = CShort(-today)
+                                AddDays = -today
 
                             Case Zman_NextYomHadlaka
                                 Select Case today
@@ -259,7 +259,7 @@ Partial Public Module ModCalculateZmanim
                                             If Is_Candle_Light_Day(JdToCivilDate(JD + j - today, MasterPlace.nTimeZone + MasterPlace.nSummer),
                                                    IsChool(MasterPlace), MasterPlace.nTimeZone + MasterPlace.nSummer) Then
 
-                                                AddDays = CShort(j - today)
+                                                AddDays = j - today
                                                 Exit For
                                             End If
                                         Next
@@ -273,7 +273,7 @@ Partial Public Module ModCalculateZmanim
                                 For j As Int16 = today To 7
                                     If Is_Motzae_Day(JdToCivilDate(JD + j - today, MasterPlace.nTimeZone + MasterPlace.nSummer),
                                                IsChool(MasterPlace), MasterPlace.nTimeZone + MasterPlace.nSummer) Then
-                                        AddDays = CShort(j - today)
+                                        AddDays = j - today
                                         Exit For
                                     End If
                                 Next
@@ -298,7 +298,7 @@ Partial Public Module ModCalculateZmanim
                                 indexMin = j
                             End If
                         Next
-                        AddDays = CShort(indexMin - today)
+                        AddDays = indexMin - today
                         ' The chosen day is recomputed normally so that the day filter applies.
                         UTtimeArr(i) = CalculateZmanFun(JD + AddDays, i, dtZmanim, MasterPlace, dtLocations, AddDays)
                     End If
@@ -1030,8 +1030,8 @@ Partial Public Module ModCalculateZmanim
                 End Select
 
                 If Found_Location = True Then
-                    NameToLocationProperties.EngName = CStr(drow("English").ToString)
-                    NameToLocationProperties.HebName = CStr(drow("Hebrew").ToString)
+                    NameToLocationProperties.EngName = drow("English").ToString
+                    NameToLocationProperties.HebName = drow("Hebrew").ToString
                     NameToLocationProperties.iHeight = CInt(Val(drow("PlaceHeight").ToString))
 
                     NameToLocationProperties.ConsiderHeightOnSunset = CBool(drow("Consider_Height_On_Sunset"))
