@@ -367,9 +367,9 @@ Partial Public Module ModCalculateZmanim
                 .Item("Details") = ""
                 .Item("From_1_to_7") = False
                 .Item("Special_Day") = Zman_None
-                .Item("Today_Is") = CByte(6)
-                .Item("Tommorow_Is") = CByte(6)
-                .Item("Lang") = CByte(1)
+                .Item("Today_Is") = SpDay_EveryDay
+                .Item("Tommorow_Is") = SpDay_EveryDay
+                .Item("Lang") = cLanguage.Hebrew
 
                 Dim BaseTime As BaseTime = DefaultBaseTime(Chool)
                 .Item("BaseTime_Properties") = Convert_BaseTime_To_String(TempSunrise)
@@ -531,9 +531,9 @@ Partial Public Module ModCalculateZmanim
     End Function
 
     Public Function Convert_Eng_BaseTime_String_To_Hebrew(ByVal Str As String, ByVal MyInterfaceLanguage As Byte) As String
-        ' Language 0 returns the input unchanged. Otherwise the string is reparsed, so fields the
+        ' cLanguage.English returns the input unchanged. Otherwise the string is reparsed, so fields the
         ' type ignores return as defaults.
-        If MyInterfaceLanguage = 0 Then Return Str
+        If MyInterfaceLanguage = cLanguage.English Then Return Str
         Return Convert_BaseTime_To_Hebrew_String(Convert_String_To_BaseTime(Str))
     End Function
 
@@ -786,9 +786,9 @@ Partial Public Module ModCalculateZmanim
                     ' summer offset of that time is taken off below, once.
                     LDTNJD(RealSunSet_JD_File, TP.nTimeZone, 0, Year, Month, Day, f)
 
-                    ' SelDllClock 2 means the summer offset is derived from the date. Any other
+                    ' SelDllClock = cClock.Auto means the summer offset is derived from the date. Any other
                     ' value is used directly as the offset in hours.
-                    If SelDllClock = 2 Then
+                    If SelDllClock = cClock.Auto Then
                         TP.nSummer = AutoSummerTime(RealSunSet_JD_File, TP)
                     Else
                         TP.nSummer = SelDllClock
@@ -897,7 +897,7 @@ Partial Public Module ModCalculateZmanim
                 NJDTLD(JD, TP.nTimeZone, TP.nSummer, Year, Month, Day, fHour)
                 Hour = CSng(Av.MaxTimeSeconds / 3600)
                 LDTNJD(RealSunSet_JD_File, TP.nTimeZone, TP.nSummer, Year, Month, Day, Hour)
-                If SelDllClock = 2 Then
+                If SelDllClock = cClock.Auto Then
                     TP.nSummer = AutoSummerTime(RealSunSet_JD_File, TP)
                 Else
                     TP.nSummer = SelDllClock
@@ -1081,15 +1081,15 @@ Partial Public Module ModCalculateZmanim
         AddColumnToTable(dtZmanim, "ID", GetType(String), "")
         AddColumnToTable(dtZmanim, "Text", GetType(String), "")
         AddColumnToTable(dtZmanim, "Region", GetType(String), "")
-        AddColumnToTable(dtZmanim, "Lang", GetType(Byte), CByte(1))
-        AddColumnToTable(dtZmanim, "Today_Is", GetType(Byte), CByte(6))
-        AddColumnToTable(dtZmanim, "Tommorow_Is", GetType(Byte), CByte(6))
+        AddColumnToTable(dtZmanim, "Lang", GetType(Byte), cLanguage.Hebrew)
+        AddColumnToTable(dtZmanim, "Today_Is", GetType(Byte), SpDay_EveryDay)
+        AddColumnToTable(dtZmanim, "Tommorow_Is", GetType(Byte), SpDay_EveryDay)
         AddColumnToTable(dtZmanim, "Details", GetType(String), "")
 
         AddColumnToTable(dtZmanim, "RoundRule", GetType(String), "Closest")
         AddColumnToTable(dtZmanim, "From_1_to_7", GetType(Boolean), False)
         AddColumnToTable(dtZmanim, "Earliest", GetType(Boolean), False)
-        AddColumnToTable(dtZmanim, "Special_Day", GetType(Byte), CByte(0))
+        AddColumnToTable(dtZmanim, "Special_Day", GetType(Byte), Zman_None)
         AddColumnToTable(dtZmanim, "PlaceHeightCal", GetType(Boolean), False)
         AddColumnToTable(dtZmanim, "SpecialLoaction", GetType(Boolean), False)
         AddColumnToTable(dtZmanim, "FilterByRealZman", GetType(Boolean), True)
@@ -1217,15 +1217,15 @@ Partial Public Module ModCalculateZmanim
                         End If
 
                         If drow("Lang").ToString = "" Then
-                            drow("Lang") = CByte(1)
+                            drow("Lang") = cLanguage.Hebrew
                         End If
 
                         If drow("Today_Is").ToString = "" Then
-                            drow("Today_Is") = CByte(6)
+                            drow("Today_Is") = SpDay_EveryDay
                         End If
 
                         If drow("Tommorow_Is").ToString = "" Then
-                            drow("Tommorow_Is") = CByte(6)
+                            drow("Tommorow_Is") = SpDay_EveryDay
                         End If
 
 
