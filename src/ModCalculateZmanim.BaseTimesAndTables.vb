@@ -114,12 +114,12 @@ Partial Public Module ModCalculateZmanim
         Az = (Azimuth).ToString
 
         stReal_Sunrise_Diff = Str
-        Dim Sun As Integer
+        Dim Seconds As Integer
         Try
             ' The table holds seconds, converted here to a day fraction. Example: 120 becomes
             ' 0.00139. A missing azimuth column yields 0.
-            Sun = CInt(Val(dtReal_Sunrise_Diff.Rows(0)(Az)))
-            Return Sun / 3600 / 24
+            Seconds = CInt(Val(dtReal_Sunrise_Diff.Rows(0)(Az)))
+            Return Seconds / 3600 / 24
         Catch ex As Exception
             Return 0
 
@@ -763,7 +763,7 @@ Partial Public Module ModCalculateZmanim
                     End If
                 Case Av_LastMidnight, Av_NextMidnight
                     Dim transitJD1 As Double, transitJD2 As Double
-                    Dim LastMidnight As Double   'in julian days
+                    Dim Midnight As Double   'in julian days
 
                     transitJD1 = Transit_JD(JD, TP, "Sun", False)
                     transitJD2 = Transit_JD(JD + 1, TP, "Sun", False)
@@ -772,12 +772,12 @@ Partial Public Module ModCalculateZmanim
                         ' hours. Half of it shifts midnight so it sits midway between transits.
                         ' Example: transits 1.0002 days apart give next midnight = transitJD1 +
                         ' 0.5001.
-                        LastMidnight = transitJD1 - 0.5 - (transitJD2 - transitJD1 - 1) / 2
+                        Midnight = transitJD1 - 0.5 - (transitJD2 - transitJD1 - 1) / 2
                     End If
                     If Av.Type = Av_NextMidnight Then
-                        LastMidnight = transitJD1 + 0.5 + (transitJD2 - transitJD1 - 1) / 2
+                        Midnight = transitJD1 + 0.5 + (transitJD2 - transitJD1 - 1) / 2
                     End If
-                    Sun = LastMidnight
+                    Sun = Midnight
 
                 Case Av_FixedMinutes_After_Midnight
                     NJDTLD(JD, TP.nTimeZone, TP.nSummer, Year, Month, Day, fHour)
@@ -962,21 +962,21 @@ Partial Public Module ModCalculateZmanim
 
     End Function
 
-    Dim dv As DataView
+    Dim WorldPlacesView As DataView
     Public Function LocationByID(ID As Int16) As PlaceProperties
         ' The sorted view is built once and reused for all later lookups. Find depends on the sort
         ' being on ID.
-        If dv Is Nothing Then
+        If WorldPlacesView Is Nothing Then
             Dim dt As DataTable
             dt = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.WorldPlc)
-            dv = dt.DefaultView
-            dv.Sort = "ID"
+            WorldPlacesView = dt.DefaultView
+            WorldPlacesView.Sort = "ID"
         End If
-        Dim n As Int16 = CShort(dv.Find(ID))
+        Dim n As Int16 = CShort(WorldPlacesView.Find(ID))
         ' An unknown ID falls back to place 0.
         If n = -1 Then Return PlaceDataByNumber(0)
 
-        With dv
+        With WorldPlacesView
             Dim TP As New PlaceProperties
             TP.EngName = .Item(n)("English").ToString
             TP.HebName = .Item(n)("Hebrew").ToString
