@@ -115,11 +115,11 @@ Public Module modDayProperties
     ''' since midnight, so 18:30 is 18.5.
     ''' </summary>
     Private Function IsChag(ByVal SelHebDate As Hebrew_Date, ByVal IsChool As Boolean, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
-        Dim OhSelHebDate As Hebrew_Date
+        Dim NextHebDate As Hebrew_Date
         Dim hgStr As String, NexthgStr As String
-        OhSelHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+        NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
         hgStr = Chag(SelHebDate.Year, SelHebDate.Month, SelHebDate.Day, IsChool)
-        NexthgStr = Chag(OhSelHebDate.Year, OhSelHebDate.Month, OhSelHebDate.Day, IsChool)
+        NexthgStr = Chag(NextHebDate.Year, NextHebDate.Month, NextHebDate.Day, IsChool)
 
         If ConsiderTime Then
             If hgStr = Hg_Chag Then
@@ -142,11 +142,11 @@ Public Module modDayProperties
     ''' Hamoed.
     ''' </summary>
     Private Function IsCholHamoed(ByVal SelHebDate As Hebrew_Date, ByVal IsChool As Boolean, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
-        Dim OhSelHebDate As Hebrew_Date
+        Dim NextHebDate As Hebrew_Date
         Dim hgStr As String, NexthgStr As String
-        OhSelHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+        NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
         hgStr = Chag(SelHebDate.Year, SelHebDate.Month, SelHebDate.Day, IsChool)
-        NexthgStr = Chag(OhSelHebDate.Year, OhSelHebDate.Month, OhSelHebDate.Day, IsChool)
+        NexthgStr = Chag(NextHebDate.Year, NextHebDate.Month, NextHebDate.Day, IsChool)
         If ConsiderTime Then
             If hgStr = Hg_CholHamoed Then
                 Return SelHebDate.Hours < EndHour.TotalHours
@@ -181,19 +181,19 @@ Public Module modDayProperties
     ''' weekday.
     ''' </summary>
     Private Function IsChol(ByVal SelHebDate As Hebrew_Date, ByVal IsChool As Boolean, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
-        Dim Chg As Boolean = IsShabat(SelHebDate, StartHour, EndHour, ConsiderTime)
+        Dim Shabat As Boolean = IsShabat(SelHebDate, StartHour, EndHour, ConsiderTime)
         Dim Hg As Boolean = IsChag(SelHebDate, IsChool, StartHour, EndHour, ConsiderTime)
-        Return (Not Chg) And (Not Hg)
+        Return (Not Shabat) And (Not Hg)
     End Function
     ''' <summary>
     ''' True on a weekday or Chol Hamoed day that comes before a holiday. With ConsiderTime it is
     ''' True only before StartHour, because from StartHour on IsChag reports the holiday itself.
     ''' </summary>
     Public Function IsErevChag(ByVal SelHebDate As Hebrew_Date, ByVal IsChool As Boolean, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
-        Dim OhSelHebDate As Hebrew_Date, hgStr As String, NexthgStr As String
+        Dim NextHebDate As Hebrew_Date, hgStr As String, NexthgStr As String
         hgStr = Chag(SelHebDate.Year, SelHebDate.Month, SelHebDate.Day, IsChool)
-        OhSelHebDate = AddDaysToHebrewDate(SelHebDate, 1)
-        NexthgStr = Chag(OhSelHebDate.Year, OhSelHebDate.Month, OhSelHebDate.Day, IsChool)
+        NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+        NexthgStr = Chag(NextHebDate.Year, NextHebDate.Month, NextHebDate.Day, IsChool)
         If ConsiderTime Then
             Return ((hgStr = Hg_Chol) Or (hgStr = Hg_CholHamoed)) And (NexthgStr = Hg_Chag) And (SelHebDate.Hours < StartHour.TotalHours)
         Else
@@ -207,15 +207,15 @@ Public Module modDayProperties
     Private Function IsRoshChodesh(ByVal SelHebDate As Hebrew_Date, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
 
         If ConsiderTime Then
-            Dim HebDateBefor As Hebrew_Date
+            Dim NextHebDate As Hebrew_Date
             Dim X As Boolean
             X = IsRoshChodesh_Not_Consider_Time(SelHebDate)
             If X Then
                 Return SelHebDate.Hours < EndHour.TotalHours
             Else
                 ' The date one day ahead is checked, which makes today its eve.
-                HebDateBefor = AddDaysToHebrewDate(SelHebDate, 1)
-                X = IsRoshChodesh_Not_Consider_Time(HebDateBefor)
+                NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+                X = IsRoshChodesh_Not_Consider_Time(NextHebDate)
                 If X Then
                     Return SelHebDate.Hours > StartHour.TotalHours
                 End If
@@ -392,14 +392,14 @@ Public Module modDayProperties
     ''' </summary>
     Private Function IsChanuka(ByVal SelHebDate As Hebrew_Date, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
         If ConsiderTime Then
-            Dim HebDateBefor As Hebrew_Date
+            Dim NextHebDate As Hebrew_Date
             Dim X As Boolean
             X = IsChanuka_Not_Consider_Time(SelHebDate)
             If X Then
                 Return SelHebDate.Hours < EndHour.TotalHours
             Else
-                HebDateBefor = AddDaysToHebrewDate(SelHebDate, 1)
-                X = IsChanuka_Not_Consider_Time(HebDateBefor)
+                NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+                X = IsChanuka_Not_Consider_Time(NextHebDate)
                 If X Then
                     Return SelHebDate.Hours > StartHour.TotalHours
                 End If
@@ -412,14 +412,14 @@ Public Module modDayProperties
     End Function
     Private Function Is_Tzom(ByVal SelHebDate As Hebrew_Date, ByVal StartHour As System.TimeSpan, ByVal EndHour As System.TimeSpan, ByVal ConsiderTime As Boolean) As Boolean
         If ConsiderTime Then
-            Dim HebDateBefor As Hebrew_Date
+            Dim NextHebDate As Hebrew_Date
             Dim X As Boolean
             X = Is_Tzom_Not_Consider_Time(SelHebDate)
             If X Then
                 Return SelHebDate.Hours < EndHour.TotalHours
             Else
-                HebDateBefor = AddDaysToHebrewDate(SelHebDate, 1)
-                X = Is_Tzom_Not_Consider_Time(HebDateBefor)
+                NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+                X = Is_Tzom_Not_Consider_Time(NextHebDate)
                 If X Then
                     Return SelHebDate.Hours > StartHour.TotalHours
                 End If
@@ -495,12 +495,12 @@ Public Module modDayProperties
             Case 6
                 Return True
         End Select
-        Dim OhSelHebDate As Hebrew_Date
+        Dim NextHebDate As Hebrew_Date
         Dim hgStr As String, NexthgStr As String
-        OhSelHebDate = AddDaysToHebrewDate(SelHebDate, 1)
+        NextHebDate = AddDaysToHebrewDate(SelHebDate, 1)
 
         hgStr = Chag(SelHebDate.Year, SelHebDate.Month, SelHebDate.Day, IsChool)
-        NexthgStr = Chag(OhSelHebDate.Year, OhSelHebDate.Month, OhSelHebDate.Day, IsChool)
+        NexthgStr = Chag(NextHebDate.Year, NextHebDate.Month, NextHebDate.Day, IsChool)
         Return (hgStr <> Hg_Chag) And (NexthgStr = Hg_Chag)
     End Function
     ''' <summary>
@@ -723,7 +723,7 @@ Public Module modDayProperties
 
         ' Sabbath start and end serve as StartHour and EndHour for every classifier, including
         ' holidays.
-        Dim ShabatSelDate As System.TimeSpan = selShabatTimes.ShabatStartTime(SelDate, TP)
+        Dim ShabatTimeStart As System.TimeSpan = selShabatTimes.ShabatStartTime(SelDate, TP)
         Dim SunSetTime1 As System.TimeSpan = selShabatTimes.SunSetTime(SelDate, TP)
         Dim ShabatTimeEnd As System.TimeSpan = selShabatTimes.ShabatEndTime(SelDate, TP)
         Dim ConsiderTime_Is_False As Boolean = False
@@ -731,24 +731,24 @@ Public Module modDayProperties
 
         ' CholHaMoed, ErevPesach, RoshChodesh, Tzom and Chanuka are whole-day tests. ErevShabbat
         ' and ErevChag always use the hour. Shabbath, YomTov and YomChol follow ConsiderTime.
-        DP.CholHaMoed = IsCholHamoed(SelHebDate, IsChool(TP), ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_False)
-        DP.ErevPesach = IsErevPeshach(SelHebDate, ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_False)
+        DP.CholHaMoed = IsCholHamoed(SelHebDate, IsChool(TP), ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_False)
+        DP.ErevPesach = IsErevPeshach(SelHebDate, ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_False)
         ' True on Friday after ErevShabbatHours but before the Sabbath starts, because from then
         ' on IsChol is False. Example: with ErevShabbatHours 12 and the Sabbath starting at 18:30,
         ' 14:00 is True and 19:00 is False.
-        DP.ErevShabbat = (SelHebDate.DayOfWeek = 6) And IsChol(SelHebDate, IsChool(TP), ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_True) And (SelDate.Hours > ErevShabbatHours)
+        DP.ErevShabbat = (SelHebDate.DayOfWeek = 6) And IsChol(SelHebDate, IsChool(TP), ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_True) And (SelDate.Hours > ErevShabbatHours)
         ' Together with IsErevChag this gives a window from ErevShabbatHours to the start of the
         ' holiday.
-        DP.ErevChag = IsErevChag(SelHebDate, IsChool(TP), ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_True) And (SelDate.Hours > ErevShabbatHours)
-        DP.RoshChodesh = IsRoshChodesh(SelHebDate, ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_False)
-        DP.Shabbath = IsShabat(D, ShabatSelDate, ShabatTimeEnd, ConsiderTime)
-        DP.Tzom = Is_Tzom(SelHebDate, ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_False)
-        DP.YomTov = IsChag(D, IsChool(TP), ShabatSelDate, ShabatTimeEnd, ConsiderTime)
+        DP.ErevChag = IsErevChag(SelHebDate, IsChool(TP), ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_True) And (SelDate.Hours > ErevShabbatHours)
+        DP.RoshChodesh = IsRoshChodesh(SelHebDate, ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_False)
+        DP.Shabbath = IsShabat(D, ShabatTimeStart, ShabatTimeEnd, ConsiderTime)
+        DP.Tzom = Is_Tzom(SelHebDate, ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_False)
+        DP.YomTov = IsChag(D, IsChool(TP), ShabatTimeStart, ShabatTimeEnd, ConsiderTime)
 
-        DP.Chanuka = IsChanuka(SelHebDate, ShabatSelDate, ShabatTimeEnd, ConsiderTime_Is_False)
+        DP.Chanuka = IsChanuka(SelHebDate, ShabatTimeStart, ShabatTimeEnd, ConsiderTime_Is_False)
         DP.Bahab = IsBahab_Not_Consider_Time(SelHebDate)
 
-        DP.YomChol = IsChol(SelHebDate, IsChool(TP), ShabatSelDate, ShabatTimeEnd, ConsiderTime)
+        DP.YomChol = IsChol(SelHebDate, IsChool(TP), ShabatTimeStart, ShabatTimeEnd, ConsiderTime)
 
         Return DP
     End Function
