@@ -7,7 +7,7 @@ Partial Public Module ModCalculateZmanim
     Public ZmanimTableChangedDll As Boolean
     Public SelBaseTime As BaseTime
 
-#Region " new tirgum english "
+#Region "English"
     Public Const Av_Dawn As String = "Dawn"
     Public Const Av_Dawn_Relative_Mintues As String = "Dawn as Relative Mintues"
     Public Const Av_Dawn_Fixed_Minutes As String = "Dawn as Fixed Minutes"
