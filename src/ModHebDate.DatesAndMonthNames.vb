@@ -1,7 +1,7 @@
 Partial Public Module ModHebDate
 
-    Dim bt As DataTable
-    Dim bu As DataView
+    Dim ParashaNamesTable As DataTable
+    Dim ParashaNamesView As DataView
 
     Public Function HdateToDate(ByVal Hy As Short, ByVal Hm As Short, ByVal Hd As Short, ByVal TP As CSS.PlaceProperties) As Date
         ' Converts at 12 hours rather than 0, so the moment passed on is midday of the Hebrew day.
@@ -54,7 +54,7 @@ Partial Public Module ModHebDate
                             Optional ByVal WithGeresh As Boolean = True) As String
         Dim Result As String = ""
         Dim Hy, Hm, Hd As Short
-        Dim Hebmonth, HebYear, bb As String
+        Dim Hebmonth, HebYear, BetPrefix As String
         'hy = HebYear, hm=HebMonth, hd=HebDay
         Dim Hrs As Single
         NJDTHD(JD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, Hrs)
@@ -64,13 +64,13 @@ Partial Public Module ModHebDate
         HebYear = Gim(Hy, WithGeresh)
         ' Chaser drops the leading ה (thousands) from the year.
         If Chaser Then HebYear = HebYear.Replace("התש", "תש")
-        bb = ""
-        If WithB Then bb = "ב" Else bb = ""
+        BetPrefix = ""
+        If WithB Then BetPrefix = "ב" Else BetPrefix = ""
         ' Mode 0 gives day, month and year, and Mode 1 gives day and month. Any other Mode returns
         ' an empty string.
         Select Case Mode
-            Case 0 : Return Gim(Hd, WithGeresh) & " " & bb & Hebmonth & " " & HebYear
-            Case 1 : Return Gim(Hd, WithGeresh) & " " & bb & Hebmonth
+            Case 0 : Return Gim(Hd, WithGeresh) & " " & BetPrefix & Hebmonth & " " & HebYear
+            Case 1 : Return Gim(Hd, WithGeresh) & " " & BetPrefix & Hebmonth
         End Select
         Return Result
     End Function
@@ -93,18 +93,18 @@ Partial Public Module ModHebDate
             ' The week is sampled at JD - day + 1 and 6 days later. For example, if JD falls on
             ' day 3, the samples are JD - 2 and JD + 4. Month and year are each shown as a range
             ' only when the two samples differ.
-            Dim JDsun As Short = JdToDay(JD, TP.nTimeZone + TP.nSummer)
-            Dim hms(1), HebYears(1) As String
+            Dim WeekDayNum As Short = JdToDay(JD, TP.nTimeZone + TP.nSummer)
+            Dim HebMonths(1), HebYears(1) As String
             For i As Integer = 0 To 1
-                NJDTHD(JD - JDsun + 1 + i * 6, TP.nTimeZone, TP.nSummer, Hy, Hm, hd, Hrs)
-                hms(i) = HebMonthNameHeb(Hy, Hm, Chaser)
+                NJDTHD(JD - WeekDayNum + 1 + i * 6, TP.nTimeZone, TP.nSummer, Hy, Hm, hd, Hrs)
+                HebMonths(i) = HebMonthNameHeb(Hy, Hm, Chaser)
                 HebYears(i) = Gim(Hy, Geresh).Replace("התש", "תש") : HebYears(i) = HebYears(i).Replace("ה׳תש", "תש")
             Next
-            Dim tm As String = hms(0)
-            If hms(1) <> hms(0) Then tm = tm & " - " & hms(1)
-            tm = tm & " " & HebYears(0)
-            If HebYears(1) <> HebYears(0) Then tm = tm & " - " & HebYears(1)
-            Return tm
+            Dim MonthTitle As String = HebMonths(0)
+            If HebMonths(1) <> HebMonths(0) Then MonthTitle = MonthTitle & " - " & HebMonths(1)
+            MonthTitle = MonthTitle & " " & HebYears(0)
+            If HebYears(1) <> HebYears(0) Then MonthTitle = MonthTitle & " - " & HebYears(1)
+            Return MonthTitle
         End If
     End Function
 
@@ -128,17 +128,17 @@ Partial Public Module ModHebDate
 
 
     Friend Function ChangeParashaName(ByVal MyParasha As String, ByVal Eng As Boolean) As String
-        ' The parasha table is loaded and sorted once, on the first call, and kept in bt and bu
-        ' for later calls. Find depends on the sort set here.
-        If bt Is Nothing Then
-            bt = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_Data1)
-            bu = bt.DefaultView
-            bu.Sort = "Parasha"
+        ' The parasha table is loaded and sorted once, on the first call, and kept in
+        ' ParashaNamesTable and ParashaNamesView for later calls. Find depends on the sort set here.
+        If ParashaNamesTable Is Nothing Then
+            ParashaNamesTable = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_Data1)
+            ParashaNamesView = ParashaNamesTable.DefaultView
+            ParashaNamesView.Sort = "Parasha"
         End If
-        Dim Fi As Short = bu.Find(MyParasha)
+        Dim Fi As Short = ParashaNamesView.Find(MyParasha)
         ' An unknown name is returned as given.
         If Fi = -1 Then Return MyParasha
-        If Eng Then Return bu(Fi)("English").ToString Else Return bu(Fi)("Hebrew").ToString
+        If Eng Then Return ParashaNamesView(Fi)("English").ToString Else Return ParashaNamesView(Fi)("Hebrew").ToString
     End Function
 
     Public Function SignYear(ByVal Hyear As Short) As String
@@ -206,21 +206,21 @@ Partial Public Module ModHebDate
 
     Public Function HebMonthNameHeb(ByVal Hyear As Short, _
                                     ByVal Hmonth As Short, Optional ByVal Chaser As Boolean = False) As String
-        Static aLeap As String() = New String() {"חודש", "תשרי", "מרחשון", "כסלו", "טבת", "שבט", "אדר", "ניסן", _
+        Static aNonLeap As String() = New String() {"חודש", "תשרי", "מרחשון", "כסלו", "טבת", "שבט", "אדר", "ניסן", _
                                            "אייר", "סיון", "תמוז", "מנחם אב", "אלול", ""}
-        Static aNonLeap As String() = New String() {"חודש", "תשרי", "מרחשון", "כסלו", "טבת", "שבט", "אדר א׳", "אדר ב׳", _
+        Static aLeap As String() = New String() {"חודש", "תשרי", "מרחשון", "כסלו", "טבת", "שבט", "אדר א׳", "אדר ב׳", _
                                            "ניסן", "אייר", "סיון", "תמוז", "מנחם אב", "אלול", ""}
-        Static aCh3 As String() = New String() {"חודש", "תשרי", "חשון", "כסלו", "טבת", "שבט", "אדר", "ניסן", _
+        Static aChaserNonLeap As String() = New String() {"חודש", "תשרי", "חשון", "כסלו", "טבת", "שבט", "אדר", "ניסן", _
                                    "אייר", "סיון", "תמוז", "אב", "אלול", ""}
-        Static aCh4 As String() = New String() {"חודש", "תשרי", "חשון", "כסלו", "טבת", "שבט", "אדר א׳", "אדר ב׳", _
+        Static aChaserLeap As String() = New String() {"חודש", "תשרי", "חשון", "כסלו", "טבת", "שבט", "אדר א׳", "אדר ב׳", _
                                           "ניסן", "אייר", "סיון", "תמוז", "אב", "אלול", ""}
         ' In a leap year the 13-month list is used, with Adar A and Adar B at 6 and 7. Otherwise
         ' the 12-month list is used. Index 0 holds a generic "month" word, and a month number past
         ' the final empty entry throws IndexOutOfRangeException.
         If Chaser Then
-            If IsLeap(Hyear) Then Return aCh4(Hmonth) Else Return aCh3(Hmonth)
+            If IsLeap(Hyear) Then Return aChaserLeap(Hmonth) Else Return aChaserNonLeap(Hmonth)
         Else
-            If IsLeap(Hyear) Then Return aNonLeap(Hmonth) Else Return aLeap(Hmonth)
+            If IsLeap(Hyear) Then Return aLeap(Hmonth) Else Return aNonLeap(Hmonth)
         End If
     End Function
 
@@ -387,56 +387,56 @@ Partial Public Module ModHebDate
     End Function
 
     Public Function StringToDayNamePro(ByVal Str As String) As CSS.DayNamePro
-        Dim A() As String = Split(Str, "|")
-        Dim B As CSS.DayNamePro
+        Dim Fields() As String = Split(Str, "|")
+        Dim Result As CSS.DayNamePro
         ' An empty string returns the structure's defaults, which are all False.
-        If Str = "" Then Return B
-        Select Case A.Length
+        If Str = "" Then Return Result
+        Select Case Fields.Length
             ' Strings with fewer than 14 fields get fixed defaults: only EruvTavshilin and Bahab
             ' are True.
             Case Is < 14
-                B.EruvTavshilin = True
+                Result.EruvTavshilin = True
 
-                B.Hilulot = False
-                B.Nesieem = False
-                B.ShabatMevarchin = False
-                B.YmeRoshChodesh = False
-                B.Zioni = False
-                B.Shovavim = False
+                Result.Hilulot = False
+                Result.Nesieem = False
+                Result.ShabatMevarchin = False
+                Result.YmeRoshChodesh = False
+                Result.Zioni = False
+                Result.Shovavim = False
 
-                B.Bahab = True
+                Result.Bahab = True
             Case Else
                 ' A value that CBool cannot parse throws out of this function. Only the last two
                 ' fields are guarded.
-                B.EruvTavshilin = CBool(A(1))
-                B.Hilulot = CBool(A(3))
-                B.Nesieem = CBool(A(5))
-                B.ShabatMevarchin = CBool(A(7))
-                B.YmeRoshChodesh = CBool(A(9))
-                B.Zioni = CBool(A(11))
-                B.Shovavim = CBool(A(13))
+                Result.EruvTavshilin = CBool(Fields(1))
+                Result.Hilulot = CBool(Fields(3))
+                Result.Nesieem = CBool(Fields(5))
+                Result.ShabatMevarchin = CBool(Fields(7))
+                Result.YmeRoshChodesh = CBool(Fields(9))
+                Result.Zioni = CBool(Fields(11))
+                Result.Shovavim = CBool(Fields(13))
                 Try
-                    ' With exactly 15 fields, A(15) is out of range, so the catch below sets
+                    ' With exactly 15 fields, Fields(15) is out of range, so the catch below sets
                     ' False. The same happens for GeshamimChool with 17 fields.
-                    If A.Length > 14 Then B.Bahab = CBool(A(15))
+                    If Fields.Length > 14 Then Result.Bahab = CBool(Fields(15))
                 Catch ex As Exception
-                    B.Bahab = False
+                    Result.Bahab = False
                 End Try
                 Try
-                    If A.Length > 16 Then B.GeshamimChool = CBool(A(17))
+                    If Fields.Length > 16 Then Result.GeshamimChool = CBool(Fields(17))
                 Catch ex As Exception
-                    B.GeshamimChool = False
+                    Result.GeshamimChool = False
                 End Try
         End Select
-        Return B
+        Return Result
     End Function
 
     Public Function EruvTavshilin(ByVal Hdate As CSS.Hebrew_Date, _
              ByVal Wd As Short, ByVal Chool As Boolean, ByVal C As String) As String
         ' Only the ASCII apostrophe is removed here. The months matched below contain no geresh
         ' anyway.
-        Dim Y As String = Replace(HebMonthNameHeb(Hdate.Year, Hdate.Month), "'", "")
-        Select Case Y
+        Dim HebMName As String = Replace(HebMonthNameHeb(Hdate.Year, Hdate.Month), "'", "")
+        Select Case HebMName
             Case "תשרי"
                 If Chool And Wd = 4 Then
                     Select Case Hdate.Day
@@ -493,33 +493,33 @@ Ending:
 
     Public Function EruvTabshilin(ByVal Hdate As CSS.Hebrew_Date, _
                        ByVal Wd As Short, ByVal IsChool As Boolean, ByVal Lang As Byte) As String
-        Dim S As Boolean = False
-        Dim X As String
-        X = HebMonthNameHeb(Hdate.Year, Hdate.Month)
-        X = X.Replace("'", "")
-        X = X.Replace("׳", "")
+        Dim IsEruvDay As Boolean = False
+        Dim HebMName As String
+        HebMName = HebMonthNameHeb(Hdate.Year, Hdate.Month)
+        HebMName = HebMName.Replace("'", "")
+        HebMName = HebMName.Replace("׳", "")
         ' Unlike EruvTavshilin, day 20 of Nisan qualifies only with Wd = 5 here, and day 20 with
         ' Wd = 4 under IsChool does not.
-        Select Case X
+        Select Case HebMName
             Case "תשרי"
                 Select Case Hdate.Day
-                    Case 14, 21 : S = (Wd = 4 And IsChool)
+                    Case 14, 21 : IsEruvDay = (Wd = 4 And IsChool)
                 End Select
             Case "ניסן"
                 Select Case Hdate.Day
-                    Case 14 : S = (Wd = 4 And IsChool)
-                    Case 20 : S = (Wd = 5)
+                    Case 14 : IsEruvDay = (Wd = 4 And IsChool)
+                    Case 20 : IsEruvDay = (Wd = 5)
                 End Select
             Case "סיוון", "סיון"
                 Select Case Hdate.Day
-                    Case 5 : S = (Wd = 5)
+                    Case 5 : IsEruvDay = (Wd = 5)
                 End Select
             Case "אלול"
                 Select Case Hdate.Day
-                    Case 29 : S = (Wd = 4)
+                    Case 29 : IsEruvDay = (Wd = 4)
                 End Select
         End Select
-        If S Then
+        If IsEruvDay Then
             ' Lang 1 gives the Hebrew text and any other value gives English. A day that does not
             ' qualify returns "".
             Select Case Lang
