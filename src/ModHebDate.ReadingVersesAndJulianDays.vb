@@ -7,31 +7,31 @@ Partial Public Module ModHebDate
     'FP. מתחיל פסוק לפי מנהג אשכנז
     'TC. מגיע עד פרק לפי מנהג אשכנז
     'TP. מגיע עד פסוק לפי מנהג אשכנז
-    Private bn As DataTable 'טבלת קריאת התורה
-    Private bo As DataView 'מיון פרשיות השבוע ע"פ סדר א'ב
+    Private KriahTable As DataTable 'טבלת קריאת התורה
+    Private KriahView As DataView 'מיון פרשיות השבוע ע"פ סדר א'ב
     Friend Function Keriah_Pereq_Pasuq(ByVal MyHebDate As CSS.Hebrew_Date, ByVal Chool As Boolean, ByVal TimeZone As Single, ByVal Eng As Boolean, ByVal Mukafin As Boolean) As DataTable
         ' The table is loaded once. The view is sorted on "Parasha" because DataView.Find searches
         ' the sort column.
-        If bn Is Nothing Then
+        If KriahTable Is Nothing Then
 
-            bn = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_Data1)
-            bo = bn.DefaultView
-            bo.Sort = "Parasha"
+            KriahTable = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_Data1)
+            KriahView = KriahTable.DefaultView
+            KriahView.Sort = "Parasha"
         End If
 
         'בדיקות על התאריך
-        Dim Hd As Short 'היום בשבוע
+        Dim Wd As Short 'היום בשבוע
         Dim KriahCount As Short = 0  'מספר הקוראים
         Dim IsChag As Boolean = False 'האם חג
         Dim OKRead As New DataTable 'היא זו המוחזרת
         '_______________________________________________________________________________
 
-        Hd = HebDateToDay(MyHebDate, TimeZone) 'היום בשבוע
+        Wd = HebDateToDay(MyHebDate, TimeZone) 'היום בשבוע
         Dim LiCopy As String = Gim(MyHebDate.Day, True) & " " & HebMonthNameHeb(MyHebDate.Year, MyHebDate.Month, False) & " " & Gim(MyHebDate.Year, True)
         Dim ParashaSearch As String = ""
-        Dim IsFound As Short
+        Dim FoundIndex As Short
         Dim Monday_Thursday As Boolean = False
-        Dim HayomYomTov As String = HebDayDescription(MyHebDate, Hd, Chool, Nusach_Ashkanz, "")
+        Dim HayomYomTov As String = HebDayDescription(MyHebDate, Wd, Chool, Nusach_Ashkanz, "")
         With OKRead 'קביעת כותרות העמודות
             .TableName = LiCopy
             .Columns.Add("הקורא")
@@ -41,7 +41,7 @@ Partial Public Module ModHebDate
             .Columns.Add("עד פרק")  'TC. מגיע עד פרק לפי מנהג אשכנז
             .Columns.Add("עד פסוק") 'TP. מגיע עד פסוק לפי מנהג אשכנז
 #Region "בדיקת היום בשבוע וניתוב בהתאם"
-            If Hd = 7 Then
+            If Wd = 7 Then
                 ParashaSearch = Parasha(MyHebDate, Chool, False)
                 'בשבת מסתיר את שקלים זכור פרה החודש
                 ParashaSearch = ParashaSearch.Replace(" שקלים", "")
@@ -49,18 +49,18 @@ Partial Public Module ModHebDate
                 ParashaSearch = ParashaSearch.Replace(" פרה", "")
                 ParashaSearch = ParashaSearch.Replace(" החודש", "")
                 KriahCount = 7
-                IsFound = bo.Find(ParashaSearch) 'פרשיות השבוע DataView
+                FoundIndex = KriahView.Find(ParashaSearch) 'פרשיות השבוע DataView
                 ' If the parasha is not in the table, the result has only headers and the date
                 ' title, with no rows.
-                If IsFound = -1 Then Return OKRead
+                If FoundIndex = -1 Then Return OKRead
                 For index As Short = 1 To KriahCount  ' לולאה לפי מספר הקוראים
                     .Rows.Add() 'יצירת שורה לפי מספר הקוראים
                     .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1).Replace("שבת", "שביעי")
-                    .Rows(index - 1)("חומש") = GetChumash(bo, IsFound, index.ToString, Eng)
-                    .Rows(index - 1)("מפרק") = bo.Item(IsFound)(index.ToString & "Fc")
-                    .Rows(index - 1)("מפסוק") = bo.Item(IsFound)(index.ToString & "Fp")
-                    .Rows(index - 1)("עד פרק") = bo.Item(IsFound)(index.ToString & "Tc")
-                    .Rows(index - 1)("עד פסוק") = bo.Item(IsFound)(index.ToString & "Tp")
+                    .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
+                    .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)(index.ToString & "Fc")
+                    .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)(index.ToString & "Fp")
+                    .Rows(index - 1)("עד פרק") = KriahView.Item(FoundIndex)(index.ToString & "Tc")
+                    .Rows(index - 1)("עד פסוק") = KriahView.Item(FoundIndex)(index.ToString & "Tp")
                 Next
                 'קביעת מפטיר
 
@@ -85,35 +85,35 @@ Partial Public Module ModHebDate
                             MaftirSearch = "ה׳ דחוה״מ סוכות"
                     End Select
                     If Chool Then MaftirSearch &= " בחו״ל"
-                    Dim MaftirIndex As Short = bo.Find(MaftirSearch)
-                    .Rows(KriahCount)("חומש") = GetChumash(bo, MaftirIndex, "Maftir", Eng)
-                    .Rows(KriahCount)("מפרק") = bo.Item(MaftirIndex)("4Fc")
-                    .Rows(KriahCount)("מפסוק") = bo.Item(MaftirIndex)("4Fp")
-                    .Rows(KriahCount)("עד פרק") = bo.Item(MaftirIndex)("4Tc")
-                    .Rows(KriahCount)("עד פסוק") = bo.Item(MaftirIndex)("4Tp")
+                    Dim MaftirIndex As Short = KriahView.Find(MaftirSearch)
+                    .Rows(KriahCount)("חומש") = GetChumash(KriahView, MaftirIndex, "Maftir", Eng)
+                    .Rows(KriahCount)("מפרק") = KriahView.Item(MaftirIndex)("4Fc")
+                    .Rows(KriahCount)("מפסוק") = KriahView.Item(MaftirIndex)("4Fp")
+                    .Rows(KriahCount)("עד פרק") = KriahView.Item(MaftirIndex)("4Tc")
+                    .Rows(KriahCount)("עד פסוק") = KriahView.Item(MaftirIndex)("4Tp")
                 Else
-                    .Rows(KriahCount)("חומש") = GetChumash(bo, IsFound, "Maftir", Eng)
-                    .Rows(KriahCount)("מפרק") = bo.Item(IsFound)("MafFc")
-                    .Rows(KriahCount)("מפסוק") = bo.Item(IsFound)("MafFp")
-                    .Rows(KriahCount)("עד פרק") = bo.Item(IsFound)("MafTc")
-                    .Rows(KriahCount)("עד פסוק") = bo.Item(IsFound)("MafTp")
+                    .Rows(KriahCount)("חומש") = GetChumash(KriahView, FoundIndex, "Maftir", Eng)
+                    .Rows(KriahCount)("מפרק") = KriahView.Item(FoundIndex)("MafFc")
+                    .Rows(KriahCount)("מפסוק") = KriahView.Item(FoundIndex)("MafFp")
+                    .Rows(KriahCount)("עד פרק") = KriahView.Item(FoundIndex)("MafTc")
+                    .Rows(KriahCount)("עד פסוק") = KriahView.Item(FoundIndex)("MafTp")
                 End If
                 ' A special maftir found in the table always renames the reader. Its verses
                 ' replace the regular maftir only when its own MafFc is filled; otherwise the
                 ' regular maftir verses stay.
                 Dim SpecialMaftir As String = SpecialHaftaraOrMaftir(MyHebDate, Chool, "מפטיר")
                 Dim SpecialIndex As Short = -1
-                If SpecialMaftir <> "" Then SpecialIndex = bo.Find(SpecialMaftir)
+                If SpecialMaftir <> "" Then SpecialIndex = KriahView.Find(SpecialMaftir)
                 If SpecialIndex >= 0 Then
                     .Rows(KriahCount)("הקורא") = "מפטיר " & SpecialMaftir
-                    If bo.Item(SpecialIndex)("MafFc").ToString <> "" Then
+                    If KriahView.Item(SpecialIndex)("MafFc").ToString <> "" Then
                         .Rows(KriahCount)("הקורא") = "מפטיר " & SpecialMaftir
-                        .Rows(KriahCount)("חומש") = GetChumash(bo, SpecialIndex, "Maftir", Eng)
+                        .Rows(KriahCount)("חומש") = GetChumash(KriahView, SpecialIndex, "Maftir", Eng)
 
-                        .Rows(KriahCount)("מפרק") = bo.Item(SpecialIndex)("MafFc")
-                        .Rows(KriahCount)("מפסוק") = bo.Item(SpecialIndex)("MafFp")
-                        .Rows(KriahCount)("עד פרק") = bo.Item(SpecialIndex)("MafTc")
-                        .Rows(KriahCount)("עד פסוק") = bo.Item(SpecialIndex)("MafTp")
+                        .Rows(KriahCount)("מפרק") = KriahView.Item(SpecialIndex)("MafFc")
+                        .Rows(KriahCount)("מפסוק") = KriahView.Item(SpecialIndex)("MafFp")
+                        .Rows(KriahCount)("עד פרק") = KriahView.Item(SpecialIndex)("MafTc")
+                        .Rows(KriahCount)("עד פסוק") = KriahView.Item(SpecialIndex)("MafTp")
 
                     End If  'MafFc
                 End If
@@ -251,15 +251,15 @@ Partial Public Module ModHebDate
                         Case Else 'קריאה ביום שני וחמישי לפי פרשת השבת הבאה
 MondayThursdayCheck:
                             ' Only Monday (2) and Thursday (5) get a weekday reading.
-                            If Hd = 2 Or Hd = 5 Then
+                            If Wd = 2 Or Wd = 5 Then
                                 Monday_Thursday = True
                                 KriahCount = 3
 
                                 Dim TempGrDate As CSS.Hebrew_Date = MyHebDate
                                 ' Moves forward to the coming Sabbath, whose portion is read on
-                                ' Monday and Thursday. For example, Hd = 2 adds 5 days and Hd = 5
+                                ' Monday and Thursday. For example, Wd = 2 adds 5 days and Wd = 5
                                 ' adds 2.
-                                Dim JDofRunningDate As Double = HebDateToJd(TempGrDate, TimeZone) + 7 - Hd 'השבת הבאה
+                                Dim JDofRunningDate As Double = HebDateToJd(TempGrDate, TimeZone) + 7 - Wd 'השבת הבאה
                                 Dim RunningYear, RunningMonth, RunningDay As Short
                                 Dim RunningHours As Single
                                 ' Checks at most two Sabbaths. If the first is a holiday or Chol
@@ -286,31 +286,31 @@ MondayThursdayCheck:
                     End Select
                 End If
 
-                IsFound = bo.Find(ParashaSearch) 'פרשיות השבוע DataView
-                If IsFound = -1 Then Return OKRead
+                FoundIndex = KriahView.Find(ParashaSearch) 'פרשיות השבוע DataView
+                If FoundIndex = -1 Then Return OKRead
 #Region "מלא קריאת התורה"
 
                 If Monday_Thursday Then
                     For index As Short = 1 To KriahCount ' לולאה לפי מספר הקוראים
                         .Rows.Add() 'יצירת שורה לפי מספר הקוראים
-                        .Rows(index - 1)("חומש") = GetChumash(bo, IsFound, index.ToString, Eng)
+                        .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
                         .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1)
                         ' Monday and Thursday readings use the columns prefixed with "H".
-                        .Rows(index - 1)("מפרק") = bo.Item(IsFound)("H" & index.ToString & "Fc").ToString 'FC. מתחיל פרק לפי מנהג אשכנז
-                        .Rows(index - 1)("מפסוק") = bo.Item(IsFound)("H" & index.ToString & "Fp").ToString 'FP. מתחיל פסוק לפי מנהג אשכנז
-                        .Rows(index - 1)("עד פרק") = bo.Item(IsFound)("H" & index.ToString & "Tc").ToString 'TC. מגיע עד פרק לפי מנהג אשכנז
-                        .Rows(index - 1)("עד פסוק") = bo.Item(IsFound)("H" & index.ToString & "Tp").ToString 'TP. מגיע עד פסוק לפי מנהג אשכנז
+                        .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Fc").ToString 'FC. מתחיל פרק לפי מנהג אשכנז
+                        .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Fp").ToString 'FP. מתחיל פסוק לפי מנהג אשכנז
+                        .Rows(index - 1)("עד פרק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Tc").ToString 'TC. מגיע עד פרק לפי מנהג אשכנז
+                        .Rows(index - 1)("עד פסוק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Tp").ToString 'TP. מגיע עד פסוק לפי מנהג אשכנז
                     Next
                 Else
                     Dim OuttByItem As Boolean
                     For index As Short = 1 To KriahCount ' לולאה לפי מספר הקוראים
                         .Rows.Add() 'יצירת שורה לפי מספר הקוראים
                         .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1).Replace("שבת", "שביעי")
-                        .Rows(index - 1)("חומש") = GetChumash(bo, IsFound, index.ToString, Eng)
-                        .Rows(index - 1)("מפרק") = bo.Item(IsFound)(index.ToString & "Fc")  'FC. מתחיל פרק לפי מנהג אשכנז
-                        .Rows(index - 1)("מפסוק") = bo.Item(IsFound)(index.ToString & "Fp") 'FP. מתחיל פסוק לפי מנהג אשכנז
-                        .Rows(index - 1)("עד פרק") = bo.Item(IsFound)(index.ToString & "Tc")  'TC. מגיע עד פרק לפי מנהג אשכנז
-                        .Rows(index - 1)("עד פסוק") = bo.Item(IsFound)(index.ToString & "Tp")  'TP. מגיע עד פסוק לפי מנהג אשכנז
+                        .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
+                        .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)(index.ToString & "Fc")  'FC. מתחיל פרק לפי מנהג אשכנז
+                        .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)(index.ToString & "Fp") 'FP. מתחיל פסוק לפי מנהג אשכנז
+                        .Rows(index - 1)("עד פרק") = KriahView.Item(FoundIndex)(index.ToString & "Tc")  'TC. מגיע עד פרק לפי מנהג אשכנז
+                        .Rows(index - 1)("עד פסוק") = KriahView.Item(FoundIndex)(index.ToString & "Tp")  'TP. מגיע עד פסוק לפי מנהג אשכנז
                     Next
                     ' Only holidays with more than three readers get a maftir row. Tisha B'Av is
                     ' marked IsChag but has 3 readers, so it gets none. Rosh Chodesh is not
@@ -318,11 +318,11 @@ MondayThursdayCheck:
                     If IsChag And KriahCount > 3 Then
                         .Rows.Add()
                         .Rows(KriahCount)("הקורא") = "מפטיר"
-                        .Rows(KriahCount)("חומש") = GetChumash(bo, IsFound, "Maftir", Eng)
-                        .Rows(KriahCount)("מפרק") = bo.Item(IsFound)("MafFc")
-                        .Rows(KriahCount)("מפסוק") = bo.Item(IsFound)("MafFp")
-                        .Rows(KriahCount)("עד פרק") = bo.Item(IsFound)("MafTc")
-                        .Rows(KriahCount)("עד פסוק") = bo.Item(IsFound)("MafTp")
+                        .Rows(KriahCount)("חומש") = GetChumash(KriahView, FoundIndex, "Maftir", Eng)
+                        .Rows(KriahCount)("מפרק") = KriahView.Item(FoundIndex)("MafFc")
+                        .Rows(KriahCount)("מפסוק") = KriahView.Item(FoundIndex)("MafFp")
+                        .Rows(KriahCount)("עד פרק") = KriahView.Item(FoundIndex)("MafTc")
+                        .Rows(KriahCount)("עד פסוק") = KriahView.Item(FoundIndex)("MafTp")
                         OuttByItem = False
                     End If
 
@@ -333,9 +333,9 @@ MondayThursdayCheck:
         End With
 
         With OKRead
-            If IsFound >= 0 Then  'נתוני מקרא טוב
+            If FoundIndex >= 0 Then  'נתוני מקרא טוב
                 Dim ParashaOrMo As String = ChangeParashaName(ParashaSearch, Eng)
-                Dim ParashaNoun As String = bo.Item(IsFound)("קריאה").ToString.Trim
+                Dim ParashaNoun As String = KriahView.Item(FoundIndex)("קריאה").ToString.Trim
 
                 ' If the table's "קריאה" cell is empty, the name is built from the parasha
                 ' instead.
@@ -412,8 +412,8 @@ MondayThursdayCheck:
     Public Sub SetNumDaysMonth(ByVal Hy As Short, ByRef MonthDaysNum() As Short)
         Dim brz As Boolean = True
         Dim S1 As Short
-        Dim B As Boolean = IsLeap(Hy)
-        If Not B Then
+        Dim IsYearLeap As Boolean = IsLeap(Hy)
+        If Not IsYearLeap Then
             For S1 = 1 To 12
                 ' Counting from Tishrei as 1, odd months have 30 days and even months 29. Month 13
                 ' is 0 in a common year.
@@ -421,7 +421,7 @@ MondayThursdayCheck:
                 If S1 Mod 2 = 1 Then MonthDaysNum(S1) = 30
             Next
             MonthDaysNum(13) = 0
-        ElseIf B = brz Then
+        ElseIf IsYearLeap = brz Then
             For S1 = 1 To 13
                 Dim ZN As Short = 0
                 ' From month 6 the parity shifts, so in a leap year month 6 has 30 days, 7 has 29
@@ -465,20 +465,20 @@ MondayThursdayCheck:
         End Select
 
         'היום בשבוע של ראש השנה
-        Dim St As Short = JdToDay(HebDateToJd(HebrewDate(Hy, 1, 1, 12), 0), 0)
-        Dim E As Short
+        Dim RoshHashanaDay As Short = JdToDay(HebDateToJd(HebrewDate(Hy, 1, 1, 12), 0), 0)
+        Dim PesachDay As Short
 
-        Dim B As Boolean = IsLeap(Hy)
-        If Not B Then
+        Dim IsYearLeap As Boolean = IsLeap(Hy)
+        If Not IsYearLeap Then
             ' The 15th of month 7 is Pesach in a common year. In a leap year the extra month moves
             ' it to month 8.
-            E = JdToDay(HebDateToJd(HebrewDate(Hy, 7, 15, 12), 0), 0) 'היום בשבוע של פסח
-        ElseIf B = brz Then
-            E = JdToDay(HebDateToJd(HebrewDate(Hy, 8, 15, 12), 0), 0) 'היום בשבוע של פסח
+            PesachDay = JdToDay(HebDateToJd(HebrewDate(Hy, 7, 15, 12), 0), 0) 'היום בשבוע של פסח
+        ElseIf IsYearLeap = brz Then
+            PesachDay = JdToDay(HebDateToJd(HebrewDate(Hy, 8, 15, 12), 0), 0) 'היום בשבוע של פסח
         End If
         ' The string holds the Rosh Hashanah weekday, the siman letter and the Pesach weekday,
         ' with the geresh removed.
-        Return (Gim(St, True) & YearSimanZ & Gim(E, True)).Replace("׳", "")
+        Return (Gim(RoshHashanaDay, True) & YearSimanZ & Gim(PesachDay, True)).Replace("׳", "")
     End Function
 #End Region
 
