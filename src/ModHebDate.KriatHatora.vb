@@ -9,26 +9,26 @@ Partial Public Module ModHebDate
     ''' other than Monday and Thursday that are not special days return an empty reading.
     ''' </summary>
     Public Function Kriat_Hatora(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Short, ByVal Chool As Boolean, ByVal Mukafin As Boolean, Optional ByVal TextLang As Byte = 1) As String
-        Dim s, s1, s2 As String
-        Dim h As String
-        Dim i1 As Short, i2 As Short, i3 As Short
-        Dim r1L As Single
-        Dim r1T As Single
-        Dim r1J As Double
+        Dim s, s1, ShabatChag As String
+        Dim DayDescr As String
+        Dim ShabatHy As Short, ShabatHm As Short, ShabatHd As Short
+        Dim TimeZone As Single
+        Dim ShabatHrs As Single
+        Dim NextWeekJD As Double
         ' Only TextLang 0 selects English. The default value of 1 and any other value give Hebrew.
         Dim flgE As Boolean = (TextLang = 0)
 
         ' Every Case label below must match HebDayDescription's text exactly, including the Hebrew
         ' geresh and gershayim marks. Any mismatch falls through to Case Else and the weekly
         ' Parasha logic.
-        h = HebDayDescription(Hdate, Wd, Chool, Nusach_Ashkanz, "")
+        DayDescr = HebDayDescription(Hdate, Wd, Chool, Nusach_Ashkanz, "")
 
         Kriat_Hatora = "xxxx"
 
         s1 = ""
         ' The first matching Case wins. Each branch only builds s1, and the separator joining and
         ' the GM call happen once after the Select.
-        Select Case h
+        Select Case DayDescr
 
             Case "א׳ דר״ח", "ב׳ דר״ח", "ר״ח"
                 If flgE Then
@@ -731,27 +731,27 @@ Partial Public Module ModHebDate
                     Case 2, 5
                         ' Monday & Thursdays
                         ' find next Shabbos
-                        Dim r2J As Double
-                        ' Every date conversion in this branch uses this same r1L value.
-                        r1L = 0
+                        Dim ShabatJD As Double
+                        ' Every date conversion in this branch uses this same TimeZone value.
+                        TimeZone = 0
                         ' Wd runs with 7 as Shabbat, so 7 - Wd is the number of days to the coming
                         ' Shabbat. For example, Monday (2) adds 5 days and Thursday (5) adds 2.
-                        r2J = HebDateToJd(Hdate, r1L) + 7 - Wd
+                        ShabatJD = HebDateToJd(Hdate, TimeZone) + 7 - Wd
 
-                        ' This converts the Shabbat Julian day back to parts in i1, i2 and i3, so
-                        ' Chag can test that Shabbat rather than the weekday.
-                        NJDTHD(r2J, r1L, 0, i1, i2, i3, r1T)
-                        s2 = Chag(i1, i2, i3, Chool)
+                        ' This converts the Shabbat Julian day back to parts in ShabatHy, ShabatHm and
+                        ' ShabatHd, so Chag can test that Shabbat rather than the weekday.
+                        NJDTHD(ShabatJD, TimeZone, 0, ShabatHy, ShabatHm, ShabatHd, ShabatHrs)
+                        ShabatChag = Chag(ShabatHy, ShabatHm, ShabatHd, Chool)
                         ' Chag's result is compared with these exact strings, including the caret
                         ' in "חוה^מ". If that Shabbat is a festival or intermediate day, the date
                         ' moves one week later so that the following regular Shabbat is used.
-                        If s2 = "חג" Or s2 = "חוה^מ" Then
+                        If ShabatChag = "חג" Or ShabatChag = "חוה^מ" Then
                             ' The extra week is added to the weekday date, not to the Shabbat
-                            ' found in r2J. Hdate therefore stays a Monday or Thursday, and r2J is
-                            ' used only for the festival test.
-                            r1J = HebDateToJd(Hdate, r1L)
-                            r1J = r1J + 7
-                            Hdate = JdToHebDate(r1J, r1L)
+                            ' found in ShabatJD. Hdate therefore stays a Monday or Thursday, and
+                            ' ShabatJD is used only for the festival test.
+                            NextWeekJD = HebDateToJd(Hdate, TimeZone)
+                            NextWeekJD = NextWeekJD + 7
+                            Hdate = JdToHebDate(NextWeekJD, TimeZone)
                         End If
 
                         ' get the SheliSheni reading for that Shabbos
