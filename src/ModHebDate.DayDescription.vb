@@ -63,9 +63,9 @@ Partial Public Module ModHebDate
 
     Function YmeRoshChodedh(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Int16, ByVal Chool As Boolean, ByVal C As String) As String
         ' Find and display the next Rosh-Chodesh days
-        Dim h As CSS.Hebrew_Date
-        h.Year = Hdate.Year
-        h.Hours = 12
+        Dim RoshChodeshDate As CSS.Hebrew_Date
+        RoshChodeshDate.Year = Hdate.Year
+        RoshChodeshDate.Hours = 12
 
         Dim HebMName As String = HebMonthNameHeb(Hdate.Year, Hdate.Month, False)
 
@@ -82,18 +82,18 @@ Partial Public Module ModHebDate
             ' A 29-day month has one Rosh Chodesh day (the 1st of the next month); a 30-day month
             ' has two (the 30th and the next 1st).
             If HebMcount = 29 Then
-                h.Month = Hdate.Month + 1
-                h.Day = 1
-                Dim Str As String = "ר""ח ביום " & StringsFunctions.Gim(HebDateToDay(h, 0), True)
+                RoshChodeshDate.Month = Hdate.Month + 1
+                RoshChodeshDate.Day = 1
+                Dim Str As String = "ר""ח ביום " & StringsFunctions.Gim(HebDateToDay(RoshChodeshDate, 0), True)
                 C = AddComma(C, Str)
             Else
-                h.Month = Hdate.Month
-                h.Day = 30
-                Dim DayIndex As Byte = HebDateToDay(h, 0)
+                RoshChodeshDate.Month = Hdate.Month
+                RoshChodeshDate.Day = 30
+                Dim DayIndex As Byte = HebDateToDay(RoshChodeshDate, 0)
                 Dim Str As String = "ר""ח ביום " & StringsFunctions.Gim(DayIndex, True)
-                h.Month = Hdate.Month + 1
-                h.Day = 1
-                DayIndex = HebDateToDay(h, 0)
+                RoshChodeshDate.Month = Hdate.Month + 1
+                RoshChodeshDate.Day = 1
+                DayIndex = HebDateToDay(RoshChodeshDate, 0)
                 Str &= " וביום " & StringsFunctions.Gim(DayIndex, True)
                 C = AddComma(C, Str)
             End If
@@ -112,13 +112,13 @@ Partial Public Module ModHebDate
 
     Function OtiyotHayom(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Int16) As String
         ' Returns the hebrew letters of the weekday and the month
-        Const Aleph As String = "בגדכפרת"
-        Const Bet As String = "לנסעצקהוזחטי"
+        Const DayLetters As String = "בגדכפרת"
+        Const MonthLetters As String = "לנסעצקהוזחטי"
 
         Const Point As String = "אמש"
 
-        ' Wd must be 1..7 (Sunday..Shabbat), or indexing Aleph throws.
-        Dim DayPointer As String = Aleph(Wd - 1)
+        ' Wd must be 1..7 (Sunday..Shabbat), or indexing DayLetters throws.
+        Dim DayPointer As String = DayLetters(Wd - 1)
 
         Dim Point_Char As String = ""
         Dim Ochen_Char As String = ""
@@ -126,10 +126,10 @@ Partial Public Module ModHebDate
         Dim MonthIndex As Int16 = Hdate.Month
 
         ' In a leap year every month after 6 is shifted down by one, so MonthIndex stays within
-        ' 1..12 and Bet(MonthIndex - 1) stays in range (month 13 becomes 12).
+        ' 1..12 and MonthLetters(MonthIndex - 1) stays in range (month 13 becomes 12).
         If IsLeap(Hdate.Year) And Hdate.Month > 6 Then MonthIndex -= 1
 
-        Ochen_Char = Bet(MonthIndex - 1)
+        Ochen_Char = MonthLetters(MonthIndex - 1)
 
         Select Case MonthIndex
             Case 1, 2, 3, 7, 8, 9 : Point_Char = Point(0)
@@ -177,10 +177,10 @@ Partial Public Module ModHebDate
 
         Dim DayNamePro As CSS.DayNamePro = StringToDayNamePro(DayNameProString)
 
-        Dim DayPro As String = HebMonthNameHeb(Hdate.Year, Hdate.Month, False)
+        Dim HebMName As String = HebMonthNameHeb(Hdate.Year, Hdate.Month, False)
 
-        DayPro = DayPro.Replace("'", "")
-        DayPro = DayPro.Replace("׳", "")
+        HebMName = HebMName.Replace("'", "")
+        HebMName = HebMName.Replace("׳", "")
 
         Dim DayDescr As String = ""
 
@@ -202,7 +202,7 @@ Partial Public Module ModHebDate
 
 
         Dim PrevMonth As Int16
-        Select Case DayPro
+        Select Case HebMName
             Case "תשרי" : Select Case Hdate.Day
                     Case 1
                         If Wd = 7 Then
@@ -464,8 +464,8 @@ Partial Public Module ModHebDate
         If DayNamePro.Shovavim And (Wd = 2 Or Wd = 5) Then
             ' Only the first word of the parasha name is compared, so a multi-word result still
             ' matches by its first parasha.
-            Dim Ahid() As String = Split(Parasha(Hdate, Chool, False), " ")
-            Select Case Ahid(0)
+            Dim ParashaWords() As String = Split(Parasha(Hdate, Chool, False), " ")
+            Select Case ParashaWords(0)
                 Case "שמות", "וארא", "בא", "בשלח", "יתרו", "משפטים"
                     Dim Msg As String = "שובבי״ם"
                     DayDescr = AddComma(DayDescr, Msg)

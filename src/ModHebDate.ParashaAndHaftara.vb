@@ -64,7 +64,7 @@ Partial Public Module ModHebDate
 
         Dim nHebDay As Short = HebDateToDay(MyHebDate, 0)
         Dim Haf As String = ""
-        Dim Hpasuk As String = (Parasha(MyHebDate, Chool))
+        Dim ParashaName As String = (Parasha(MyHebDate, Chool))
         Dim RowIdx As Short
         Dim SpecialHaftara As String = SpecialHaftaraOrMaftir(MyHebDate, Chool, "הפטרה")
         ' Doubled spaces are collapsed so the special name can match a "Parasha" key.
@@ -72,9 +72,9 @@ Partial Public Module ModHebDate
         If SpecialHaftara <> "" Then
             RowIdx = CShort(HaftaraView.Find(SpecialHaftara))
             ' If the special name has no row, the regular reading's row is used.
-            If RowIdx = -1 Then RowIdx = CShort(HaftaraView.Find(Hpasuk))
+            If RowIdx = -1 Then RowIdx = CShort(HaftaraView.Find(ParashaName))
         Else
-            RowIdx = CShort(HaftaraView.Find(Hpasuk))
+            RowIdx = CShort(HaftaraView.Find(ParashaName))
         End If
 
         Dim Hname As String = HagNameByDate(MyHebDate, Chool)
@@ -166,10 +166,10 @@ Partial Public Module ModHebDate
             Return "P-P"
         End If
 
-        Static Tc As DataTable
+        Static ParashotTable As DataTable
 
-        If Tc Is Nothing Then
-            Tc = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_14_Kinds1)
+        If ParashotTable Is Nothing Then
+            ParashotTable = ConvertTextToDataTable(My.Resources.res_Fixed_Texts_Dll.Parashot_14_Kinds1)
         End If
 
         ' Week numbers start at 1, while table rows start at 0.
@@ -185,27 +185,27 @@ Partial Public Module ModHebDate
             If IsYearLeap = LEAP Then Simanstr = Simanstr & " מעוברת"
         End If
 
-        Parasha = CStr(Tc.Rows(CInt(WeekNum))(Simanstr))
+        Parasha = CStr(ParashotTable.Rows(CInt(WeekNum))(Simanstr))
 
         ' For plain years, and for leap years with the listed simanim, these readings are moved
         ' forward by one.
         If Temani Then
-            Dim IsLeapYear As Boolean = False
+            Dim ShiftReadings As Boolean = False
             Dim YearIsLeap As Boolean = IsLeap((MyHebDate.Year))
             If YearIsLeap = False Then
-                IsLeapYear = True
+                ShiftReadings = True
             Else
                 If YearIsLeap = LEAP Then
                     Select Case YearSimanString(MyHebDate.Year)
                         Case "זשה", "זחג", "בחה"
-                            IsLeapYear = True
+                            ShiftReadings = True
                         Case Else
                     End Select
 
                 End If
             End If
 
-            If IsLeapYear Then
+            If ShiftReadings Then
                 Select Case Parasha
                     Case "חוקת"
                         Parasha = "חוקת בלק"
@@ -222,8 +222,8 @@ Partial Public Module ModHebDate
 
         If Chool = True Then
             ' The diaspora column overrides only when it has a value.
-            Dim Obj As String = Tc.Rows(CInt(WeekNum))(Simanstr & " חו״ל").ToString
-            If Obj.Trim <> "" Then Parasha = Obj
+            Dim ChoolParasha As String = ParashotTable.Rows(CInt(WeekNum))(Simanstr & " חו״ל").ToString
+            If ChoolParasha.Trim <> "" Then Parasha = ChoolParasha
         End If
         Parasha = Parasha.Trim
 

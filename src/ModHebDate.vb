@@ -493,12 +493,12 @@ Partial Module ModHebDate
                     If .Day = 6 Then HagName = "א׳ דשבועות"
                     If .Day = 7 And Chool Then HagName = "ב׳ דשבועות"
                 Case 11 'אב
-                    Dim shb As Short
-                    shb = HebDateToDay(HebrewDate(.Year, GetMonthsInYear(.Year) - 1, .Day, .Hours), 2)
+                    Dim AvWeekDay As Short
+                    AvWeekDay = HebDateToDay(HebrewDate(.Year, GetMonthsInYear(.Year) - 1, .Day, .Hours), 2)
                     ' When the 9th of Av is day 7, the fast name goes to the 10th, which is then
                     ' day 1.
-                    If .Day = 9 And shb <> 7 Then HagName = "צום תשעה באב"
-                    If .Day = 10 And shb = 1 Then HagName = "צום תשעה באב"
+                    If .Day = 9 And AvWeekDay <> 7 Then HagName = "צום תשעה באב"
+                    If .Day = 10 And AvWeekDay = 1 Then HagName = "צום תשעה באב"
                 Case 8 'אייר
                 Case 10 'תמוז
             End Select
