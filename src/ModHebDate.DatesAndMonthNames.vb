@@ -31,13 +31,11 @@ Partial Public Module ModHebDate
     End Function
 
     Public Function HebDateToCivilDate(ByVal HebDate As CSS.Hebrew_Date, ByVal TimeZone As Single) As CSS.Civil_Date
-        Dim Jd As Double = HebDateToJd(HebDate, TimeZone)
-        Return JdToCivilDate(Jd, TimeZone)
+        Return JdToCivilDate(HebDateToJd(HebDate, TimeZone), TimeZone)
     End Function
 
     Public Function HebDateToDay(ByVal HebDate As CSS.Hebrew_Date, ByVal TimeZone As Single) As Short
-        Dim Jd As Double = HebDateToJd(HebDate, TimeZone)
-        Return JdToDay(Jd, TimeZone)
+        Return JdToDay(HebDateToJd(HebDate, TimeZone), TimeZone)
     End Function
 
     Public Function HebrewDate(ByVal Hy As Short, ByVal Hm As Short, ByVal Hd As Short, ByVal Hrs As Double) As CSS.Hebrew_Date
@@ -52,7 +50,6 @@ Partial Public Module ModHebDate
     Public Function HebDate(ByVal JD As Double, ByVal TP As CSS.PlaceProperties, ByVal Mode As Short, _
                             Optional ByVal WithB As Boolean = True, Optional ByVal Chaser As Boolean = False, _
                             Optional ByVal WithGeresh As Boolean = True) As String
-        Dim Result As String = ""
         Dim Hy, Hm, Hd As Short
         Dim Hebmonth, HebYear, BetPrefix As String
         'hy = HebYear, hm=HebMonth, hd=HebDay
@@ -72,7 +69,7 @@ Partial Public Module ModHebDate
             Case 0 : Return Gim(Hd, WithGeresh) & " " & BetPrefix & Hebmonth & " " & HebYear
             Case 1 : Return Gim(Hd, WithGeresh) & " " & BetPrefix & Hebmonth
         End Select
-        Return Result
+        Return ""
     End Function
 
     Public Function Heb_Month_a_Year(ByVal JD As Double, ByVal TP As CSS.PlaceProperties, _
@@ -113,7 +110,6 @@ Partial Public Module ModHebDate
         ' DataView.Find searches on the view's Sort column, so dvDescriptionDictionary must be
         ' sorted on the column that holds Str.
         Dim Fi As Short = dvDescriptionDictionary.Find(Str)
-        Dim x1 As String = dvDescriptionDictionary.Sort
         If Fi >= 0 Then
             ' Language 1 gives Hebrew, and every other value gives English. Text with no match is
             ' returned trimmed and otherwise unchanged.
@@ -176,13 +172,11 @@ Partial Public Module ModHebDate
     End Function
 
     Public Function DateToHebrew_Date(ByVal MyDate As Date, ByVal TimeZone As Single) As CSS.Hebrew_Date
-        Dim MyJD As Double = DateToJD(MyDate, TimeZone)
-        Return JdToHebDate(MyJD, TimeZone)
+        Return JdToHebDate(DateToJD(MyDate, TimeZone), TimeZone)
     End Function
 
     Public Function CivilDateToHebrew_Date(ByVal MyDate As CSS.Civil_Date, ByVal TimeZone As Single) As CSS.Hebrew_Date
-        Dim MyJD As Double = CivilDateToJD(MyDate, TimeZone)
-        Return JdToHebDate(MyJD, TimeZone)
+        Return JdToHebDate(CivilDateToJD(MyDate, TimeZone), TimeZone)
     End Function
 
     Public Function GetMonthsInYear(ByVal Hyear As Short) As Short

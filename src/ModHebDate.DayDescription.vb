@@ -467,8 +467,7 @@ Partial Public Module ModHebDate
             Dim ParashaWords() As String = Split(Parasha(Hdate, Chool, False), " ")
             Select Case ParashaWords(0)
                 Case "שמות", "וארא", "בא", "בשלח", "יתרו", "משפטים"
-                    Dim Msg As String = "שובבי״ם"
-                    DayDescr = AddComma(DayDescr, Msg)
+                    DayDescr = AddComma(DayDescr, "שובבי״ם")
                 Case Else
             End Select
         End If

@@ -9,7 +9,7 @@ Partial Public Module ModHebDate
     ''' other than Monday and Thursday that are not special days return an empty reading.
     ''' </summary>
     Public Function Kriat_Hatora(ByVal Hdate As CSS.Hebrew_Date, ByVal Wd As Short, ByVal Chool As Boolean, ByVal Mukafin As Boolean, Optional ByVal TextLang As Byte = 1) As String
-        Dim s, s1, ShabatChag As String
+        Dim s1, ShabatChag As String
         Dim DayDescr As String
         Dim ShabatHy As Short, ShabatHm As Short, ShabatHd As Short
         Dim TimeZone As Single

@@ -62,7 +62,6 @@ Partial Public Module ModHebDate
             HaftaraView.Sort = "Parasha"
         End If
 
-        Dim nHebDay As Short = HebDateToDay(MyHebDate, 0)
         Dim Haf As String = ""
         Dim ParashaName As String = (Parasha(MyHebDate, Chool))
         Dim RowIdx As Short

@@ -302,7 +302,6 @@ MondayThursdayCheck:
                         .Rows(index - 1)("עד פסוק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Tp").ToString 'TP. מגיע עד פסוק לפי מנהג אשכנז
                     Next
                 Else
-                    Dim OuttByItem As Boolean
                     For index As Short = 1 To KriahCount ' לולאה לפי מספר הקוראים
                         .Rows.Add() 'יצירת שורה לפי מספר הקוראים
                         .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1).Replace("שבת", "שביעי")
@@ -323,7 +322,6 @@ MondayThursdayCheck:
                         .Rows(KriahCount)("מפסוק") = KriahView.Item(FoundIndex)("MafFp")
                         .Rows(KriahCount)("עד פרק") = KriahView.Item(FoundIndex)("MafTc")
                         .Rows(KriahCount)("עד פסוק") = KriahView.Item(FoundIndex)("MafTp")
-                        OuttByItem = False
                     End If
 
                 End If 'סוף
@@ -376,8 +374,7 @@ MondayThursdayCheck:
                 If Eng Then
                     For Index As Short = 0 To .Rows.Count - 1
                         For Col As Short = 2 To 5
-                            Dim s As String = .Rows(Index).Item(Col).ToString
-                            .Rows(Index)(Col) = ArcGimNoElef(s)
+                            .Rows(Index)(Col) = ArcGimNoElef(.Rows(Index).Item(Col).ToString)
                         Next
                     Next
 
@@ -550,8 +547,7 @@ MondayThursdayCheck:
         Return JD
     End Function
     Public Function HebDateToDate(ByVal HebDate As CSS.Hebrew_Date, ByVal TimeZone As Single) As Date
-        Dim JD As Double = HebDateToJd(HebDate, TimeZone)
-        Return JdToDate(JD, TimeZone)
+        Return JdToDate(HebDateToJd(HebDate, TimeZone), TimeZone)
     End Function
 #End Region
 #End Region
