@@ -241,16 +241,16 @@ Partial Public Module ModHebDate
             HmonthName = HmonthName.Replace("אדר א", "אדר")
             HmonthName = HmonthName.Replace("אדר ב", "אדר")
             For I As Short = 0 To CShort(aNonLeap.Length - 1)
-                If HmonthName = aNonLeap(I) Then Return CShort(I)
+                If HmonthName = aNonLeap(I) Then Return I
             Next
         Else
             If IsLeap(Hyear) Then
                 For I As Short = 0 To CShort(aLeap.Length - 1)
-                    If HmonthName = aLeap(I) Then Return CShort(I)
+                    If HmonthName = aLeap(I) Then Return I
                 Next
             Else
                 For I As Short = 0 To CShort(aNonLeap.Length - 1)
-                    If HmonthName = aNonLeap(I) Then Return CShort(I)
+                    If HmonthName = aNonLeap(I) Then Return I
                 Next
             End If
         End If

@@ -252,7 +252,7 @@ Partial Public Module ModHebDate
 
         ' The column is the year column plus the requested kind. DBNull gives "", meaning there is
         ' no special reading that week.
-        SpecialHaftaraOrMaftir = CStr(SpecialTable.Rows(CInt(WeekNum))(Simanstr & " " & HaftaraOrMaftir).ToString.Trim)
+        SpecialHaftaraOrMaftir = SpecialTable.Rows(CInt(WeekNum))(Simanstr & " " & HaftaraOrMaftir).ToString.Trim
     End Function
 
 
