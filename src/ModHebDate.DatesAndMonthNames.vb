@@ -114,7 +114,7 @@ Partial Public Module ModHebDate
             ' Language 1 gives Hebrew, and every other value gives English. Text with no match is
             ' returned trimmed and otherwise unchanged.
             Select Case SelLanguage
-                Case 1 : Return dvDescriptionDictionary(Fi)("Hebrew").ToString.Trim
+                Case cLanguage.Hebrew : Return dvDescriptionDictionary(Fi)("Hebrew").ToString.Trim
                 Case Else : Return dvDescriptionDictionary(Fi)("English").ToString.Trim
             End Select
         Else
@@ -149,14 +149,14 @@ Partial Public Module ModHebDate
         ' 1 gives Hebrew letters and 0 gives English with digits. Any other value, including 2 and
         ' 3, gives French joined by hyphens.
         Select Case Language
-            Case 1
+            Case cLanguage.Hebrew
                 Dim tx As String = ""
                 If withYear Then
                     tx = Gim(HebDate.Year, True)
                     Return Gim(HebDate.Day, True) & " " & HebMonthNameHeb(HebDate.Year, HebDate.Month) & " " & tx
                 End If
                 Return Gim(HebDate.Day, True) & " " & HebMonthNameHeb(HebDate.Year, HebDate.Month)
-            Case 0
+            Case cLanguage.English
                 If withYear Then
                     Return HebDate.Day.ToString & " " & HebMonthNameEng(HebDate.Year, HebDate.Month) & " " & HebDate.Year.ToString
                 Else
@@ -262,8 +262,8 @@ Partial Public Module ModHebDate
 
     Public Function HebMonthNameLang(ByVal Hyear As Short, ByVal Hmonth As Short, ByVal Lang As Byte) As String
         Select Case Lang
-            Case 1 : Return HebMonthNameHeb(Hyear, Hmonth)
-            Case 3 : Return HebMonthNameFrench(Hyear, Hmonth)
+            Case cLanguage.Hebrew : Return HebMonthNameHeb(Hyear, Hmonth)
+            Case cLanguage.French : Return HebMonthNameFrench(Hyear, Hmonth)
             Case Else : Return HebMonthNameEng(Hyear, Hmonth)
         End Select
     End Function
@@ -517,7 +517,7 @@ Ending:
             ' Lang 1 gives the Hebrew text and any other value gives English. A day that does not
             ' qualify returns "".
             Select Case Lang
-                Case 1 : Return ("עירוב תבשילין")
+                Case cLanguage.Hebrew : Return ("עירוב תבשילין")
                 Case Else : Return "EruvTabshilin"
             End Select
         End If

@@ -16,7 +16,7 @@ Partial Public Module ModHebDate
         Dim ShabatHrs As Single
         Dim NextWeekJD As Double
         ' Only TextLang 0 selects English. The default value of 1 and any other value give Hebrew.
-        Dim flgE As Boolean = (TextLang = 0)
+        Dim flgE As Boolean = (TextLang = cLanguage.English)
 
         ' Every Case label below must match HebDayDescription's text exactly, including the Hebrew
         ' geresh and gershayim marks. Any mismatch falls through to Case Else and the weekly

@@ -5,7 +5,7 @@ Partial Public Module ModHebDate
     ''' when the week's maftir column names a special Sabbath. Any other maftir value adds nothing.
     ''' </summary>
     Function ParashaEng(ByVal Hdate As CSS.Hebrew_Date, ByVal Chool As Boolean) As String
-        Dim Sparasha As String = ParashaNoAddition(Hdate, Chool, 1)
+        Dim Sparasha As String = ParashaNoAddition(Hdate, Chool, cLanguage.Hebrew)
         Dim SpecialHaftara As String = SpecialHaftaraOrMaftir(Hdate, Chool, "מפטיר")
 
         Sparasha = ChangeParashaName(Sparasha, True)
@@ -90,7 +90,7 @@ Partial Public Module ModHebDate
             Select Case SelMinhag
                 Case "אשכנזים", "Askenazim", "Ashknaz"
                     Select Case TextLanguage
-                        Case 1
+                        Case cLanguage.Hebrew
                             Haf = Trim(HaftaraView(RowIdx)("Haftara Ashknaz").ToString)
                         Case Else
                             Haf = Trim(HaftaraView(RowIdx)("Haftara Ashknaz Eng").ToString)
@@ -101,7 +101,7 @@ Partial Public Module ModHebDate
                     ' Ashkenaz text is used.
                     If Trim(HaftaraView(RowIdx)("Haftara Sepharad").ToString) = "=" Then
                         Select Case TextLanguage
-                            Case 1
+                            Case cLanguage.Hebrew
                                 Haf = Trim(HaftaraView(RowIdx)("Haftara Ashknaz").ToString)
 
                             Case Else
@@ -109,7 +109,7 @@ Partial Public Module ModHebDate
                         End Select
                     Else
                         Select Case TextLanguage
-                            Case 1
+                            Case cLanguage.Hebrew
                                 Haf = Trim(HaftaraView(RowIdx)("Haftara Sepharad").ToString)
                             Case Else
                                 Haf = Trim(HaftaraView(RowIdx)("Haftara Sepharad Eng").ToString)
@@ -130,7 +130,7 @@ Partial Public Module ModHebDate
             End Select
 
             ' Verses are added only to non-empty Hebrew text. Chabad gets none.
-            If (Haf <> "") And (AddPsukim = True) And (TextLanguage = 1) Then
+            If (Haf <> "") And (AddPsukim = True) And (TextLanguage = cLanguage.Hebrew) Then
                 Select Case SelMinhag
                     Case "אשכנזים", "Askenazim", "Ashknaz"
                         Haf = Haf & " " & Trim(HaftaraView(RowIdx)("Pasuq Ashknaz").ToString)

@@ -55,7 +55,7 @@ Partial Public Module ModHebDate
                 If FoundIndex = -1 Then Return OKRead
                 For index As Short = 1 To KriahCount  ' לולאה לפי מספר הקוראים
                     .Rows.Add() 'יצירת שורה לפי מספר הקוראים
-                    .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1).Replace("שבת", "שביעי")
+                    .Rows(index - 1)("הקורא") = WeekDayNameLang(index, cLanguage.Hebrew).Replace("שבת", "שביעי")
                     .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
                     .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)(index.ToString & "Fc")
                     .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)(index.ToString & "Fp")
@@ -274,8 +274,7 @@ MondayThursdayCheck:
                                     If RunningChag = "חג" Or RunningChag = "חוה^מ" Then JDofRunningDate += 7 Else Exit For
                                 Next
                                 TempGrDate = JdToHebDate(JDofRunningDate, TimeZone)
-                                Dim par As Byte = 1
-                                ParashaSearch = ParashaNoAddition(TempGrDate, Chool, par)
+                                ParashaSearch = ParashaNoAddition(TempGrDate, Chool, cLanguage.Hebrew)
                                 ' Replace the "בשבת" forms before the bare ones, or "שמ״ת בשבת"
                                 ' would turn into "זאת הברכה בשבת" and not be found.
                                 ParashaSearch = ParashaSearch.Replace("שמ״ת בשבת", "זאת הברכה")
@@ -294,7 +293,7 @@ MondayThursdayCheck:
                     For index As Short = 1 To KriahCount ' לולאה לפי מספר הקוראים
                         .Rows.Add() 'יצירת שורה לפי מספר הקוראים
                         .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
-                        .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1)
+                        .Rows(index - 1)("הקורא") = WeekDayNameLang(index, cLanguage.Hebrew)
                         ' Monday and Thursday readings use the columns prefixed with "H".
                         .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Fc").ToString 'FC. מתחיל פרק לפי מנהג אשכנז
                         .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)("H" & index.ToString & "Fp").ToString 'FP. מתחיל פסוק לפי מנהג אשכנז
@@ -304,7 +303,7 @@ MondayThursdayCheck:
                 Else
                     For index As Short = 1 To KriahCount ' לולאה לפי מספר הקוראים
                         .Rows.Add() 'יצירת שורה לפי מספר הקוראים
-                        .Rows(index - 1)("הקורא") = WeekDayNameLang(index, 1).Replace("שבת", "שביעי")
+                        .Rows(index - 1)("הקורא") = WeekDayNameLang(index, cLanguage.Hebrew).Replace("שבת", "שביעי")
                         .Rows(index - 1)("חומש") = GetChumash(KriahView, FoundIndex, index.ToString, Eng)
                         .Rows(index - 1)("מפרק") = KriahView.Item(FoundIndex)(index.ToString & "Fc")  'FC. מתחיל פרק לפי מנהג אשכנז
                         .Rows(index - 1)("מפסוק") = KriahView.Item(FoundIndex)(index.ToString & "Fp") 'FP. מתחיל פסוק לפי מנהג אשכנז
