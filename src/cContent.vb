@@ -81,7 +81,7 @@ Public Class cContent
             For Zr = 0 To dtZmanim.Rows.Count - 1
                 Dim SP As CSS.PlaceProperties = TP
                 If dtZmanim.Rows(Zr)("SpecialLoaction").ToString = "True" Then SP = NameToLocationProperties(dtZmanim.Rows(Zr)("Hebrew"), dtZmanim.Rows(Zr)("Region").ToString, False, dtLocations)
-                If SelDllClock = 2 Then SP.nSummer = AutoSummerTime(NJD, SP) Else SP.nSummer = SelDllClock
+                If SelDllClock = cClock.Auto Then SP.nSummer = AutoSummerTime(NJD, SP) Else SP.nSummer = SelDllClock
 
                 If dtZmanim.Rows(Zr)("ZmanDisplay") Then
                     JdRow += 1 : .Rows.Add()
@@ -126,7 +126,7 @@ Public Class cContent
                         Dim RoundStr As String = R("RoundRule").ToString
                         ' Summer time is taken from the zman's own moment, so a time that falls
                         ' after a clock change gets that day's offset.
-                        If SelDllClock = 2 Then SP.nSummer = AutoSummerTime(UTtimeArr(Zr), SP) Else SP.nSummer = SelDllClock
+                        If SelDllClock = cClock.Auto Then SP.nSummer = AutoSummerTime(UTtimeArr(Zr), SP) Else SP.nSummer = SelDllClock
                         Dim Text As String = R("Text").ToString
                         If Text <> "" Then Text = Text & " "
                         Dim Zman As String = Text & JdToZman(UTtimeArr(Zr), SP, R("ViewOption"), R("Lang"), "אשכנז", Detailes, RoundStr)
@@ -219,7 +219,7 @@ Public Class cContent
 
             ' nSummer is reassigned each day, so later days see the updated value.
             Day_NJD = HebDateToJd(HebrewDate(Yy, Mm, Dy, 12), TP.nTimeZone + TP.nSummer)
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
             ' The name gets the first day's clock name and, if it differs on the last day, both
             ' joined with " && ".
             If Dy = 1 Then SumerName = sSummerClockName(TP.nSummer, TextLanguage)
@@ -301,7 +301,7 @@ Public Class cContent
         If TextLanguage <> 1 Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = Gim(Yy, True) & " " & TP.HebName
 
-        If SelDllClock = 2 Then _
+        If SelDllClock = cClock.Auto Then _
            If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
            Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
@@ -320,7 +320,7 @@ Public Class cContent
             ' then 1 to Ye + 31; no row shows 0.
             DT.Rows(Jr - 1)(0) = CType(i + If(i < 0, 0, 1), Short) ' adding 1 because there is no day zero
             Day_NJD = Start_JD + i
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
 
             CalculateZmanim(Day_NJD, dtZmanim, TP, dtLocations, -1)
             DataLineCaption(Jr, dtZmanim, TP, DT, TextLanguage, dtLocations, Day_NJD, ShortTimeString)
@@ -370,7 +370,7 @@ Public Class cContent
         If TextLanguage <> 1 Then DT.TableName = Str(Yy) & "-" & Str(EndHd.Year) & "_" & TP.EngName _
         Else DT.TableName = Gim(Yy) & "-" & Gim(EndHd.Year) & "_" & TP.HebName
 
-        If SelDllClock = 2 Then _
+        If SelDllClock = cClock.Auto Then _
            If TextLanguage <> 1 Then DT.TableName &= " Summer_Winter" _
            Else DT.TableName &= " קיץ_וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
@@ -412,7 +412,7 @@ Public Class cContent
             If Not onlyShabatot Or JdToDay(Day_NJD, TP.nTimeZone + TP.nSummer) = 7 Then
                 DT.Rows.Add()
                 iLines += 1
-                If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
+                If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
                 CalculateZmanim(Day_NJD, dtZmanim, TP, dtLocations, -1)
                 DT.Rows(iLines - 1)(0) = iLines
                 DataLineCaption(iLines, dtZmanim, TP, DT, TextLanguage, dtLocations, Day_NJD, ShortTimeString, bAtLeastOneValueForTommorow, ValueForTommorowStr)
@@ -449,7 +449,7 @@ Public Class cContent
         Else DT.TableName = "שנת " & Yy.ToString & " " & TP.HebName
 
 
-        If SelDllClock = 2 Then If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
+        If SelDllClock = cClock.Auto Then If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
                         Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
 
@@ -467,7 +467,7 @@ Public Class cContent
                 DT.Rows(iRow - 1)(0) = Format(Dy, "00") & "/" & LmonthNameEng(Mm)
                 ' LDTNJD fills LD_NJD for the given civil date.
                 LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, 12)
-                If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
+                If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
 
                 CalculateZmanim(LD_NJD, dtZmanim, TP, dtLocations, -1)
                 DataLineCaption(iRow, dtZmanim, TP, DT, TextLanguage, dtLocations, LD_NJD, ShortTimeString)
@@ -561,7 +561,7 @@ Public Class cContent
             DT.Rows.Add()
             Dim L As CSS.PlaceProperties = LocationByRowView(dtLocations.DefaultView(i))
 
-            If SelDllClock = 2 Then L.nSummer = AutoSummerTime(NJD, L) Else L.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then L.nSummer = AutoSummerTime(NJD, L) Else L.nSummer = SelDllClock
             Dim SumerName As String = ""
             Select Case L.nSummer
                 ' Only nSummer values 0 and 1 get a (ח) or (ק) mark.
@@ -649,7 +649,7 @@ Public Class cContent
             Dim sErrList As String = ""
             Dim L As CSS.PlaceProperties = NameToLocationProperties(Sname, Rname, False, dtLocations, True, bError, sErrList)
             DT.Rows(i)(0) = L.EngName
-            If SelDllClock = 2 Then L.nSummer = AutoSummerTime(NJD, L) Else L.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then L.nSummer = AutoSummerTime(NJD, L) Else L.nSummer = SelDllClock
             If L.EngName = "London" Then L.EngName = L.EngName
             CalculateZmanim(NJD, dtZmanim, L, dtLocations, -1)
             DataLineCaption(i + 1, dtZmanim, L, DT, 1, dtLocations, NJD, ShortTimeString)
@@ -684,7 +684,7 @@ Public Class cContent
             DT.Rows(WeekDay - 1)(0) = WeekDayNameLang(WeekDay, TextLanguage)
             Day_NJD = FDay_NJD + WeekDay - 1
 
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Day_NJD, TP) Else TP.nSummer = SelDllClock
             CalculateZmanim(Day_NJD, dtZmanim, TP, dtLocations, -1)
             DataLineCaption(WeekDay, dtZmanim, TP, DT, TextLanguage, dtLocations, Day_NJD, ShortTimeString)
         Next
@@ -731,7 +731,7 @@ Public Class cContent
         For I As Short = 1 To 7 ' Day
             Dim JD As Double = FDay_NJD + I - 1
 
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
             CalculateZmanim(JD, dtZmanim, TP, dtLocations, -1)
             ' The row count equals the number of displayed zmanim, so Arr(J) lines up with the row
             ' J whose name was written above.
@@ -766,7 +766,7 @@ Public Class cContent
             Else
                 TP = SP
             End If
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(UTtimeArr(Zr), TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(UTtimeArr(Zr), TP) Else TP.nSummer = SelDllClock
 
             If Rd("ZmanDisplay") Then
                 JdRow += 1
@@ -826,7 +826,7 @@ Public Class cContent
             End If
             ' Summer time is set for every dtZmanim row, displayed or not, because TP is reset
             ' from SP or the special location on each pass.
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(UTtimeArr(Zr), TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(UTtimeArr(Zr), TP) Else TP.nSummer = SelDllClock
 
             If Rd("ZmanDisplay") Then
                 JdRow += 1
@@ -940,7 +940,7 @@ Public Class cContent
             Dim s As String = JdToZman(Nj + 0.25, TP, "Hebrew/Day && Month && Year")
             Dim MName As String = HebMonthNameHeb(1, Nt * 3 + 1)
             DT.Rows(Nt)(0) = MName : DT.Rows(Nt)(1) = d : DT.Rows(Nt)(2) = s : DT.Rows(Nt)(3) = StringM
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Nj, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Nj, TP) Else TP.nSummer = SelDllClock
             DT.Rows(Nt)(4) = JdToZman(Nj - MoladotTimeHef(Nj, SelMoladotTimeMode), TP, "Time/24h Closest minute")
             Nt += 1
         Loop Until Nt = 4
@@ -974,7 +974,7 @@ Public Class cContent
 
             Dim Day As Short = JdToDay(Nj + 0.25, 2)
             Dim d As String = WeekDayNameLang(Day, 1)
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Nj, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Nj, TP) Else TP.nSummer = SelDllClock
             Dim s As String = JdToZman(Nj + 0.25, TP, "Hebrew/Day && Month && Year")
             Dim MName As String = HebMonthNameHeb(1, Nt * 3 + 1)
             DT.Rows(Nt)(0) = MName : DT.Rows(Nt)(1) = d : DT.Rows(Nt)(2) = s : DT.Rows(Nt)(3) = StringM
@@ -1073,7 +1073,7 @@ Public Class cContent
                 ' DeltaT seconds.
                 Dim Day_NJD As Double = HebDateToJd(HebrewDate(Yy, Ic, 3, 12), TP.nTimeZone)
                 Dim Moled As Double = Molad(Day_NJD, "Molad") - DeltaT(Day_NJD) / 86400
-                If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(Moled, TP) Else TP.nSummer = SelDllClock
+                If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Moled, TP) Else TP.nSummer = SelDllClock
                 Dim sTime As String = JdToZman(Moled, TP, "Time/24h Closest minute")
                 sTime = WeekDayNameLang(JdToDay(Moled, TP.nSummer + TP.nTimeZone), TextLanguage) & " " & sTime & " " & Ldate(Moled, TP.nTimeZone, TP.nSummer, "dd/mmm")
 
@@ -1171,7 +1171,7 @@ Public Class cContent
             RaiseEvent ProgressStage(Dy, Mn, True)
             DT.Rows.Add() : DT.Rows(Dy - 1)(0) = Dy
             LDTNJD(LD_NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, 12)
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(LD_NJD, TP) Else TP.nSummer = SelDllClock
             If Dy = 1 Then StringSumer = sSummerClockName(TP.nSummer, TextLanguage)
             If Dy = Mn Then
                 If StringSumer <> sSummerClockName(TP.nSummer, TextLanguage) Then StringSumer &= " && " & sSummerClockName(TP.nSummer, TextLanguage)
@@ -1212,7 +1212,7 @@ Public Class cContent
         End Try
         If TextLanguage = 1 Then CaptionStr = "פרשה" Else CaptionStr = "Parasha"
         SetColumnsTable(DT, dtZmanim, CaptionStr)
-        If SelDllClock = 2 Then _
+        If SelDllClock = cClock.Auto Then _
            If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
            Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
@@ -1350,7 +1350,7 @@ Public Class cContent
                                     Case 3 : Tp = ModAstroFunction.PlaceDataByNumber(25) : bTz.ConsiderLocationAlt = CheckState.Unchecked
 
                                 End Select
-                                If SelDllClock = 2 Then Tp.nSummer = AutoSummerTime(Nj, Tp) Else Tp.nSummer = SelDllClock
+                                If SelDllClock = cClock.Auto Then Tp.nSummer = AutoSummerTime(Nj, Tp) Else Tp.nSummer = SelDllClock
                                 If Dy = 2 And Mt = 1 Then Dy = Dy
                                 ' Entry comes from the previous day (Nj - 1). On a Sunday, or on
                                 ' day 2 of month 1, entry uses the nightfall time because the day
@@ -1424,7 +1424,7 @@ Public Class cContent
         Dim Ar As Single, H As Double, D As Double, Az As Single, Hr As Single, Yy As Short, Mm As Integer, Yo As Integer, Ht As String, Ss As Integer
 
         Dim Dt As New DataTable
-        If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
+        If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
 
         With Dt
             .Columns.Add(" ") : .Columns.Add("  ") : .Columns.Add("   ") : .Columns.Add("     ")
@@ -1564,7 +1564,7 @@ Public Class cContent
             Else
                 TP = SP
             End If
-            If SelDllClock = 2 Then TP.nSummer = AutoSummerTime(UTtimeArr(i), TP) Else TP.nSummer = SelDllClock
+            If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(UTtimeArr(i), TP) Else TP.nSummer = SelDllClock
             If Rd("ZmanDisplay") Then
                 Ns += 1
                 Dim Detailes As String = Rd("Details").ToString
