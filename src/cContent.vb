@@ -65,13 +65,13 @@ Public Class cContent
         ' Returns Nothing unless Password equals the expected key.
         If Password <> &H10000000000 Then Return Nothing
         If dtZmanim Is Nothing Then Return Nothing
-        If TextLanguage <> 1 Then DT.TableName = " for " & TP.EngName Else DT.TableName = " ל" & TP.HebName
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = " for " & TP.EngName Else DT.TableName = " ל" & TP.HebName
         ' CalculateZmanim fills UTtimeArr with one entry per dtZmanim row. It must run before any
         ' UTtimeArr(Zr) read below.
         CalculateZmanim(NJD, dtZmanim, TP, dtLocations, -1)
 
         With DT
-            If TextLanguage <> 1 Then
+            If TextLanguage <> cLanguage.Hebrew Then
                 .Columns.Add("Name") : .Columns.Add("Time")
             Else
                 .Columns.Add("שם") : .Columns.Add("זמן")
@@ -103,11 +103,11 @@ Public Class cContent
 
         If Password <> &H10000000000 Then Return Nothing
         If dtZmanim Is Nothing Then Return Nothing
-        If TextLanguage <> 1 Then DT.TableName = TP.EngName Else DT.TableName = TP.HebName
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = TP.EngName Else DT.TableName = TP.HebName
         CalculateZmanim(NJD, dtZmanim, TP, dtLocations, -1)
 
         With DT
-            If TextLanguage <> 1 Then
+            If TextLanguage <> cLanguage.Hebrew Then
                 .Columns.Add("Name") : .Columns.Add("Time")
             Else
                 .Columns.Add("שם") : .Columns.Add("זמן")
@@ -204,17 +204,17 @@ Public Class cContent
 
         If Password <> &H4000000000000 Then Return Nothing
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
-        If TextLanguage <> 1 Then DT.TableName = HebMonthNameFrench(Yy, Mm) & Str(Yy) & " " & TP.EngName _
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = HebMonthNameFrench(Yy, Mm) & Str(Yy) & " " & TP.EngName _
         Else DT.TableName = HebMonthNameHeb(Yy, Mm) & " " & Gim(Yy) & " " & TP.HebName
 
-        If TextLanguage = 1 Or TextLanguage = 5 Then LineNameStr = "י ו ם" Else LineNameStr = "D a y"
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then LineNameStr = "י ו ם" Else LineNameStr = "D a y"
         SetColumnsTable(DT, dtZmanim, LineNameStr)
 
         ed = HebMonthDaysCount(Yy, Mm)
         For Dy = 1 To ed
             If Dy Mod 5 = 0 Then RaiseEvent ProgressStage(Dy, ed, True)
             DT.Rows.Add()
-            If TextLanguage <> 1 Then DT.Rows(Dy - 1)(0) = Dy _
+            If TextLanguage <> cLanguage.Hebrew Then DT.Rows(Dy - 1)(0) = Dy _
             Else DT.Rows(Dy - 1)(0) = Replace(Gim(Dy, True), "׳", "")
 
             ' nSummer is reassigned each day, so later days see the updated value.
@@ -298,15 +298,15 @@ Public Class cContent
         Dim DT As New DataTable
 
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Hy, Mm, Tz)
-        If TextLanguage <> 1 Then DT.TableName = Str(Yy) & " " & TP.EngName _
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = Gim(Yy, True) & " " & TP.HebName
 
         If SelDllClock = cClock.Auto Then _
-           If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
+           If TextLanguage <> cLanguage.Hebrew Then DT.TableName &= " Summer & Winter Time" _
            Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
 
-        If TextLanguage = 1 Or TextLanguage = 5 Then LineNameStr = "יום בשנה" Else LineNameStr = "day of Year"
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then LineNameStr = "יום בשנה" Else LineNameStr = "day of Year"
         SetColumnsTable(DT, dtZmanim, LineNameStr)
 
         Dim Jr As Integer = 0
@@ -367,11 +367,11 @@ Public Class cContent
         EndHd = JdToHebDate(NJD + SomeDays, TP.nTimeZone)
         StartHD.Year = Yy : StartHD.Month = Mm : StartHD.Day = Day
 
-        If TextLanguage <> 1 Then DT.TableName = Str(Yy) & "-" & Str(EndHd.Year) & "_" & TP.EngName _
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & "-" & Str(EndHd.Year) & "_" & TP.EngName _
         Else DT.TableName = Gim(Yy) & "-" & Gim(EndHd.Year) & "_" & TP.HebName
 
         If SelDllClock = cClock.Auto Then _
-           If TextLanguage <> 1 Then DT.TableName &= " Summer_Winter" _
+           If TextLanguage <> cLanguage.Hebrew Then DT.TableName &= " Summer_Winter" _
            Else DT.TableName &= " קיץ_וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
 
@@ -380,7 +380,7 @@ Public Class cContent
         If SomeDays <= 1 Then SomeDays = 2
 
         Dim LineNameStr As String = ""
-        If TextLanguage = 1 Or TextLanguage = 5 Then LineNameStr = "מס'" Else LineNameStr = "Num"
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then LineNameStr = "מס'" Else LineNameStr = "Num"
         SetColumnsTable(DT, dtZmanim, LineNameStr)
 
         Dim iLines As Integer = 0
@@ -445,15 +445,15 @@ Public Class cContent
 
         If Password <> &H20000000000000 Then Return Nothing
         NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
-        If TextLanguage <> 1 Then DT.TableName = Str(Yy) & " " & TP.EngName _
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = "שנת " & Yy.ToString & " " & TP.HebName
 
 
-        If SelDllClock = cClock.Auto Then If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
+        If SelDllClock = cClock.Auto Then If TextLanguage <> cLanguage.Hebrew Then DT.TableName &= " Summer & Winter Time" _
                         Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
 
-        If TextLanguage = 1 Or TextLanguage = 5 Then LineNameStr = "יום" & vbNewLine & "וחודש" & vbNewLine Else LineNameStr = "Day" & vbNewLine & "and" & vbNewLine & "Month"
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then LineNameStr = "יום" & vbNewLine & "וחודש" & vbNewLine Else LineNameStr = "Day" & vbNewLine & "and" & vbNewLine & "Month"
         SetColumnsTable(DT, dtZmanim, LineNameStr)
 
         Dim Cyc As Integer = 12
@@ -544,7 +544,7 @@ Public Class cContent
         ' Moves NJD by half a day minus Tz hours; with Tz = 2 that is 0.5 - 0.0833 = 0.4167 days.
         NJD += 0.5 - Tz / 24
         Dim DayDate As Date = JdToDate(NJD, 0)
-        DT.TableName = DateToHebDateStr(DayDate, 1)
+        DT.TableName = DateToHebDateStr(DayDate, cLanguage.Hebrew)
         Dim s As String = ""
         Dim Wd As Short = JdToDay(NJD, Tp.nTimeZone)
         Dim s0 As String = Parasha(HebrewDate(Hy, Mm, Dy, 12), False)
@@ -571,7 +571,7 @@ Public Class cContent
             DT.Rows(i)(0) = L.HebName.Replace("Aישראל, ", "") & " " & SumerName
             CalculateZmanim(NJD, dtZmanim, L, dtLocations, -1)
             ' DataLineCaption is 1-based, hence i + 1 for row i.
-            DataLineCaption(i + 1, dtZmanim, L, DT, 1, dtLocations, NJD, ShortTimeString)
+            DataLineCaption(i + 1, dtZmanim, L, DT, cLanguage.Hebrew, dtLocations, NJD, ShortTimeString)
         Next
         Return DT
     End Function
@@ -621,7 +621,7 @@ Public Class cContent
         HD.Year = Hy : HD.Month = Mm : HD.Day = Dy
         NJD += 0.5 - Tz / 24
         Dim DayDate As Date = JdToDate(NJD, 0)
-        DT.TableName = DateToHebDateStr(DayDate, 1)
+        DT.TableName = DateToHebDateStr(DayDate, cLanguage.Hebrew)
         Dim s As String = ""
         Dim Wd As Short = JdToDay(NJD, Tp.nTimeZone)
         Select Case Mode
@@ -629,10 +629,10 @@ Public Class cContent
                 If Wd = 7 Then s = Parasha(HebrewDate(Hy, Mm, Dy, 12), True) _
                 Else s = HebDayDescription(HebrewDate(Hy, Mm, Dy, 12), Wd, True)
             Case 3
-                s = WeekDayNameLang(Wd, 3) & "/"
+                s = WeekDayNameLang(Wd, cLanguage.French) & "/"
                 s &= Dy.ToString & " " & HebMonthNameFrench(Hy, Mm) & "/"
                 Dim dt1 As Date = JdToDate(NJD, Tp.nTimeZone)
-                s &= dt1.Day.ToString & " " & LangLoaziMonthName(dt1.Month, 3)
+                s &= dt1.Day.ToString & " " & LangLoaziMonthName(dt1.Month, cLanguage.French)
         End Select
         If s = "" Then s = "---"
         SetColumnsTable(DT, dtZmanim, s)
@@ -652,7 +652,7 @@ Public Class cContent
             If SelDllClock = cClock.Auto Then L.nSummer = AutoSummerTime(NJD, L) Else L.nSummer = SelDllClock
             If L.EngName = "London" Then L.EngName = L.EngName
             CalculateZmanim(NJD, dtZmanim, L, dtLocations, -1)
-            DataLineCaption(i + 1, dtZmanim, L, DT, 1, dtLocations, NJD, ShortTimeString)
+            DataLineCaption(i + 1, dtZmanim, L, DT, cLanguage.Hebrew, dtLocations, NJD, ShortTimeString)
         Next
         Return DT
     End Function
@@ -671,8 +671,8 @@ Public Class cContent
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
         HD.Year = Yy : HD.Month = Mm : HD.Day = Dy
         Dim s As String = Parasha(HD, IsChool(TP))
-        If TextLanguage <> 1 Then DT.TableName = " Parasha " & s & " - by " : DT.TableName &= " for " & TP.EngName Else DT.TableName = " פרשת " & s & " - לפי לוח " & " ל" & TP.HebName
-        If TextLanguage = 1 Or TextLanguage = 5 Then s = "י ו ם" Else s = "D a y"
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = " Parasha " & s & " - by " : DT.TableName &= " for " & TP.EngName Else DT.TableName = " פרשת " & s & " - לפי לוח " & " ל" & TP.HebName
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then s = "י ו ם" Else s = "D a y"
         SetColumnsTable(DT, dtZmanim, s)
 
         Dim CurrentWD As Short = JdToDay(NJD, TP.nSummer + TP.nTimeZone)
@@ -705,7 +705,7 @@ Public Class cContent
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
         HD.Year = Yy : HD.Month = Mm : HD.Day = Dy
         Dim s As String = Parasha(HD, IsChool(TP))
-        If TextLanguage <> 1 Then DT.TableName = " Parasha " & s & " for " & TP.EngName Else DT.TableName = " פרשת " & s & " ל" & TP.HebName
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = " Parasha " & s & " for " & TP.EngName Else DT.TableName = " פרשת " & s & " ל" & TP.HebName
         Dim LineNameStr As String = " "
         DT.Columns.Add(LineNameStr)
 
@@ -716,7 +716,7 @@ Public Class cContent
             Dim JD As Double = FDay_NJD + WeekDay - 1
             Dim hDate As CSS.Hebrew_Date = JdToHebDate(JD, TP.nSummer + TP.nTimeZone)
             Dim N As String = Gim(hDate.Day, True) & " " & HebMonthNameHeb(hDate.Year, hDate.Month)
-            DT.Columns.Add(WeekDayNameLang(WeekDay, 1) & " " & N)
+            DT.Columns.Add(WeekDayNameLang(WeekDay, cLanguage.Hebrew) & " " & N)
         Next
 
         Dim CountT As Short = -1
@@ -779,7 +779,7 @@ Public Class cContent
                     Zman = JdToZman(UTtimeArr(Zr), TP, Rd("ViewOption"), Rd("Lang"), "אשכנז", Detailes, RoundStr)
                 Else
                     If CheckTodayTomorrow(Rd("Today_Is"), Rd("Tommorow_Is"), JdToCivilDate(JD, TP.nSummer + TP.nTimeZone), TP, JD) Then
-                        Zman = From_1_to_7_Fun(JD, Zr, TP, Detailes, dtZmanim, dtLocations, 1, ShortString, RoundStr)
+                        Zman = From_1_to_7_Fun(JD, Zr, TP, Detailes, dtZmanim, dtLocations, cLanguage.Hebrew, ShortString, RoundStr)
                     Else
                         Zman = ""
                     End If
@@ -841,7 +841,7 @@ Public Class cContent
                     ' The today/tomorrow test uses the zman's own time, while DataColumnCaption
                     ' uses the day's JD.
                     If CheckTodayTomorrow(Rd("Today_Is"), Rd("Tommorow_Is"), JdToCivilDate(UTtimeArr(Zr), TP.nSummer + TP.nTimeZone), TP, UTtimeArr(Zr)) Then
-                        Zman = From_1_to_7_Fun(JD, Zr, TP, Detailes, dtZmanim, dtLocations, 1, ShortTimeString, RoundStr)
+                        Zman = From_1_to_7_Fun(JD, Zr, TP, Detailes, dtZmanim, dtLocations, cLanguage.Hebrew, ShortTimeString, RoundStr)
                     Else
                         Zman = ""
                     End If
@@ -870,7 +870,7 @@ Public Class cContent
     ''' </summary>
     Public Function sSummerClockName(ByVal i As Byte, ByVal TextLanguage As Byte) As String
         Dim SummerName As String = ""
-        If TextLanguage <> 1 Then
+        If TextLanguage <> cLanguage.Hebrew Then
             If i = 0 Then SummerName = "Winter Time"
             If i = 1 Then SummerName = "Summer Time"
         Else
@@ -903,7 +903,7 @@ Public Class cContent
             End Select
             TP.nSummer = AutoSummerTime(Nj, TP)
             Dim Wd As Short = JdToDay(Nj, TP.nTimeZone + TP.nSummer)
-            Dim WdName As String = "יום " & WeekDayNameLang(Wd, 1)
+            Dim WdName As String = "יום " & WeekDayNameLang(Wd, cLanguage.Hebrew)
             Dim HebDate As String = JdToZman(Nj, TP, "Hebrew/Day && Month && Year")
             Dim CivDate As String = JdToZman(Nj, TP, "Civil/Day && Month && Year")
             Dim JdTime As String = JdToTime(Nj, TP.nTimeZone + TP.nSummer, "HH:mm:ss")
@@ -936,7 +936,7 @@ Public Class cContent
             Dim StringM As String = Format(Hr, "00 שעות") & " " & Format(cp, "0000 חלקים")
 
             Dim Day As Short = JdToDay(Nj + 0.25, 2)
-            Dim d As String = WeekDayNameLang(Day, 1)
+            Dim d As String = WeekDayNameLang(Day, cLanguage.Hebrew)
             Dim s As String = JdToZman(Nj + 0.25, TP, "Hebrew/Day && Month && Year")
             Dim MName As String = HebMonthNameHeb(1, Nt * 3 + 1)
             DT.Rows(Nt)(0) = MName : DT.Rows(Nt)(1) = d : DT.Rows(Nt)(2) = s : DT.Rows(Nt)(3) = StringM
@@ -973,7 +973,7 @@ Public Class cContent
             Dim StringM As String = Format(Hr, "00 שעות") & " " & Format(cp, "0000 חלקים") & " " & Format(ch, "00 רגעים")
 
             Dim Day As Short = JdToDay(Nj + 0.25, 2)
-            Dim d As String = WeekDayNameLang(Day, 1)
+            Dim d As String = WeekDayNameLang(Day, cLanguage.Hebrew)
             If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(Nj, TP) Else TP.nSummer = SelDllClock
             Dim s As String = JdToZman(Nj + 0.25, TP, "Hebrew/Day && Month && Year")
             Dim MName As String = HebMonthNameHeb(1, Nt * 3 + 1)
@@ -991,8 +991,8 @@ Public Class cContent
 
         Dim HD As New DataTable
         With HD
-            If TextLanguage <> 1 Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
-            If TextLanguage <> 1 Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" Week day") : _
+            If TextLanguage <> cLanguage.Hebrew Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
+            If TextLanguage <> cLanguage.Hebrew Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" Week day") : _
                .Columns.Add(" Hours") : .Columns.Add(" Chalakim") _
             Else .Columns.Add(" ") : .Columns.Add(" חודש") : .Columns.Add(" יום") : _
                 .Columns.Add(" שעה") : .Columns.Add(" חלקים")
@@ -1005,8 +1005,8 @@ Public Class cContent
                 Dim Dd, Hr, Cp As Integer, Ch As Double
                 Dim d, m As String
                 MoladLuah(Yy, Ic, Dd, Hr, Cp, Ch)
-                If TextLanguage <> 1 Then d = WeekDayNameLang(Int(Dd), TextLanguage) : m = HebMonthNameFrench(Yy, Ic) _
-                Else d = WeekDayNameLang(Int(Dd), 1) : m = HebMonthNameHeb(Yy, Ic)
+                If TextLanguage <> cLanguage.Hebrew Then d = WeekDayNameLang(Int(Dd), TextLanguage) : m = HebMonthNameFrench(Yy, Ic) _
+                Else d = WeekDayNameLang(Int(Dd), cLanguage.Hebrew) : m = HebMonthNameHeb(Yy, Ic)
 
                 If m = "מרחשוון" Then m = "חשוון"
                 If m = "מנחם אב" Then m = "אב"
@@ -1026,8 +1026,8 @@ Public Class cContent
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
         Dim HD As New DataTable
         With HD
-            If TextLanguage <> 1 Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
-            If TextLanguage <> 1 Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" D/N") : .Columns.Add(" Week day") : _
+            If TextLanguage <> cLanguage.Hebrew Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
+            If TextLanguage <> cLanguage.Hebrew Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" D/N") : .Columns.Add(" Week day") : _
                .Columns.Add(" Hours") : .Columns.Add(" Mintues") : .Columns.Add(" Chalakim") : .Columns.Add(" New Moon") _
             Else .Columns.Add(" ") : .Columns.Add(" חודש") : .Columns.Add(" עונה") : .Columns.Add(" יום") : _
                 .Columns.Add(" שעה") : .Columns.Add(" דקות") : .Columns.Add(" חלקים") : .Columns.Add(" מולד אמיתי")
@@ -1046,7 +1046,7 @@ Public Class cContent
                 Dim Hr1 As Integer = Hr
                 ' Hours are shifted by 6 and wrap: Hr = 3 becomes 21, and Hr = 10 becomes 4.
                 If Hr < 6 Then Hr1 = Hr + 18 Else Hr1 = Hr - 6
-                If TextLanguage <> 1 Then
+                If TextLanguage <> cLanguage.Hebrew Then
                     If MidnightChangeDay Then
                         DN = "Day"
                         ' With MidnightChangeDay, an hour of 18 or more moves the weekday back
@@ -1063,7 +1063,7 @@ Public Class cContent
                     d = WeekDayNameLang(Int(Dd), TextLanguage) : m = HebMonthNameEng(Yy, Ic)
                 Else
                     DN = If(Hr < 12, "ליל", "יום")
-                    d = WeekDayNameLang(Int(Dd), 1) : m = HebMonthNameHeb(Yy, Ic)
+                    d = WeekDayNameLang(Int(Dd), cLanguage.Hebrew) : m = HebMonthNameHeb(Yy, Ic)
                 End If
 
                 If m = "מרחשוון" Then m = "חשוון"
@@ -1158,10 +1158,10 @@ Public Class cContent
         NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
         Hd = CivilDate(Yy, Mm, Dy, Tz)
 
-        If TextLanguage <> 1 Then DT.TableName = LangLoaziMonthName(Mm, TextLanguage) & " " & Yy.ToString & " " & " for " & TP.EngName _
+        If TextLanguage <> cLanguage.Hebrew Then DT.TableName = LangLoaziMonthName(Mm, TextLanguage) & " " & Yy.ToString & " " & " for " & TP.EngName _
         Else DT.TableName = "חודש " & LangLoaziMonthName(Mm, TextLanguage) & " " & Yy.ToString & " " & " ל" & TP.HebName
 
-        If TextLanguage = 1 Or TextLanguage = 5 Then LineNameStr = "י ו ם" Else LineNameStr = "D a y"
+        If TextLanguage = cLanguage.Hebrew Or TextLanguage = cLanguage.Yiddish Then LineNameStr = "י ו ם" Else LineNameStr = "D a y"
 
         SetColumnsTable(DT, dtZmanim, LineNameStr)
 
@@ -1206,14 +1206,14 @@ Public Class cContent
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yh, Mh, Dh, Tx)
         ' If building the name fails, TableName stays empty and the table is still built.
         Try
-            If TextLanguage <> 1 Then DT.TableName = "Jewish Times for Year: " & Yh.ToString & " " & " for " & TP.EngName _
+            If TextLanguage <> cLanguage.Hebrew Then DT.TableName = "Jewish Times for Year: " & Yh.ToString & " " & " for " & TP.EngName _
             Else DT.TableName = "זמני היום בהלכה לשבתות וחגים לשנת " & Gim(Yh, True) & " " & " ל" & TP.HebName
         Catch ex As Exception
         End Try
-        If TextLanguage = 1 Then CaptionStr = "פרשה" Else CaptionStr = "Parasha"
+        If TextLanguage = cLanguage.Hebrew Then CaptionStr = "פרשה" Else CaptionStr = "Parasha"
         SetColumnsTable(DT, dtZmanim, CaptionStr)
         If SelDllClock = cClock.Auto Then _
-           If TextLanguage <> 1 Then DT.TableName &= " Summer & Winter Time" _
+           If TextLanguage <> cLanguage.Hebrew Then DT.TableName &= " Summer & Winter Time" _
            Else DT.TableName &= " שעון קיץ וחורף" _
         Else DT.TableName &= " " & sSummerClockName(TP.nSummer, TextLanguage)
 
@@ -1333,7 +1333,7 @@ Public Class cContent
                             .Rows.Add() : .Rows(Iu - 1)(0) = Format(Iu, "00")
                             .Rows(Iu - 1)(1) = ModCivilDate.JdToZman(Nj, Tp, "Hebrew/Description && Parasha", TextLang)
                             .Rows(Iu - 1)(2) = Gim(Dy, True) : .Rows(Iu - 1)(3) = ModHebDate.HebMonthNameHeb(Mi, Mt)
-                            .Rows(Iu - 1)(4) = Dc.ToString : .Rows(Iu - 1)(5) = ModCivilDate.LangLoaziMonthName(Mc, 1)
+                            .Rows(Iu - 1)(4) = Dc.ToString : .Rows(Iu - 1)(5) = ModCivilDate.LangLoaziMonthName(Mc, cLanguage.Hebrew)
                             Dim bTz As New CSS.BaseTime : With bTz
                                 ' -0.833 is the standard altitude used for sunset. Only the first
                                 ' place (Ci = 0) takes its own height into account.
@@ -1450,7 +1450,7 @@ Public Class cContent
             Dim Ln As Integer = 1
             ' Rows hold an index in column 0, the Hebrew label in column 1, the value in column 2
             ' and the English label in column 3. Row 0 holds the dates and time instead.
-            .Rows.Add() : .Rows(0)(2 + Ln) = Ldate(JD, TP.nTimeZone, TP.nSummer, "") & " " & WeekDayNameLang(JdToDay(JD, TP.nTimeZone + TP.nSummer), 1)
+            .Rows.Add() : .Rows(0)(2 + Ln) = Ldate(JD, TP.nTimeZone, TP.nSummer, "") & " " & WeekDayNameLang(JdToDay(JD, TP.nTimeZone + TP.nSummer), cLanguage.Hebrew)
             .Rows(0)(1 + Ln) = JdToZman(JD, TP, "Time/24h with seconds") & " " : .Rows(0)(0 + Ln) = Gim(Yo, True) & " " & HebMonthNameHeb(Ss, Mm) & " " & Gim(Ss, True) & " "
             .Rows.Add() : .Rows(1)(2 + Ln) = " Time Difference" : .Rows(1)(1 + Ln) = TP.nTimeZone & " Hours " : .Rows(1)(0 + Ln) = " הפרש מגריניץ "
             .Rows.Add() : .Rows(2)(2 + Ln) = " Longitude Degree" : .Rows(2)(1 + Ln) = Format(TP.nLongitude, "####.###") & " " : .Rows(2)(0 + Ln) = " מעלת האורך "
