@@ -199,7 +199,7 @@ Public Class cContent
     Public Function Content_HebrewMonth(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                                 ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim DT As New DataTable
-        Dim Mt, Dy, sd, ed As Short, Day_NJD As Double, ChangeSummer As Byte = 0, Mm, Yy As Short, Tz As Single
+        Dim Dy, ed As Short, Day_NJD As Double, Mm, Yy As Short, Tz As Single
         Dim SumerName As String = "", LineNameStr As String = ""
 
         If Password <> &H4000000000000 Then Return Nothing
@@ -244,7 +244,6 @@ Public Class cContent
     Public Function Content_HebrewYear_French(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, _
                          ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim JD_NJD As Double, Mm As Integer, Hy As Short = 0, Mx As Integer, Dy As Short, Yy As Short, Mn As Short, Tz As Single
-        Dim SumerName As String = ""
 
         If Password <> &H40000000000000 Then Return Nothing
         Dim DT As New DataTable
@@ -403,7 +402,6 @@ Public Class cContent
                 End Select
             Next
         End If
-        Dim CurrentWD As Short = JdToDay(NJD, TP.nTimeZone + TP.nSummer)
         Dim bAtLeastOneValueForTommorow As Boolean = False
         Dim ValueForTommorowStr As String = ""
 
@@ -441,7 +439,7 @@ Public Class cContent
     Public Function Content_GregorianYear(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                     ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim DT As New DataTable
-        Dim LD_NJD As Double, LineNameStr As String = "", Dy As Short, Mm As Short, Mn As Short, Yy As Short, Tz As Single
+        Dim LD_NJD As Double, LineNameStr As String = "", Dy As Short, Mm As Short, Yy As Short, Tz As Single
 
         If Password <> &H20000000000000 Then Return Nothing
         NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
@@ -482,7 +480,7 @@ Public Class cContent
     ''' location, and an empty row. For Ye = 354 that is offsets 0 to 357, or 52 blocks.
     ''' </summary>
     Public Function Content_Yearly_Chabad(ByVal NJD As Double, ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim YearStartDate As Double, YearLastDate As Double, TempDate As Double, Ye As Short, LMonth As Short, Yo As Short, Mo As Short, Td As Short, Tx As Short
+        Dim YearStartDate As Double, YearLastDate As Double, Ye As Short, Yo As Short, Mo As Short, Td As Short
         Dim DT As New DataTable, Xx As Single
         Dim Tp As CSS.PlaceProperties = PlaceDataByNumber(0)
         NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Yo, Mo, Td, Xx)
@@ -546,7 +544,6 @@ Public Class cContent
         Dim DayDate As Date = JdToDate(NJD, 0)
         DT.TableName = DateToHebDateStr(DayDate, cLanguage.Hebrew)
         Dim s As String = ""
-        Dim Wd As Short = JdToDay(NJD, Tp.nTimeZone)
         Dim s0 As String = Parasha(HebrewDate(Hy, Mm, Dy, 12), False)
         Dim s1 As String = Parasha(HebrewDate(Hy, Mm, Dy, 12), True)
         s = s0
@@ -555,7 +552,6 @@ Public Class cContent
         If s = "" Then s = "---"
         SetColumnsTable(DT, dtZmanim, s)
 
-        Dim NJDstart As Double = NJD - JdToDay(NJD, Tp.nSummer + Tp.nTimeZone) + 1
         Dim i As Short
         For i = 0 To dtLocations.DefaultView.Count - 1
             DT.Rows.Add()
@@ -638,7 +634,6 @@ Public Class cContent
         SetColumnsTable(DT, dtZmanim, s)
 
 
-        Dim NJDstart As Double = NJD - JdToDay(NJD, Tp.nSummer + Tp.nTimeZone) + 1
         Dim i As Short
         ' 22 entries give an upper bound of (22 - 2) / 2 = 10, so 11 rows.
         For i = 0 To CType((Txt.Length - 2) / 2, Short)
@@ -663,7 +658,7 @@ Public Class cContent
     ''' </summary>
     Public Function Content_Weekly(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim FirstDayStartJD As Double, HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
         Dim DT As New DataTable
 
         If Password <> &H20000000000000 Then Return Nothing
@@ -697,7 +692,7 @@ Public Class cContent
     ''' </summary>
     Public Function Content_Weekly_Privolia(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim FirstDayStartJD As Double, HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
         Dim DT As New DataTable
 
         If Password <> &H20000000000000 Then Return Nothing
@@ -932,7 +927,6 @@ Public Class cContent
             ' An hour has 1080 chalakim; for Tz = 0.3 this gives 7.2 hours, so Hr = 7 and cp =
             ' 7776 Mod 1080 = 216.
             Dim Hr As Short = Int(24 * Tz) : Dim cp As Short = CLng(24 * Tz * 1080) Mod 1080
-            Dim ch As Short = CLng(24 * Tz * 1080 * 76) Mod 76
             Dim StringM As String = Format(Hr, "00 שעות") & " " & Format(cp, "0000 חלקים")
 
             Dim Day As Short = JdToDay(Nj + 0.25, 2)
@@ -986,7 +980,7 @@ Public Class cContent
 
 
     Public Function Content_Moladot_Classic(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte) As System.Data.DataTable
-        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short, LineLanguage As String = ""
+        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
 
         Dim HD As New DataTable
@@ -1021,7 +1015,7 @@ Public Class cContent
     ''' Cp is split into minutes at 18 chalakim each: Cp = 500 gives Mn = 27 and Ch = 14.
     ''' </summary>
     Public Function Content_Moladot(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, ByVal MidnightChangeDay As Boolean) As System.Data.DataTable
-        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short, LineLanguage As String = ""
+        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
 
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
         Dim HD As New DataTable
@@ -1088,7 +1082,7 @@ Public Class cContent
     ''' Year facts shown in 11 single-column rows.
     ''' </summary>
     Public Function Content_YearData(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties) As System.Data.DataTable
-        Dim M As Integer, Yh As Short, StartJD As Double, EndJD As Double, HD As New DataTable, sExceptionString As String
+        Dim M As Integer, StartJD As Double, EndJD As Double, HD As New DataTable
         Dim Hy As Short, Mh As Short, Dh As Short, Tz As Single
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Mh, Dh, Tz)
         StartJD = HebDateToJd(HebrewDate(Hy, 1, 1, Tz), TP.nTimeZone + TP.nSummer)
@@ -1130,7 +1124,6 @@ Public Class cContent
                 ' Each Add(10) puts 10 in the only column; every row is overwritten below.
                 .Rows.Add(10)
             Next
-            Dim c As Short = .Columns.Count
             .Rows(0)(0) = " שנת " & Gim(Hy, True) & " " & SignYear(Hy) & " "
             .Rows(1)(0) = " " & Hy & " שנים מבריאת העולם "
             .Rows(2)(0) = " " & YomInYear & " "
@@ -1152,7 +1145,7 @@ Public Class cContent
     Public Function Content_GregorianMonth(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                                ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim LineNameStr As String = "", LD_NJD As Double, Mn As Short, Dy As Short = 0, Mm As Short, Yy As Short, Tz As Single, DT As New DataTable
-        Dim StringSumer As String = "", LSumer As String = "", Hd As CSS.Civil_Date
+        Dim StringSumer As String = "", Hd As CSS.Civil_Date
 
         If Password <> &H10000000000000 Then Return Nothing
         NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
@@ -1289,9 +1282,9 @@ Public Class cContent
     ''' year after. Each place fills a column pair: entry at 6 + Ci * 2 and exit at 7 + Ci * 2.
     ''' </summary>
     Public Function Content_Shabatot_Chagim_CandlesLight_4_Cities(ByVal NJD As Double, ByVal Password As Long, ByVal TextLang As Byte) As System.Data.DataTable
-        Dim Tp As CSS.PlaceProperties, Hn As String = "", Dy As Short, Nj As Double, Hy As Short, Mh As Short, Dh As Short
+        Dim Tp As CSS.PlaceProperties, Dy As Short, Nj As Double, Hy As Short, Mh As Short, Dh As Short
         Dim Yc As Short, Mc As Short, Dc As Short, Dx As Single
-        Dim Mt As Integer, Mp As Short, Mx As Short, Mb As Short = 0
+        Dim Mt As Integer, Mp As Short, Mx As Short
 
         NJDTHD(NJD, 2, 0, Hy, Mh, Dh, Dx)
 
@@ -1308,7 +1301,6 @@ Public Class cContent
             .Columns.Add("חיפה" & vbNewLine & "כניסה") : .Columns.Add("חיפה" & vbNewLine & "יציאה") : _
             .Columns.Add("ב״ש" & vbNewLine & "כניסה") : .Columns.Add("ב״ש" & vbNewLine & "יציאה")
 
-            Dim BaseNum As Integer = ModHebDate.GetMonthsInYear(Hy)
             Dim Iu As Integer = 0
             Dim ms As Short, ms1 As Short
             Dim BaseHilulatTz As CSS.BaseTime
@@ -1421,7 +1413,7 @@ Public Class cContent
     ' ------------------------------------------------------------------------------
     Public Function Content_Astronomy(ByVal JD As Double, ByVal TP As CSS.PlaceProperties) As System.Data.DataTable
         Dim SunLng As Double, Sun As Single, AppRa As Single, AppDecl As Double, Obl As Double
-        Dim Ar As Single, H As Double, D As Double, Az As Single, Hr As Single, Yy As Short, Mm As Integer, Yo As Integer, Ht As String, Ss As Integer
+        Dim Ar As Single, H As Double, Az As Single, Hr As Single, Mm As Integer, Yo As Integer, Ht As String, Ss As Integer
 
         Dim Dt As New DataTable
         If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
@@ -1598,7 +1590,7 @@ Public Class cContent
         If Password <> &H200000000 Then Exit Sub
         Dim Mm As Integer, Dy As Integer, Nj As Double, Wd As Integer
 
-        Dim CT As Boolean = Not IsChool(SP), Hd As CSS.Hebrew_Date, Ln As Short = 0, S As String = "", hs As Date, ht As Date
+        Dim Hd As CSS.Hebrew_Date, S As String = "", hs As Date, ht As Date
 
         MsgBox("מחייב הפעלת CHABAD.UniZman")
 
