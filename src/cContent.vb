@@ -243,11 +243,11 @@ Public Class cContent
     ''' </summary>
     Public Function Content_HebrewYear_French(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, _
                          ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
-        Dim JD_NJD As Double, Mm As Integer, Hy As Short = 0, Mx As Integer, Dy As Short, Yy As Short, Mn As Short, Tz As Single
+        Dim JD_NJD As Double, Mm As Integer, Hy As Short = 0, Mx As Integer, Dy As Short, Hm As Short, Hd As Short, Tz As Single
 
         If Password <> &H40000000000000 Then Return Nothing
         Dim DT As New DataTable
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Yy, Mn, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, Tz)
         Mx = GetMonthsInYear(Hy)
         Dim Arr() As String = {""}
 
@@ -292,11 +292,11 @@ Public Class cContent
     ''' </summary>
     Public Function Content_HebrewYear(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
-        Dim LineNameStr As String = "", Day_NJD As Double, Hy As Short = 0, Mm As Short, Yy As Short, Tz As Single
+        Dim LineNameStr As String = "", Day_NJD As Double, Hm As Short = 0, Hd As Short, Yy As Short, Tz As Single
         If Password <> &H40000000000000 Then Return Nothing
         Dim DT As New DataTable
 
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Hy, Mm, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Hm, Hd, Tz)
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = Gim(Yy, True) & " " & TP.HebName
 
@@ -481,9 +481,9 @@ Public Class cContent
     ''' </summary>
     Public Function Content_Yearly_Chabad(ByVal NJD As Double, ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
         Dim YearStartDate As Double, YearLastDate As Double, Ye As Short, Yo As Short, Mo As Short, Td As Short
-        Dim DT As New DataTable, Xx As Single
+        Dim DT As New DataTable, Hrs As Single
         Dim Tp As CSS.PlaceProperties = PlaceDataByNumber(0)
-        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Yo, Mo, Td, Xx)
+        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Yo, Mo, Td, Hrs)
 
         Static Finish_Construction_Key As Long = &H4000000000000
         If Password <> Finish_Construction_Key Then Return Nothing
@@ -983,8 +983,8 @@ Public Class cContent
         Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
 
-        Dim HD As New DataTable
-        With HD
+        Dim DT As New DataTable
+        With DT
             If TextLanguage <> cLanguage.Hebrew Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
             If TextLanguage <> cLanguage.Hebrew Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" Week day") : _
                .Columns.Add(" Hours") : .Columns.Add(" Chalakim") _
@@ -1008,7 +1008,7 @@ Public Class cContent
                             .Rows(Ic - 1)(3) = Hr : .Rows(Ic - 1)(4) = Cp
             Next
         End With
-        Return HD
+        Return DT
     End Function
 
     ''' <summary>
@@ -1018,8 +1018,8 @@ Public Class cContent
         Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
 
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
-        Dim HD As New DataTable
-        With HD
+        Dim DT As New DataTable
+        With DT
             If TextLanguage <> cLanguage.Hebrew Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
             If TextLanguage <> cLanguage.Hebrew Then .Columns.Add(" ") : .Columns.Add(" Month") : .Columns.Add(" D/N") : .Columns.Add(" Week day") : _
                .Columns.Add(" Hours") : .Columns.Add(" Mintues") : .Columns.Add(" Chalakim") : .Columns.Add(" New Moon") _
@@ -1075,14 +1075,14 @@ Public Class cContent
                             .Rows(Ic - 1)(4) = Hr1 : .Rows(Ic - 1)(5) = Mn : .Rows(Ic - 1)(6) = Ch : .Rows(Ic - 1)(7) = sTime
             Next
         End With
-        Return HD
+        Return DT
     End Function
 
     ''' <summary>
     ''' Year facts shown in 11 single-column rows.
     ''' </summary>
     Public Function Content_YearData(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties) As System.Data.DataTable
-        Dim M As Integer, StartJD As Double, EndJD As Double, HD As New DataTable
+        Dim M As Integer, StartJD As Double, EndJD As Double, DT As New DataTable
         Dim Hy As Short, Mh As Short, Dh As Short, Tz As Single
         NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Mh, Dh, Tz)
         StartJD = HebDateToJd(HebrewDate(Hy, 1, 1, Tz), TP.nTimeZone + TP.nSummer)
@@ -1116,7 +1116,7 @@ Public Class cContent
         ' Counts whole weeks after lining up the start and end weekdays. For a 354-day year
         ' starting on weekday 2 and ending on weekday 5: (353 + 2 - 5) / 7 = 50.
         Dim Sbtot As Short = (EndJD - StartJD + sWeek1 - sWeek2) / 7
-        With HD
+        With DT
             .TableName = "  "
             .Columns.Add("תכונות השנה")
             Dim i As Short
@@ -1136,7 +1136,7 @@ Public Class cContent
             .Rows(9)(0) = " שנים מהחורבן השני -" & Gim(Hy - 3829, True)
             .Rows(10)(0) = " מנין השטרות -" & Gim(Hy - 3449, True)
         End With
-        Return HD
+        Return DT
     End Function
 
     ''' <summary>
@@ -1413,7 +1413,7 @@ Public Class cContent
     ' ------------------------------------------------------------------------------
     Public Function Content_Astronomy(ByVal JD As Double, ByVal TP As CSS.PlaceProperties) As System.Data.DataTable
         Dim SunLng As Double, Sun As Single, AppRa As Single, AppDecl As Double, Obl As Double
-        Dim Ar As Single, H As Double, Az As Single, Hr As Single, Mm As Integer, Yo As Integer, Ht As String, Ss As Integer
+        Dim Ar As Single, H As Double, Az As Single, Hr As Single, Mm As Integer, Hd As Integer, Ht As String, Hy As Integer
 
         Dim Dt As New DataTable
         If SelDllClock = cClock.Auto Then TP.nSummer = AutoSummerTime(JD, TP) Else TP.nSummer = SelDllClock
@@ -1436,14 +1436,14 @@ Public Class cContent
             Az = Azimuth(H, AppDecl, TP.nLatitude)
             Hr = Altitude(H, AppDecl, TP.nLatitude)
 
-            NJDTHD(JD, TP.nTimeZone, TP.nSummer, Ss, Mm, Yo, Ar)
-            Ht = Gim(Yo, True) & " " & HebMonthNameHeb(Ss, Mm) & " " & Gim(Ss, True)
+            NJDTHD(JD, TP.nTimeZone, TP.nSummer, Hy, Mm, Hd, Ar)
+            Ht = Gim(Hd, True) & " " & HebMonthNameHeb(Hy, Mm) & " " & Gim(Hy, True)
             .TableName = "נתונים אסטרונומיים של השמש ל" & TP.HebName
             Dim Ln As Integer = 1
             ' Rows hold an index in column 0, the Hebrew label in column 1, the value in column 2
             ' and the English label in column 3. Row 0 holds the dates and time instead.
             .Rows.Add() : .Rows(0)(2 + Ln) = Ldate(JD, TP.nTimeZone, TP.nSummer, "") & " " & WeekDayNameLang(JdToDay(JD, TP.nTimeZone + TP.nSummer), cLanguage.Hebrew)
-            .Rows(0)(1 + Ln) = JdToZman(JD, TP, "Time/24h with seconds") & " " : .Rows(0)(0 + Ln) = Gim(Yo, True) & " " & HebMonthNameHeb(Ss, Mm) & " " & Gim(Ss, True) & " "
+            .Rows(0)(1 + Ln) = JdToZman(JD, TP, "Time/24h with seconds") & " " : .Rows(0)(0 + Ln) = Gim(Hd, True) & " " & HebMonthNameHeb(Hy, Mm) & " " & Gim(Hy, True) & " "
             .Rows.Add() : .Rows(1)(2 + Ln) = " Time Difference" : .Rows(1)(1 + Ln) = TP.nTimeZone & " Hours " : .Rows(1)(0 + Ln) = " הפרש מגריניץ "
             .Rows.Add() : .Rows(2)(2 + Ln) = " Longitude Degree" : .Rows(2)(1 + Ln) = Format(TP.nLongitude, "####.###") & " " : .Rows(2)(0 + Ln) = " מעלת האורך "
             .Rows.Add() : .Rows(3)(2 + Ln) = " Latitude Degree" : .Rows(3)(1 + Ln) = Format(TP.nLatitude, "####.###") & " " : .Rows(3)(0 + Ln) = " מעלת הרוחב "
