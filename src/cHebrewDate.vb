@@ -56,8 +56,7 @@ Public Class cHebrewDate
                     Dim MyYearStr As String = Gim(MyHD.Year, True)
                     ' Drops the first two characters of the Gim year text. Text of exactly two
                     ' characters gives an empty year, and shorter text throws.
-                    Dim HebDayTxt = Gim(MyHD.Day, True) & " " & ModHebDate.HebMonthNameHeb(MyHD.Year, MyHD.Month, False) & " " & MyYearStr.Substring(2, MyYearStr.Length - 2) ' standard format day/month/year
-                    Return HebDayTxt
+                    Return Gim(MyHD.Day, True) & " " & ModHebDate.HebMonthNameHeb(MyHD.Year, MyHD.Month, False) & " " & MyYearStr.Substring(2, MyYearStr.Length - 2) ' standard format day/month/year
                 Case Else
                     ' Every language other than Hebrew gets day-month-year with French month
                     ' names.
@@ -115,8 +114,7 @@ Public Class cHebrewDate
         Get
             If Not Password_Is_True Then Return ""
 
-            Dim HaftaraT As String = ModHebDate.HaftaraString(MyHebDate, Minhag, Chool, Language, False)
-            Return HaftaraT
+            Return ModHebDate.HaftaraString(MyHebDate, Minhag, Chool, Language, False)
         End Get
     End Property
 
@@ -157,8 +155,7 @@ Public Class cHebrewDate
             Dim JD As Double = Me.JD(TP.nTimeZone + TP.nSummer)
             Dim Altitude = zConsiderLocationAlt(TP.iHeight, ConsiderLocationAlt)
             Dim JDSunset As Double = ModAstroFunction.Set_Rise_JD(JD, TP, "Sun", Altitude, "Setting", "Nearest")
-            Dim P = ModCivilDate.JdToZman(JDSunset, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
-            Return P
+            Return ModCivilDate.JdToZman(JDSunset, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
         End Get
     End Property
 
@@ -168,8 +165,7 @@ Public Class cHebrewDate
             Dim JD As Double = Me.JD(TP.nTimeZone + TP.nSummer)
             Dim Altitude = zConsiderLocationAlt(TP.iHeight, ConsiderLocationAlt)
             Dim JDSunrise As Double = ModAstroFunction.Set_Rise_JD(JD, TP, "Sun", Altitude, "Rising", "Nearest")
-            Dim P = ModCivilDate.JdToZman(JDSunrise, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
-            Return P
+            Return ModCivilDate.JdToZman(JDSunrise, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
         End Get
     End Property
 
@@ -179,8 +175,7 @@ Public Class cHebrewDate
 
             Dim JD As Double = Me.JD(TP.nTimeZone + TP.nSummer)
             Dim JDMidday As Double = ModAstroFunction.Transit_JD(JD, TP, "Sun", False)
-            Dim P = ModCivilDate.JdToZman(JDMidday, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
-            Return P
+            Return ModCivilDate.JdToZman(JDMidday, TP, "Time/" & TimeOption, 0, "אשכנז", "", "Closest")
         End Get
     End Property
     ''' <summary>
