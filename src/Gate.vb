@@ -36,10 +36,9 @@ Public Class Gate
         Set(value As String)
             mySpecialZmanimFileName = value
             Try
-                Dim A As String = ModFiles.OpenUnicodeTextFile(mySpecialZmanimFileName)
                 ' Lines are split on CR LF only, so a file with bare LF line ends gives a single
                 ' element.
-                ModCalculateZmanim.SpecialZmanimArr = Split(A, vbCrLf)
+                ModCalculateZmanim.SpecialZmanimArr = Split(ModFiles.OpenUnicodeTextFile(mySpecialZmanimFileName), vbCrLf)
 
             Catch ex As Exception
 
@@ -149,11 +148,9 @@ Public Class Gate
     ''' Builds a new zmanim table for the method on every call.
     ''' </summary>
     Function Content_Daily_Times(MyDate As Date, MethodName As String, MasterPlace As CSS.PlaceProperties, TextLanguage As Byte) As DataTable
-        Dim Res As New DataTable
         Dim ZmanimTbl As DataTable = ZmanimTable(MethodName)
         Dim JD As Double = DateToJulDay(MyDate, MasterPlace.nTimeZone)
-        Res = clsContent1.Content_DailyTimes_For_Website(JD, MasterPlace, ZmanimTbl, TextLanguage, dtLocations, 1099511627776L)
-        Return Res
+        Return clsContent1.Content_DailyTimes_For_Website(JD, MasterPlace, ZmanimTbl, TextLanguage, dtLocations, 1099511627776L)
     End Function
 
     Function JulDayToDate(JD As Double, TimeZone As Single) As Date
