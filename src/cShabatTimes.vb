@@ -48,10 +48,10 @@ Public Class cShabatTimes
     Function ShabatStartTime(SelDate As CSS.Civil_Date, myLocation As CSS.PlaceProperties) As TimeSpan
         ' BaseTime is a structure, so this is a copy, and changing ConsiderLocationAlt below does
         ' not touch the shared template.
-        Dim ShabatEndBT As CSS.BaseTime = ModCalculateZmanim.TempSunset
+        Dim SunsetBT As CSS.BaseTime = ModCalculateZmanim.TempSunset
 
-        ShabatEndBT.ConsiderLocationAlt = CboolToThreeStates(myLocation.ConsiderHeightOnSunset)
-        Dim JD As Double = ModCalculateZmanim.CalcBaseTime(ModCivilDate.CivilDateToJD(SelDate, myLocation.nTimeZone), ShabatEndBT, myLocation)
+        SunsetBT.ConsiderLocationAlt = CboolToThreeStates(myLocation.ConsiderHeightOnSunset)
+        Dim JD As Double = ModCalculateZmanim.CalcBaseTime(ModCivilDate.CivilDateToJD(SelDate, myLocation.nTimeZone), SunsetBT, myLocation)
         Return ModCivilDate.NjdToTimeSpan(JD, myLocation).Subtract(TimeSpan.FromMinutes(prMinutesBeforeSunset))
     End Function
     ''' <summary>
@@ -62,9 +62,9 @@ Public Class cShabatTimes
         Return Math.Abs(CInt(bool))
     End Function
     Function SunSetTime(SelDate As CSS.Civil_Date, myLocation As CSS.PlaceProperties) As TimeSpan
-        Dim ShabatEndBT As CSS.BaseTime = ModCalculateZmanim.TempSunset
-        ShabatEndBT.ConsiderLocationAlt = CboolToThreeStates(myLocation.ConsiderHeightOnSunset)
-        Dim JD As Double = ModCalculateZmanim.CalcBaseTime(ModCivilDate.CivilDateToJD(SelDate, myLocation.nTimeZone), ShabatEndBT, myLocation)
+        Dim SunsetBT As CSS.BaseTime = ModCalculateZmanim.TempSunset
+        SunsetBT.ConsiderLocationAlt = CboolToThreeStates(myLocation.ConsiderHeightOnSunset)
+        Dim JD As Double = ModCalculateZmanim.CalcBaseTime(ModCivilDate.CivilDateToJD(SelDate, myLocation.nTimeZone), SunsetBT, myLocation)
         Return ModCivilDate.NjdToTimeSpan(JD, myLocation)
     End Function
 
