@@ -7,7 +7,7 @@ Public Class cContent
     Public Event ProgressStage(ByVal value As Integer, ByVal Max As Integer, ByVal Visible As Boolean)
 
     ''' <summary>
-    ''' SelDllClock = 2 makes summer time be worked out per date with AutoSummerTime; any other
+    ''' SelDllClock = cClock.Auto makes summer time be worked out per date with AutoSummerTime; any other
     ''' value is used directly as nSummer.
     ''' </summary>
     Public Property conSelClock As Byte

@@ -1185,7 +1185,7 @@ E:
         dt0.Rows(1)(3) = Format(PH, "###.00")
         dt0.Rows.Add()
         dt0.Rows(2)(0) = "הזמן המיטבי לצפיה"
-        ' SelDllClock 2 selects AutoSummerTime for the vision time; any other value is used
+        ' SelDllClock = cClock.Auto selects AutoSummerTime for the vision time; any other value is used
         ' directly as the summer offset. Rows 0 and 1 above were written with the nSummer passed
         ' in.
         If SelDllClock = cClock.Auto Then
