@@ -549,53 +549,51 @@ EndFunc:
 
         Dim Ly, Lm, Ld As Short
         Dim Ls As Single
-        ' NJDTLD fills its outputs in the order year, month, day, so here Lm receives the year, Ld
-        ' the month and Ly the day. That makes strLy the day, strLm the month abbreviation and
-        ' StrLd the year, and every format below is built from those. For 5 March 2016,
-        ' "dd-mmm-yyyy" gives "5-MAR-2016".
-        NJDTLD(JD, TimeZone, Summer, Lm, Ld, Ly, Ls)
+        ' strLd is the day, strLm the month abbreviation and strLy the year, and every format
+        ' below is built from those. For 5 March 2016, "dd-mmm-yyyy" gives "5-MAR-2016".
+        NJDTLD(JD, TimeZone, Summer, Ly, Lm, Ld, Ls)
 
         Const Months As String = " DEC NOV OCT SEP AUG JUL JUN MAY APR MAR FEB JAN"
+        Dim strLd As String = Ld.ToString
+        ' The same reversed table as LmonthNameEng.
+        Dim strLm As String = Mid(Months, 50 - Lm * 4, 3)
         Dim strLy As String = Ly.ToString
-        ' The same reversed table as LmonthNameEng, here indexed by Ld, which holds the month.
-        Dim strLm As String = Mid(Months, 50 - Ld * 4, 3)
-        Dim StrLd As String = Lm.ToString
 
         Select Case Format
             Case "יום חודש שנה"
-                Return strLy & " " & LangLoaziMonthName(Ld, LanguageHebrew) & " " & StrLd
+                Return strLd & " " & LangLoaziMonthName(Lm, LanguageHebrew) & " " & strLy
             Case "חודש ושנה"
-                Return LangLoaziMonthName(Ld, LanguageHebrew) & " " & StrLd
+                Return LangLoaziMonthName(Lm, LanguageHebrew) & " " & strLy
             Case "dd-mmm-yyyy"
-                Return strLy & "-" & strLm & "-" & StrLd
+                Return strLd & "-" & strLm & "-" & strLy
 
             Case "dd/mm/yy"
-                ' Lm holds the year, so Mod 100 gives a two-digit year.
-                Dim s As String = strLy & "/" & Strings.Format(Ld, "00") & "/" & Strings.Format(Lm Mod 100, "00")
+                ' Ly holds the year, so Mod 100 gives a two-digit year.
+                Dim s As String = strLd & "/" & Strings.Format(Lm, "00") & "/" & Strings.Format(Ly Mod 100, "00")
                 Return s
             Case "dd-mm-yyyy"
-                Return strLy & "-" & Ld.ToString & "-" & StrLd
+                Return strLd & "-" & Lm.ToString & "-" & strLy
             Case "yyyy-mm-dd"
-                Return StrLd & "-" & Ld.ToString & "-" & strLy
+                Return strLy & "-" & Lm.ToString & "-" & strLd
             Case "mm-dd-yyyy"
-                Return Ld.ToString & "-" & strLy & "-" & StrLd
+                Return Lm.ToString & "-" & strLd & "-" & strLy
             Case "dd-mmm"
-                Return strLy & "-" & strLm
+                Return strLd & "-" & strLm
             Case "mmm-dd-yyyy"
-                Return strLm & "-" & strLy & "-" & StrLd
+                Return strLm & "-" & strLd & "-" & strLy
             Case "mmm-dd"
-                Return strLm & "-" & strLy
+                Return strLm & "-" & strLd
             Case "mmm-yyyy"
-                Return strLm & " " & StrLd
+                Return strLm & " " & strLy
 
         End Select
 
         ' Unmatched formats fall through to day-month-year with the day and month zero-padded, for
         ' example "05-03-2016".
-        strLm = Ld.ToString
-        If Ld < 10 Then strLm = "0" & strLm
-        If Ly < 10 Then strLy = "0" & strLy
-        Return strLy & "-" & strLm & "-" & StrLd
+        strLm = Lm.ToString
+        If Lm < 10 Then strLm = "0" & strLm
+        If Ld < 10 Then strLd = "0" & strLd
+        Return strLd & "-" & strLm & "-" & strLy
 
 
     End Function
