@@ -295,8 +295,8 @@ EndFunc:
     End Function
     Public Function AutoSummerTime(JD As Double, TP As CSS.PlaceProperties) As Short
         Static TempDay As Short
-        Static StartSummer As Double
-        Static EndSummer As Double
+        Static SummerEnds As Double
+        Static SummerBegins As Double
         ' nSummer is forced to 0, so all changeover moments and weekdays are worked out in local
         ' standard time. Using the place's own nSummer would make the rule depend on its own
         ' result.
@@ -314,41 +314,41 @@ EndFunc:
                 ' FindDayInMonth arguments are weekday (1 = Sunday), count from the start (True)
                 ' or end (False), occurrence, month, year and hour. This branch gives the first
                 ' Sunday of April and the last Sunday of October, both at 02:00.
-                EndSummer = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
-                StartSummer = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
+                SummerEnds = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
             Case Region_US, Region_Canada
                 ' Second Sunday of March and first Sunday of November, at 02:00 standard time.
-                EndSummer = FindDayInMonth(1, True, 2, 3, Ly, 2, tz)
-                StartSummer = FindDayInMonth(1, True, 1, 11, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, True, 2, 3, Ly, 2, tz)
+                SummerEnds = FindDayInMonth(1, True, 1, 11, Ly, 2, tz)
             Case Region_Mexico
-                EndSummer = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
-                StartSummer = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
+                SummerEnds = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
             Case Region_Europe
                 ' Last Sunday of March and last Sunday of October.
-                EndSummer = FindDayInMonth(1, False, 1, 3, Ly, 2, tz)
-                StartSummer = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, False, 1, 3, Ly, 2, tz)
+                SummerEnds = FindDayInMonth(1, False, 1, 10, Ly, 2, tz)
             Case "Cairo"
-                Static demoJD1, demoJD2 As Double
-                LDTNJD(demoJD1, TP.nTimeZone, 0, Ly, 4, 30, 2)
-                TempDay = JdToDay(demoJD1, tz.nSummer + tz.nTimeZone)
+                Static April30JD, Sep30JD As Double
+                LDTNJD(April30JD, TP.nTimeZone, 0, Ly, 4, 30, 2)
+                TempDay = JdToDay(April30JD, tz.nSummer + tz.nTimeZone)
                 ' Steps to weekday 6 of the week holding 30 April, and back a week if that lands
                 ' after it. If 30 April is a Wednesday (4), -4 + 6 gives 2 May, which is then
                 ' moved back to 25 April.
-                EndSummer = demoJD1 - TempDay + 6
-                If TempDay < 6 Then EndSummer -= 7
+                SummerBegins = April30JD - TempDay + 6
+                If TempDay < 6 Then SummerBegins -= 7
 
-                LDTNJD(demoJD2, TP.nTimeZone, 0, Ly, 9, 30, 2)
-                TempDay = JdToDay(demoJD2, tz.nSummer + tz.nTimeZone)
+                LDTNJD(Sep30JD, TP.nTimeZone, 0, Ly, 9, 30, 2)
+                TempDay = JdToDay(Sep30JD, tz.nSummer + tz.nTimeZone)
                 ' Same pattern with weekday 5 for the last such day on or before 30 September.
-                StartSummer = demoJD2 - TempDay + 5
-                If TempDay < 5 Then StartSummer -= 7
+                SummerEnds = Sep30JD - TempDay + 5
+                If TempDay < 5 Then SummerEnds -= 7
             Case "Australasia"
-                StartSummer = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
-                EndSummer = FindDayInMonth(1, True, 1, 10, Ly, 2, tz)
+                SummerEnds = FindDayInMonth(1, True, 1, 4, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, True, 1, 10, Ly, 2, tz)
                 ' For these two regions daylight time spans the new year. Inside the two dates the
                 ' result is therefore 0, outside it is 1, and the shared test at the end is
                 ' skipped.
-                If JD > StartSummer And JD < EndSummer Then
+                If JD > SummerEnds And JD < SummerBegins Then
                     Return 0
                 Else : Return 1
                 End If
@@ -356,47 +356,49 @@ EndFunc:
 
             Case Region_Brazil
                 ' Third Sunday of February and first Sunday of November.
-                StartSummer = FindDayInMonth(1, True, 3, 2, Ly, 2, tz)
-                EndSummer = FindDayInMonth(1, True, 1, 11, Ly, 2, tz)
-                If JD > StartSummer And JD < EndSummer Then
+                SummerEnds = FindDayInMonth(1, True, 3, 2, Ly, 2, tz)
+                SummerBegins = FindDayInMonth(1, True, 1, 11, Ly, 2, tz)
+                If JD > SummerEnds And JD < SummerBegins Then
                     Return 0
                 Else : Return 1
                 End If
             Case Region_Israel
                 If Summer2013 = True Then
-                    Dim IsTomor As CSS.Civil_Date
-                    IsTomor = JdToCivilDate(JD, tz.nTimeZone)
-                    Dim StartIsraelSummer As Double = CivilDateToJD(CivilDate(IsTomor.Year, 3, 31, 2), tz.nTimeZone)
+                    Dim CivilDateOfJD As CSS.Civil_Date
+                    CivilDateOfJD = JdToCivilDate(JD, tz.nTimeZone)
+                    Dim StartIsraelSummer As Double = CivilDateToJD(CivilDate(CivilDateOfJD.Year, 3, 31, 2), tz.nTimeZone)
                     TempDay = JdToDay(StartIsraelSummer, tz.nSummer + tz.nTimeZone)
                     ' 31 March minus (weekday + 1) is the Friday before the last Sunday of March.
                     ' If 31 March is a Sunday (1), this gives 29 March; if it is a Friday (6), it
                     ' gives 24 March.
-                    EndSummer = StartIsraelSummer - (TempDay + 1)
+                    SummerBegins = StartIsraelSummer - (TempDay + 1)
 
-                    Dim EndIsraelSummer As Double = CivilDateToJD(CivilDate(IsTomor.Year, 10, 31, 2), tz.nTimeZone)
+                    Dim EndIsraelSummer As Double = CivilDateToJD(CivilDate(CivilDateOfJD.Year, 10, 31, 2), tz.nTimeZone)
                     TempDay = JdToDay(EndIsraelSummer, tz.nSummer + tz.nTimeZone)
                     ' 31 October minus weekday + 1 is the last Sunday of October. If 31 October is
                     ' a Wednesday (4), this gives 28 October.
-                    StartSummer = EndIsraelSummer - TempDay + 1
+                    SummerEnds = EndIsraelSummer - TempDay + 1
 
 
                 Else
                     If NewIsraelSummerTime = True Then
-                        Dim IsTomor As CSS.Civil_Date
-                        IsTomor = JdToCivilDate(JD, tz.nTimeZone)
-                        StartSummer = CivilDateToJD(CivilDate(IsTomor.Year, 3, 31, 2), tz.nTimeZone)
-                        TempDay = JdToDay(StartSummer, tz.nSummer + tz.nTimeZone)
-                        EndSummer = StartSummer - (TempDay + 1)
-                        Dim StartIsraelSummer_New As Double = CivilDateToJD(CivilDate(IsTomor.Year, 10, 1, 2), tz.nTimeZone)
-                        TempDay = JdToDay(StartIsraelSummer_New, tz.nSummer + tz.nTimeZone)
+                        Dim CivilDateOfJD As CSS.Civil_Date
+                        CivilDateOfJD = JdToCivilDate(JD, tz.nTimeZone)
+                        ' SummerEnds holds 31 March here only until the October date below
+                        ' replaces it.
+                        SummerEnds = CivilDateToJD(CivilDate(CivilDateOfJD.Year, 3, 31, 2), tz.nTimeZone)
+                        TempDay = JdToDay(SummerEnds, tz.nSummer + tz.nTimeZone)
+                        SummerBegins = SummerEnds - (TempDay + 1)
+                        Dim EndIsraelSummer_New As Double = CivilDateToJD(CivilDate(CivilDateOfJD.Year, 10, 1, 2), tz.nTimeZone)
+                        TempDay = JdToDay(EndIsraelSummer_New, tz.nSummer + tz.nTimeZone)
                         ' 1 October minus weekday + 8 is the first Sunday strictly after 1
                         ' October, which always falls on 2–8 October. A Sunday 1 October gives 8
                         ' October.
-                        StartSummer = StartIsraelSummer_New - TempDay + 8
-                        Dim IsTomor2 = JdToHebDate(StartSummer, tz.nTimeZone)
+                        SummerEnds = EndIsraelSummer_New - TempDay + 8
+                        Dim ChangeHebDate = JdToHebDate(SummerEnds, tz.nTimeZone)
                         ' If that Sunday is Hebrew month 1 day 2, the changeover moves one day
                         ' later.
-                        If IsTomor2.Month = 1 And IsTomor2.Day = 2 Then StartSummer += 1
+                        If ChangeHebDate.Month = 1 And ChangeHebDate.Day = 2 Then SummerEnds += 1
                     Else
                         Static HebYear, HebMonth, HebDay As Short
                         Dim StartIsraelSummer_Old As Double
@@ -409,15 +411,15 @@ EndFunc:
                         ' Steps to the Friday of the week holding 2 April. If 2 April is itself a
                         ' Friday or an earlier weekday, it goes back a week, so the result is the
                         ' last Friday before 2 April.
-                        EndSummer = StartIsraelSummer_Old - TempDay + 6
-                        If TempDay <= 6 Then EndSummer -= 7
+                        SummerBegins = StartIsraelSummer_Old - TempDay + 6
+                        If TempDay <= 6 Then SummerBegins -= 7
                         Dim HD = HebrewDate(HebYear, 1, 10, 2)
                         Dim Berosh = HebDateToJd(HD, tz.nTimeZone)
                         TempDay = JdToDay(Berosh, tz.nSummer + tz.nTimeZone)
                         ' The Sunday on or before Hebrew month 1 day 10. With weekdays 1..7 the "<
                         ' 1" correction never applies.
-                        StartSummer = Berosh - TempDay + 1
-                        If TempDay < 1 Then StartSummer -= 7
+                        SummerEnds = Berosh - TempDay + 1
+                        If TempDay < 1 Then SummerEnds -= 7
                     End If
 
                 End If
@@ -427,9 +429,9 @@ EndFunc:
             Case Else
                 Return 0
         End Select
-        ' Every branch that reaches this test leaves the earlier changeover in EndSummer and the
-        ' later one in StartSummer. The function returns 1 only strictly between them.
-        If JD > EndSummer And JD < StartSummer Then
+        ' Every branch that reaches this test leaves the earlier changeover in SummerBegins and
+        ' the later one in SummerEnds. The function returns 1 only strictly between them.
+        If JD > SummerBegins And JD < SummerEnds Then
             Return 1
         Else
             Return 0
