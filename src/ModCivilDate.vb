@@ -800,17 +800,15 @@ EndFunc:
         Static full_tokatzinsky_info_flag As Boolean
         Dim zmanim() As String
         ' Declare Dim
-        Dim AllText As String = ""
         Dim My_Line As String
         Dim j As Integer
-        Dim My_Heb_Month, My_Heb_Day, My_Heb_Yom, My_Heb_Year As Integer
+        Dim My_Month, My_Day, My_Year As Integer
         Dim text_data() As String
         Dim d As Double
         ' --------------------------------------------------------------------------------------------
         ReDim zmanim(6)
 
         On Error GoTo 0
-        AllText = ""
         If full_tokatzinsky_info_flag = False Then
 
             full_tokatzinsky_info_flag = True
@@ -830,9 +828,9 @@ EndFunc:
             d = HebDateToJd(HebrewDate(5766, 1, 1, 12), 0)
             For M = 1 To 365
                 Dim MyJD As Double = d + M - 1
-                ' NJDTLD yields civil month and day, so the table is keyed by civil month and day
-                ' despite the variable names. Callers also pass NJDTLD output.
-                NJDTLD(MyJD, 0, 0, My_Heb_Year, My_Heb_Month, My_Heb_Day, p)
+                ' NJDTLD yields civil month and day, so the table is keyed by civil month and day.
+                ' Callers also pass NJDTLD output.
+                NJDTLD(MyJD, 0, 0, My_Year, My_Month, My_Day, p)
 
                 ' The first five resource lines are header lines; day rows start at index 5.
                 My_Line = Lines(4 + M)
@@ -844,28 +842,28 @@ EndFunc:
                 My_Line = text_data(3)
                 My_Line = text_data(4)
 
-                Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, 1) = text_data(5)
-                Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, 2) = text_data(6)
-                Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, 3) = text_data(7)
-                Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, 4) = text_data(8)
-                Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, 5) = text_data(9)
+                Tokatzinsky_full_data(My_Month, My_Day, 1) = text_data(5)
+                Tokatzinsky_full_data(My_Month, My_Day, 2) = text_data(6)
+                Tokatzinsky_full_data(My_Month, My_Day, 3) = text_data(7)
+                Tokatzinsky_full_data(My_Month, My_Day, 4) = text_data(8)
+                Tokatzinsky_full_data(My_Month, My_Day, 5) = text_data(9)
 
                 For j = 1 To 6
                     ' Columns 5..10 of each row hold the six times, stored in slots 1..6.
-                    Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j) = text_data(4 + j)
+                    Tokatzinsky_full_data(My_Month, My_Day, j) = text_data(4 + j)
                     ' A single-digit value is padded to two digits before the hour check.
-                    If Len(Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j)) = 1 Then
-                        Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j) = "0" & Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j)
+                    If Len(Tokatzinsky_full_data(My_Month, My_Day, j)) = 1 Then
+                        Tokatzinsky_full_data(My_Month, My_Day, j) = "0" & Tokatzinsky_full_data(My_Month, My_Day, j)
                     End If
-                    Dim l = InStr(Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j), ":", CompareMethod.Binary)
+                    Dim l = InStr(Tokatzinsky_full_data(My_Month, My_Day, j), ":", CompareMethod.Binary)
                     If l > 0 Then
-                        zmanim(j) = Left(Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j), l - 1)
+                        zmanim(j) = Left(Tokatzinsky_full_data(My_Month, My_Day, j), l - 1)
                     Else
                         ' A value with no colon is only minutes. It takes the hour from the last
                         ' value in that column that had one, so "6:58" followed by "3" becomes
                         ' "6:03".
-                        Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j) = zmanim(j) & ":" & _
-                                            Tokatzinsky_full_data(My_Heb_Month, My_Heb_Day, j)
+                        Tokatzinsky_full_data(My_Month, My_Day, j) = zmanim(j) & ":" & _
+                                            Tokatzinsky_full_data(My_Month, My_Day, j)
                     End If
 
                 Next
@@ -894,18 +892,18 @@ EndFunc:
             Case "tak_Sunset" : hR = Tokatzinsky_full_data(Lm, Ld, 5)
             Case "tak_Motzae" : hR = Tokatzinsky_full_data(Lm, Ld, 6)
             Case "tak_Sof_KS_GR", "tak_Sof_TF_GR"
-                ' x reads column 5 and SunSet reads column 2. Adding 12 treats column 5 as an
-                ' afternoon time written in 12-hour form.
-                Dim x As Date = Tokatzinsky_full_data(Lm, Ld, 5)
-                Dim SunSet As Date = Tokatzinsky_full_data(Lm, Ld, 2)
+                ' TakSunset reads column 5 and TakSunrise reads column 2. Adding 12 treats column 5
+                ' as an afternoon time written in 12-hour form.
+                Dim TakSunset As Date = Tokatzinsky_full_data(Lm, Ld, 5)
+                Dim TakSunrise As Date = Tokatzinsky_full_data(Lm, Ld, 2)
                 ' With the 29 February values, 12 + 5:39 - 6:05 = 11.57 h, so one twelfth is about
                 ' 0.964 h. Three such hours after 6:05 give about 8:58.
-                Dim Zman1 As Single = (12 + x.TimeOfDay.TotalHours - SunSet.TimeOfDay.TotalHours) / 12
+                Dim Zman1 As Single = (12 + TakSunset.TimeOfDay.TotalHours - TakSunrise.TimeOfDay.TotalHours) / 12
                 Select Case ViewOptionProperty
                     Case "tak_Sof_KS_GR"
-                        hR = SunSet.AddHours(Zman1 * 3)
+                        hR = TakSunrise.AddHours(Zman1 * 3)
                     Case "tak_Sof_TF_GR"
-                        hR = SunSet.AddHours(Zman1 * 4)
+                        hR = TakSunrise.AddHours(Zman1 * 4)
                 End Select
 
 
