@@ -35,8 +35,7 @@ Public Module ModCivilDate
 
     Private ArabicDigits As String = "٠١٢٣٤٥٦٧٨٩"
     Public Function DateToJD(MyDate As DateTime, TimeZone As Single) As Double
-        Dim CurrentTimeSpan = MyDate.TimeOfDay
-        Dim Hrs = CurrentTimeSpan.TotalHours
+        Dim Hrs = MyDate.TimeOfDay.TotalHours
         ' The 1e-6 hour nudge keeps an exact local midnight (JD ending in .5) above the half.
         ' Otherwise CInt in NJDTLD could round it to even and report the previous day. Summer is
         ' passed as 0, so TimeZone must already include any daylight offset.
@@ -71,7 +70,6 @@ Public Module ModCivilDate
         Return JdToCivilDate(JD, 0)
     End Function
     Public Function AddMonthsToCivilDate(MyDate As CSS.Civil_Date, AddMonths As Single) As CSS.Civil_Date
-        Dim TimeZone = 0
         MyDate.Month += AddMonths
         ' The year wraps once when the month leaves 1..12. November plus 3 gives month 14, which
         ' becomes February of the next year.
@@ -571,8 +569,7 @@ EndFunc:
 
             Case "dd/mm/yy"
                 ' Ly holds the year, so Mod 100 gives a two-digit year.
-                Dim s As String = strLd & "/" & Strings.Format(Lm, "00") & "/" & Strings.Format(Ly Mod 100, "00")
-                Return s
+                Return strLd & "/" & Strings.Format(Lm, "00") & "/" & Strings.Format(Ly Mod 100, "00")
             Case "dd-mm-yyyy"
                 Return strLd & "-" & Lm.ToString & "-" & strLy
             Case "yyyy-mm-dd"
@@ -927,8 +924,6 @@ EndFunc:
     Private Function JdToZmanHebrew(JD As Double, TP As CSS.PlaceProperties, ViewOptionProperty As String, Details As String, TextLanguage As Byte, SelNusach As String) As String
         Dim Ly, Lm, Ld, Lday As Short, Lhr As Single, hd As CSS.Hebrew_Date
         Dim Dayha, Monthha, Yearha As Short
-        Dim Temp = ""
-        Dim tempStr = ""
         JdToZmanHebrew = ""
 
 
@@ -936,7 +931,6 @@ EndFunc:
         Dim LSummer As Short = TP.nSummer
         Select Case ViewOptionProperty
             Case "Personal"
-                Dim BD As CSS.Civil_Date = JdToCivilDate(JD, TP.nSummer + TP.nTimeZone)
 
 
                 JdToZmanHebrew = "בוטל בגירסא 6"
@@ -1241,8 +1235,7 @@ EndFunc:
                 Dim JD_Bar_Mitzva = HebDateToJd(hd, TP.nSummer + TP.nTimeZone)
                 ' "Before" reads the portion of the week before the date.
                 If ViewOptionProperty = "Bar Mitzva Before" Then JD_Bar_Mitzva -= 7
-                Dim B_M_Parasha As String = JdToZman(JD_Bar_Mitzva, TP, "Hebrew/Parasha", TextLanguage, SelNusach, Details, "Closest")
-                JdToZmanHebrew = B_M_Parasha
+                JdToZmanHebrew = JdToZman(JD_Bar_Mitzva, TP, "Hebrew/Parasha", TextLanguage, SelNusach, Details, "Closest")
             Case "Parasha"
 
                 Dim Teimanim = Details = "תימני"
@@ -1788,14 +1781,11 @@ EndFunc:
                 Exit Function
             End If
             '---------------------------------------------------------------------------------
-            Dim argDate As String = ""
-            Dim argFormat As String = ""
 
             JdToZman = ""
             Dim Ls As Single
             Ls = TP.nTimeZone
             Dim LSummer As Short = CShort(TP.nSummer)
-            Dim TempDay As Short
 
             ' A JD of magnitude 1e50 or more yields "-".
             If JD >= 1.0E+50 Or JD <= -1.0E+50 Then
@@ -1822,7 +1812,6 @@ EndFunc:
 
                     GoTo nextline
                 Case "Astronomy"
-                    Dim ShaaZmanit As Double
                     Dim TempStrAstro As String
                     Dim L As CSS.Hebrew_Date = JdToHebDate(JD, TP.nSummer + TP.nTimeZone)
 
@@ -1832,7 +1821,6 @@ EndFunc:
                     ' and semidiameter.
                     Dim Refracha = (0.7275 * MoonParallax(JDEnd, TP))
                     Refracha -= 0.5667
-                    Dim MyDate As Date
                     Dim TempdDate As Double
                     Select Case CalcOfEvent
 
@@ -2202,7 +2190,6 @@ EndFunc:
                             GoTo nextline
                         Case "Daf Yerushalmi"
                             Dim abc = DafYomiJerusalme(JD, TP, TextLanguage)
-                            Dim DafYerushlamy As String = ""
                             If abc.Str <> "-" And abc.Str <> "לא נהג" Then
 
                                 If TextLanguage = 1 Then
@@ -2211,8 +2198,7 @@ EndFunc:
                                     JdToZman = abc.Str & " " & abc.Num.ToString
                                 End If
                             Else
-                                DafYerushlamy = abc.Str
-                                JdToZman = DafYerushlamy
+                                JdToZman = abc.Str
                             End If
 
                             GoTo nextline
@@ -2231,7 +2217,6 @@ nextline:
     End Function
     Friend Function LdateWeekly(JD As Double, TP As CSS.PlaceProperties) As String
         Dim D1 As Integer = JdToDay(JD, TP.nSummer + TP.nTimeZone)
-        Dim hd As CSS.Hebrew_Date
 
         Dim ArrMonths(1) As String
         Dim Lyear, Lm, Ld As Short, Hrs As Single
@@ -2244,7 +2229,6 @@ nextline:
         Dim FirstMonth() As String = Split(ArrMonths(0), " ")
         Dim SecondMonth() As String = Split(ArrMonths(1), " ")
         If FirstMonth(0) = SecondMonth(0) Then
-            Dim x As Integer = UBound(FirstMonth)
             ' Same month: "12 - 6 <month>" for Sunday the 6th to Saturday the 12th. Otherwise each
             ' side carries its own month.
             Return SecondMonth(1) & " - " & FirstMonth(1) & " " & FirstMonth(0)
