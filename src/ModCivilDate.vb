@@ -446,16 +446,16 @@ EndFunc:
     ''' </summary>
     Private Function FindDayInMonth(Day As Short, IsFirstDay As Boolean, DaysCount As Short, Month As Short, Year As Short, Hour As Single, tp As CSS.PlaceProperties) As Double
         FindDayInMonth = 0
-        Dim Temp As Short = 0
+        Dim DayStep As Short = 0
 
         Select Case IsFirstDay
             Case b_Last
                 Dim M As Short = MonthDays(Year, Month)
                 LDTNJD(FindDayInMonth, tp.nTimeZone, 0, Year, Month, M, Hour)
-                Temp = -1
+                DayStep = -1
             Case b_First
                 LDTNJD(FindDayInMonth, tp.nTimeZone, 0, Year, Month, 1, Hour)
-                Temp = 1
+                DayStep = 1
 
         End Select
         Dim TempDay As Short
@@ -465,13 +465,13 @@ EndFunc:
         Do
             TempDay = JdToDay(FindDayInMonth, tp.nTimeZone)
             If TempDay = Day Then Exit Do
-            FindDayInMonth += Temp
+            FindDayInMonth += DayStep
 
         Loop
 
         ' Jumps whole weeks for later occurrences. In March 2016, day 1 is a Tuesday, so the walk
         ' stops on Sunday the 6th and the second Sunday is the 13th.
-        FindDayInMonth += Temp * 7 * (DaysCount - 1)
+        FindDayInMonth += DayStep * 7 * (DaysCount - 1)
 
     End Function
     Public Function NjdToTimeSpan(JD As Double, TP As CSS.PlaceProperties) As TimeSpan
@@ -1586,11 +1586,11 @@ EndFunc:
 
     End Function
     Private Function SummerTimeChange(JD As Double, TP As CSS.PlaceProperties) As String
-        Dim tempNew = AutoSummerTime(JD - 1, TP)
-        Dim tempNew1 = AutoSummerTime(JD, TP)
+        Dim DstYesterday = AutoSummerTime(JD - 1, TP)
+        Dim DstToday = AutoSummerTime(JD, TP)
         ' Compares today's daylight flag with yesterday's. 0 to 1 marks the summer start, and 1 to
         ' 0 marks the winter start.
-        Select Case tempNew1 - tempNew
+        Select Case DstToday - DstYesterday
             Case -1
                 Return " תחילת שעון חורף"
 
@@ -1703,13 +1703,13 @@ EndFunc:
                 Return Ldate(JD, TP.nTimeZone, TP.nSummer, "mmm-dd")
             Case "Days from year start"
                 NJDTLD(JD, Ls, LSummer, Ly, Lm, Ld, Lhr)
-                Dim D1, D2 As Double
-                LDTNJD(D1, Ls, LSummer, Ly, 1, 1, Lhr)
-                LDTNJD(D2, Ls, LSummer, Ly, 12, 31, Lhr)
+                Dim JdJan1, JdDec31 As Double
+                LDTNJD(JdJan1, Ls, LSummer, Ly, 1, 1, Lhr)
+                LDTNJD(JdDec31, Ls, LSummer, Ly, 12, 31, Lhr)
 
                 ' Returns days left to 31 December, a tab, then the day of the year. For 1 January
                 ' in a plain year this is "364" and "1".
-                Return CInt(D2 - JD).ToString & vbTab & " " & CInt(JD - D1 + 1).ToString
+                Return CInt(JdDec31 - JD).ToString & vbTab & " " & CInt(JD - JdJan1 + 1).ToString
 
             Case "Weeks numbers"
                 Dim WeekDate As Date = JdToDate(JD, TP.nTimeZone + TP.nSummer)
@@ -1918,12 +1918,12 @@ EndFunc:
                     Select Case CalcOfEvent
 
                         Case "Relative Hour"
-                            Dim x1 = CalcBaseTime(JD, TempSunset(), TP)
-                            Dim x2 = CalcBaseTime(JD, TempSunrise(), TP)
+                            Dim SunsetJD = CalcBaseTime(JD, TempSunset(), TP)
+                            Dim SunriseJD = CalcBaseTime(JD, TempSunrise(), TP)
                             thistime = New Date(2000, 1, 1)
                             ' The sunset–sunrise difference is taken as days, and a twelfth of it
                             ' is shown as H:mm:ss.
-                            thistime = thistime.AddDays((x1 - x2) / 12)
+                            thistime = thistime.AddDays((SunsetJD - SunriseJD) / 12)
                             strformat = "H:mm:ss"
 
                         Case "12h with seconds"
@@ -2153,34 +2153,34 @@ EndFunc:
                             GoTo nextline
 
                         Case "Daf Yomi Bably"
-                            Dim abc = DafYomi(JD, TP, True, TextLanguage)
+                            Dim Daf = DafYomi(JD, TP, True, TextLanguage)
                             Select Case Details.Trim
                                 Case "מסכת בלבד"
-                                    JdToZman = abc.Str
+                                    JdToZman = Daf.Str
                                 Case "דף בלבד"
                                     ' The "-" and "לא נהג" markers pass through unchanged.
                                     ' Language code 1 gets Hebrew letter numerals from Gim.
-                                    If abc.Str <> "-" And abc.Str <> "לא נהג" Then
+                                    If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
                                         If TextLanguage = 1 Then
-                                            JdToZman = Gim(abc.Num, False)
+                                            JdToZman = Gim(Daf.Num, False)
                                         Else
-                                            JdToZman = abc.Num.ToString
+                                            JdToZman = Daf.Num.ToString
                                         End If
                                     Else
-                                        JdToZman = abc.Str
+                                        JdToZman = Daf.Str
                                     End If
 
                                 Case Else
-                                    If abc.Str <> "-" And abc.Str <> "לא נהג" Then
+                                    If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
                                         If TextLanguage = 1 Then
-                                            JdToZman = abc.Str & " " & Gim(abc.Num, True)
+                                            JdToZman = Daf.Str & " " & Gim(Daf.Num, True)
                                         Else
-                                            JdToZman = abc.Str & " " & abc.Num.ToString
+                                            JdToZman = Daf.Str & " " & Daf.Num.ToString
                                         End If
                                     Else
-                                        JdToZman = abc.Str
+                                        JdToZman = Daf.Str
                                     End If
 
 
@@ -2189,16 +2189,16 @@ EndFunc:
 
                             GoTo nextline
                         Case "Daf Yerushalmi"
-                            Dim abc = DafYomiJerusalme(JD, TP, TextLanguage)
-                            If abc.Str <> "-" And abc.Str <> "לא נהג" Then
+                            Dim Daf = DafYomiJerusalme(JD, TP, TextLanguage)
+                            If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
                                 If TextLanguage = 1 Then
-                                    JdToZman = abc.Str & " " & Gim(abc.Num, True)
+                                    JdToZman = Daf.Str & " " & Gim(Daf.Num, True)
                                 Else
-                                    JdToZman = abc.Str & " " & abc.Num.ToString
+                                    JdToZman = Daf.Str & " " & Daf.Num.ToString
                                 End If
                             Else
-                                JdToZman = abc.Str
+                                JdToZman = Daf.Str
                             End If
 
                             GoTo nextline
@@ -2216,14 +2216,14 @@ nextline:
 
     End Function
     Friend Function LdateWeekly(JD As Double, TP As CSS.PlaceProperties) As String
-        Dim D1 As Integer = JdToDay(JD, TP.nSummer + TP.nTimeZone)
+        Dim Lday As Integer = JdToDay(JD, TP.nSummer + TP.nTimeZone)
 
         Dim ArrMonths(1) As String
         Dim Lyear, Lm, Ld As Short, Hrs As Single
         For i As Integer = 1 To 7 Step 6
             ' JD + 1 - weekday is that week's Sunday, and JD + 7 - weekday is its Saturday. Int(i
             ' / 6) maps them to slots 0 and 1.
-            NJDTLD(JD + i - D1, TP.nTimeZone, 0, Lyear, Lm, Ld, Hrs)
+            NJDTLD(JD + i - Lday, TP.nTimeZone, 0, Lyear, Lm, Ld, Hrs)
             ArrMonths(Int(i / 6)) = LmonthNameHeb(Lm) & " " & Trim(Str(Ld))
         Next
         Dim FirstMonth() As String = Split(ArrMonths(0), " ")
