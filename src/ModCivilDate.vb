@@ -241,7 +241,7 @@ EndFunc:
                         WeekDayNameLang = "-"
                 End Select
 
-            Case 7
+            Case cLanguage.Portuguese
                 Select Case i
                     Case 1 : WeekDayNameLang = "Domingo"
                     Case 2 : WeekDayNameLang = "Segunda"
@@ -252,7 +252,7 @@ EndFunc:
                     Case 7 : WeekDayNameLang = "Sábado"
                     Case Else : WeekDayNameLang = "-"
                 End Select
-            Case 6
+            Case cLanguage.Persian
 
                 Select Case i
                     Case 1 : WeekDayNameLang = "یکشنبه"
@@ -264,7 +264,7 @@ EndFunc:
                     Case 7 : WeekDayNameLang = "شبات"
                     Case Else : WeekDayNameLang = "אין"
                 End Select
-            Case 5
+            Case cLanguage.Yiddish
                 Select Case i
                     Case 1 : WeekDayNameLang = "זונטאג"
                     Case 2 : WeekDayNameLang = "מאנטאג"
@@ -942,7 +942,7 @@ EndFunc:
                 hd = JdToHebDate(JD, TP.nSummer + TP.nTimeZone)
                 Dim IsIsrael = TP.HebName = "ירושלים"
                 If Details.ToLower.Contains("info") Then
-                    Dim L As DataTable = Keriah_Pereq_Pasuq(hd, IsChool(TP), Ls, TextLanguage = 0, IsIsrael)
+                    Dim L As DataTable = Keriah_Pereq_Pasuq(hd, IsChool(TP), Ls, TextLanguage = LanguageEnglish, IsIsrael)
                     If L.Rows.Count > 0 Then
                         JdToZmanHebrew = ConvertDataTableToString_WithoutTab(L)
                     Else
@@ -1068,7 +1068,7 @@ EndFunc:
                 Else
                     AddGeresh = True
                 End If
-                If TextLanguage = LanguageHebrew Or TextLanguage = 5 Then
+                If TextLanguage = LanguageHebrew Or TextLanguage = cLanguage.Yiddish Then
                     JdToZmanHebrew = Gim(Dayha, AddGeresh)
                 Else
                     JdToZmanHebrew = Dayha.ToString
@@ -1081,14 +1081,14 @@ EndFunc:
                 Select Case TextLanguage
                     ' Language code 5 shares the Hebrew month names, and straight apostrophes
                     ' become the Hebrew geresh.
-                    Case LanguageHebrew, 5 : LMonth = HebMonthNameHeb(Yearha, Monthha, chaser).Replace("'", "׳")
+                    Case LanguageHebrew, cLanguage.Yiddish : LMonth = HebMonthNameHeb(Yearha, Monthha, chaser).Replace("'", "׳")
                     Case LanguageEnglish : LMonth = HebMonthNameEng(Yearha, Monthha)
                     Case LanguageFrench : LMonth = HebMonthNameFrench(Yearha, Monthha).Replace("'", "׳")
                 End Select
                 JdToZmanHebrew = LMonth
             Case "Year"
                 NJDTHD(JD, Ls, LSummer, Yearha, Monthha, Dayha, Lhr)
-                If TextLanguage = LanguageHebrew Or TextLanguage = 5 Then
+                If TextLanguage = LanguageHebrew Or TextLanguage = cLanguage.Yiddish Then
                     Dim Temp_Str As String = Gim(Yearha, True)
 
                     ' "chaser" drops the leading ה׳ before ת.
@@ -1776,7 +1776,7 @@ EndFunc:
 
             End If
             ' This exact JD value means "no date" and yields an empty string.
-            If JD = -0.000000000000000001 Then
+            If JD = JdNoView Then
                 JdToZman = ""
                 Exit Function
             End If
@@ -2162,7 +2162,7 @@ EndFunc:
                                     ' Language code 1 gets Hebrew letter numerals from Gim.
                                     If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
-                                        If TextLanguage = 1 Then
+                                        If TextLanguage = LanguageHebrew Then
                                             JdToZman = Gim(Daf.Num, False)
                                         Else
                                             JdToZman = Daf.Num.ToString
@@ -2174,7 +2174,7 @@ EndFunc:
                                 Case Else
                                     If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
-                                        If TextLanguage = 1 Then
+                                        If TextLanguage = LanguageHebrew Then
                                             JdToZman = Daf.Str & " " & Gim(Daf.Num, True)
                                         Else
                                             JdToZman = Daf.Str & " " & Daf.Num.ToString
@@ -2192,7 +2192,7 @@ EndFunc:
                             Dim Daf = DafYomiJerusalme(JD, TP, TextLanguage)
                             If Daf.Str <> "-" And Daf.Str <> "לא נהג" Then
 
-                                If TextLanguage = 1 Then
+                                If TextLanguage = LanguageHebrew Then
                                     JdToZman = Daf.Str & " " & Gim(Daf.Num, True)
                                 Else
                                     JdToZman = Daf.Str & " " & Daf.Num.ToString
