@@ -1320,8 +1320,8 @@ Partial Public Module ModCalculateZmanim
                                 Optional ByVal AllwaysShow As Boolean = False
                                ) As Double
 
-        ' The result is a Julian day. 0 means no valid row, 1.0E+89 is passed on from the base
-        ' time, and -1.0E-18 means the day filter rejected the time.
+        ' The result is a Julian day. 0 means no valid row, NoSetting is passed on from the base
+        ' time, and JdNoView means the day filter rejected the time.
         Dim UTtime1 As Double = 0
         If SelectZmanIndex < 0 Then Return 0
         If dtZmanim Is Nothing Then Return 0
@@ -1353,11 +1353,11 @@ Partial Public Module ModCalculateZmanim
 
             EndTime = Convert_String_To_BaseTime(drZmanim("EndTime_Properties").ToString)
             StartTime = Convert_String_To_BaseTime(drZmanim("StartTime_Properties").ToString)
-            Dim heb_Zman_Type As String
+            Dim BaseType As String
 
-            heb_Zman_Type = BaseTime.Type
+            BaseType = BaseTime.Type
             BaseTime.JD = CalcBaseTime(JD, BaseTime, TP)
-            If BaseTime.JD = 1.0E+89 Then Return 1.0E+89
+            If BaseTime.JD = NoSetting Then Return NoSetting
 
             ' The start and end times are computed only when a relative-hours addition uses them.
             If drZmanim("RelativeHoursAddition") <> 0 Then
@@ -1395,13 +1395,13 @@ Partial Public Module ModCalculateZmanim
                     ' the weekday shift. When it is on, the test uses the date of the computed
                     ' time.
                     jd_Check = JD - AddDays
-                    If heb_Zman_Type = Av_Yesterday_Sunset Then
-                        heb_Zman_Type = heb_Zman_Type
+                    If BaseType = Av_Yesterday_Sunset Then
+                        BaseType = BaseType
                     End If
                 Case Else
                     jd_Check = UTtime1
-                    If heb_Zman_Type = Av_Yesterday_Sunset Then
-                        heb_Zman_Type = heb_Zman_Type
+                    If BaseType = Av_Yesterday_Sunset Then
+                        BaseType = BaseType
                     End If
             End Select
 
@@ -1411,7 +1411,7 @@ Partial Public Module ModCalculateZmanim
             ' If the today or tomorrow conditions fail, the time is suppressed.
             If CheckTodayTomorrow(CByte(drZmanim("Today_Is")),
                                  CByte(drZmanim("Tommorow_Is")), civil, TP, jd_Check, False) = False Then
-                Return -1.0E-18
+                Return JdNoView
             End If
         Exit_1_to_7:
 ExitShow:

@@ -120,8 +120,8 @@ Public Class cContent
                 Dim SP As CSS.PlaceProperties = TP
                 If R("SpecialLoaction").ToString = "True" Then SP = NameToLocationProperties(R("Hebrew").ToString, R("Region").ToString, False, dtLocations)
                 If R("ZmanDisplay") Then
-                    ' Times equal to 0 or -1.0E-18 produce no row.
-                    If UTtimeArr(Zr) <> 0 And UTtimeArr(Zr) <> -1.0E-18 Then
+                    ' Times equal to 0 or JdNoView produce no row.
+                    If UTtimeArr(Zr) <> 0 And UTtimeArr(Zr) <> JdNoView Then
                         Dim Detailes As String = R("Details").ToString
                         Dim RoundStr As String = R("RoundRule").ToString
                         ' Summer time is taken from the zman's own moment, so a time that falls

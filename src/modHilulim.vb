@@ -393,9 +393,9 @@ Partial Public Module ModHebDate
         Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
         [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
         Dim ah, am, ays, ah1, ah2, ah3 As Short
-        Dim HALOT_SHACHAR As Single
+        Dim RiseHrs As Single
         NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
-        NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, HALOT_SHACHAR)
+        NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, RiseHrs)
         ' After sunset the limit is given as a time that night. On weekday 6 the date moves back
         ' one day and the text becomes "all night".
         If hs > SetHrs Then
@@ -406,9 +406,9 @@ Partial Public Module ModHebDate
                 End_Kiddush.tText = Format(HoursToDate(hs), "H:mm") & " ס^ז קידוש לבנה"
             End If
         Else
-            ' HALOT_SHACHAR holds the sunrise hour. A limit after it falls in daytime, so the
-            ' night before counts in full and the date moves back one day, or two on weekday 7.
-            If hs > HALOT_SHACHAR Then
+            ' A limit after sunrise (RiseHrs) falls in daytime, so the night before counts in full
+            ' and the date moves back one day, or two on weekday 7.
+            If hs > RiseHrs Then
                 End_Kiddush.tText = "ס^ז קידוש לבנה כל הלילה"
                 If wd = 7 Then DayM = DayM - 2 Else DayM = DayM - 1
             Else
@@ -443,9 +443,9 @@ Partial Public Module ModHebDate
         Rise = Set_Rise_JD(DayM, TP, "Sun", sun, "Rising", "Nearest")
         [Set] = Set_Rise_JD(DayM, TP, "Sun", sun, "Setting", "Nearest")
         Dim ah, am, ays, ah1, ah2, ah3 As Short
-        Dim HALOT_SHACHAR As Single
+        Dim RiseHrs As Single
         NJDTLD([Set], TP.nTimeZone, TP.nSummer, ah, am, ays, SetHrs)
-        NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, HALOT_SHACHAR)
+        NJDTLD(Rise, TP.nTimeZone, TP.nSummer, ah1, ah2, ah3, RiseHrs)
         If hs > SetHrs Then
             If wd = 6 Then
                 End_Kiddush_15.tText = "ס^ז קידוש לבנה כל הלילה"
@@ -454,7 +454,7 @@ Partial Public Module ModHebDate
                 End_Kiddush_15.tText = Format(HoursToDate(hs), "H:mm") & " ס^ז קידוש לבנה"
             End If
         Else
-            If hs > HALOT_SHACHAR Then
+            If hs > RiseHrs Then
                 End_Kiddush_15.tText = "ס^ז קידוש לבנה כל הלילה"
                 If wd = 7 Then DayM = DayM - 2 Else DayM = DayM - 1
             Else
