@@ -199,11 +199,11 @@ Public Class cContent
     Public Function Content_HebrewMonth(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                                 ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim DT As New DataTable
-        Dim Dy, ed As Short, Day_NJD As Double, Mm, Yy As Short, Tz As Single
+        Dim Dy, ed As Short, Day_NJD As Double, Mm, Yy As Short, Hrs As Single
         Dim SumerName As String = "", LineNameStr As String = ""
 
         If Password <> &H4000000000000 Then Return Nothing
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = HebMonthNameFrench(Yy, Mm) & Str(Yy) & " " & TP.EngName _
         Else DT.TableName = HebMonthNameHeb(Yy, Mm) & " " & Gim(Yy) & " " & TP.HebName
 
@@ -243,11 +243,11 @@ Public Class cContent
     ''' </summary>
     Public Function Content_HebrewYear_French(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, _
                          ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
-        Dim JD_NJD As Double, Mm As Integer, Hy As Short = 0, Mx As Integer, Dy As Short, Hm As Short, Hd As Short, Tz As Single
+        Dim JD_NJD As Double, Mm As Integer, Hy As Short = 0, Mx As Integer, Dy As Short, Hm As Short, Hd As Short, Hrs As Single
 
         If Password <> &H40000000000000 Then Return Nothing
         Dim DT As New DataTable
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Hm, Hd, Hrs)
         Mx = GetMonthsInYear(Hy)
         Dim Arr() As String = {""}
 
@@ -292,11 +292,11 @@ Public Class cContent
     ''' </summary>
     Public Function Content_HebrewYear(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
-        Dim LineNameStr As String = "", Day_NJD As Double, Hm As Short = 0, Hd As Short, Yy As Short, Tz As Single
+        Dim LineNameStr As String = "", Day_NJD As Double, Hm As Short = 0, Hd As Short, Yy As Short, Hrs As Single
         If Password <> &H40000000000000 Then Return Nothing
         Dim DT As New DataTable
 
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Hm, Hd, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Hm, Hd, Hrs)
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = Gim(Yy, True) & " " & TP.HebName
 
@@ -358,10 +358,10 @@ Public Class cContent
         ReDim Sd(0 To 13)
 
         Dim DT As New DataTable
-        Dim StartHD As CSS.Hebrew_Date, Day As Short, Mm As Short, Yy As Short, Tz As Single
+        Dim StartHD As CSS.Hebrew_Date, Day As Short, Mm As Short, Yy As Short, Hrs As Single
 
         If Password <> &H2000000000000 Then Return Nothing
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Day, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Day, Hrs)
 
         EndHd = JdToHebDate(NJD + SomeDays, TP.nTimeZone)
         StartHD.Year = Yy : StartHD.Month = Mm : StartHD.Day = Day
@@ -439,10 +439,10 @@ Public Class cContent
     Public Function Content_GregorianYear(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                     ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
         Dim DT As New DataTable
-        Dim LD_NJD As Double, LineNameStr As String = "", Dy As Short, Mm As Short, Yy As Short, Tz As Single
+        Dim LD_NJD As Double, LineNameStr As String = "", Dy As Short, Mm As Short, Yy As Short, Hrs As Single
 
         If Password <> &H20000000000000 Then Return Nothing
-        NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = Str(Yy) & " " & TP.EngName _
         Else DT.TableName = "שנת " & Yy.ToString & " " & TP.HebName
 
@@ -526,7 +526,7 @@ Public Class cContent
     ''' stay on the caller's dtLocations.DefaultView after return.
     ''' </summary>
     Public Function Content_Daily_Chabad(ByVal NJD As Double, ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Hy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Hy As Short, Hrs As Single
         Dim DT As New DataTable
 
         Static Finish_Construction_Key As Long = &H4000000000000
@@ -537,10 +537,10 @@ Public Class cContent
             .Sort = "Hebrew" : .RowFilter = "Chabad = '*'"
         End With
 
-        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Hy, Mm, Dy, Tz)
+        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Hy, Mm, Dy, Hrs)
         HD.Year = Hy : HD.Month = Mm : HD.Day = Dy
-        ' Moves NJD by half a day minus Tz hours; with Tz = 2 that is 0.5 - 0.0833 = 0.4167 days.
-        NJD += 0.5 - Tz / 24
+        ' Moves NJD by half a day minus Hrs hours; with Hrs = 2 that is 0.5 - 0.0833 = 0.4167 days.
+        NJD += 0.5 - Hrs / 24
         Dim DayDate As Date = JdToDate(NJD, 0)
         DT.TableName = DateToHebDateStr(DayDate, cLanguage.Hebrew)
         Dim s As String = ""
@@ -597,7 +597,7 @@ Public Class cContent
     ''' gives one row.
     ''' </summary>
     Public Function Content_Daily_Privolia(ByVal NJD As Double, ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long, ByVal Mode As Byte) As System.Data.DataTable
-        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Hy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Hy As Short, Hrs As Single
         Dim DT As New DataTable
         Static Finish_Construction_Key As Long = &H4000000000000
         If Password <> Finish_Construction_Key Then Return Nothing
@@ -613,9 +613,9 @@ Public Class cContent
             Case 3 : Txt = {"Jerusalem", "Israel", "Tel Aviv", "Israel", "Ashdod", "Israel", "Haifa", "Israel", "Paris", "Europe", "Lyon", "Europe", "Marseille", "Europe", "London", "Europe", "Manchester", "Europe", "Gateshead", "Europe", "Antwerp", "Europe"}
         End Select
 
-        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Hy, Mm, Dy, Tz)
+        NJDTHD(NJD, Tp.nTimeZone, Tp.nSummer, Hy, Mm, Dy, Hrs)
         HD.Year = Hy : HD.Month = Mm : HD.Day = Dy
-        NJD += 0.5 - Tz / 24
+        NJD += 0.5 - Hrs / 24
         Dim DayDate As Date = JdToDate(NJD, 0)
         DT.TableName = DateToHebDateStr(DayDate, cLanguage.Hebrew)
         Dim s As String = ""
@@ -658,12 +658,12 @@ Public Class cContent
     ''' </summary>
     Public Function Content_Weekly(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Hrs As Single
         Dim DT As New DataTable
 
         If Password <> &H20000000000000 Then Return Nothing
 
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
         HD.Year = Yy : HD.Month = Mm : HD.Day = Dy
         Dim s As String = Parasha(HD, IsChool(TP))
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = " Parasha " & s & " - by " : DT.TableName &= " for " & TP.EngName Else DT.TableName = " פרשת " & s & " - לפי לוח " & " ל" & TP.HebName
@@ -692,12 +692,12 @@ Public Class cContent
     ''' </summary>
     Public Function Content_Weekly_Privolia(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                         ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As System.Data.DataTable
-        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Tz As Single
+        Dim HD As CSS.Hebrew_Date, Mm As Short, Dy As Short, Yy As Short, Hrs As Single
         Dim DT As New DataTable
 
         If Password <> &H20000000000000 Then Return Nothing
 
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
         HD.Year = Yy : HD.Month = Mm : HD.Day = Dy
         Dim s As String = Parasha(HD, IsChool(TP))
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = " Parasha " & s & " for " & TP.EngName Else DT.TableName = " פרשת " & s & " ל" & TP.HebName
@@ -923,10 +923,10 @@ Public Class cContent
             DT.Rows.Add()
             Nj = TkufatShemuel(Hyear, Nt)
 
-            Dim Tz As Single = Fnw1(Nj - 1 / 6)
-            ' An hour has 1080 chalakim; for Tz = 0.3 this gives 7.2 hours, so Hr = 7 and cp =
+            Dim DayFrac As Single = Fnw1(Nj - 1 / 6)
+            ' An hour has 1080 chalakim; for DayFrac = 0.3 this gives 7.2 hours, so Hr = 7 and cp =
             ' 7776 Mod 1080 = 216.
-            Dim Hr As Short = Int(24 * Tz) : Dim cp As Short = CLng(24 * Tz * 1080) Mod 1080
+            Dim Hr As Short = Int(24 * DayFrac) : Dim cp As Short = CLng(24 * DayFrac * 1080) Mod 1080
             Dim StringM As String = Format(Hr, "00 שעות") & " " & Format(cp, "0000 חלקים")
 
             Dim Day As Short = JdToDay(Nj + 0.25, 2)
@@ -952,11 +952,11 @@ Public Class cContent
         Do
             DT.Rows.Add()
             Dim Nj As Double = TkufaRavAda(Hyear, Nt)
-            Dim Tz As Single = Fnw1(Nj - 1 / 6)
-            Dim Hr As Short = Int(24 * Tz)
+            Dim DayFrac As Single = Fnw1(Nj - 1 / 6)
+            Dim Hr As Short = Int(24 * DayFrac)
             ' Int truncates, so cp counts only whole chalakim.
-            Dim cp As Short = Int(24 * Tz * 1080) Mod 1080
-            Dim ch As Integer = CType(24 * Tz * 1080 * 76, Integer)
+            Dim cp As Short = Int(24 * DayFrac * 1080) Mod 1080
+            Dim ch As Integer = CType(24 * DayFrac * 1080 * 76, Integer)
             ch = ch - 76 * Int(ch / 76)
             ' Carries keep each unit in range: 76 regaim make a chelek, 1080 chalakim make an
             ' hour, and hour 24 wraps to 0.
@@ -980,8 +980,8 @@ Public Class cContent
 
 
     Public Function Content_Moladot_Classic(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte) As System.Data.DataTable
-        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        Dim Hrs As Single, Yy As Short, Mm As Short, Dy As Short
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
 
         Dim DT As New DataTable
         With DT
@@ -1015,9 +1015,9 @@ Public Class cContent
     ''' Cp is split into minutes at 18 chalakim each: Cp = 500 gives Mn = 27 and Ch = 14.
     ''' </summary>
     Public Function Content_Moladot(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, ByVal MidnightChangeDay As Boolean) As System.Data.DataTable
-        Dim Tz As Single, Yy As Short, Mm As Short, Dy As Short
+        Dim Hrs As Single, Yy As Short, Mm As Short, Dy As Short
 
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
         Dim DT As New DataTable
         With DT
             If TextLanguage <> cLanguage.Hebrew Then .TableName = " Moladot Year - " & Yy Else .TableName = " מולדות שנת " & Gim(Yy, True)
@@ -1083,12 +1083,12 @@ Public Class cContent
     ''' </summary>
     Public Function Content_YearData(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties) As System.Data.DataTable
         Dim M As Integer, StartJD As Double, EndJD As Double, DT As New DataTable
-        Dim Hy As Short, Mh As Short, Dh As Short, Tz As Single
-        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Mh, Dh, Tz)
-        StartJD = HebDateToJd(HebrewDate(Hy, 1, 1, Tz), TP.nTimeZone + TP.nSummer)
+        Dim Hy As Short, Mh As Short, Dh As Short, Hrs As Single
+        NJDTHD(NJD, TP.nTimeZone, TP.nSummer, Hy, Mh, Dh, Hrs)
+        StartJD = HebDateToJd(HebrewDate(Hy, 1, 1, Hrs), TP.nTimeZone + TP.nSummer)
 
-        If IsLeap(Hy) Then EndJD = HebDateToJd(HebrewDate(Hy, 13, 29, Tz), TP.nTimeZone + TP.nSummer) _
-        Else EndJD = HebDateToJd(HebrewDate(Hy, 12, 29, Tz), TP.nTimeZone + TP.nSummer)
+        If IsLeap(Hy) Then EndJD = HebDateToJd(HebrewDate(Hy, 13, 29, Hrs), TP.nTimeZone + TP.nSummer) _
+        Else EndJD = HebDateToJd(HebrewDate(Hy, 12, 29, Hrs), TP.nTimeZone + TP.nSummer)
 
         Dim YomInYear As String = "" : M = 0
         Dim Simana As String = YearSimanString(Hy)
@@ -1144,12 +1144,12 @@ Public Class cContent
     ''' </summary>
     Public Function Content_GregorianMonth(ByVal NJD As Double, ByVal TP As CSS.PlaceProperties, ByVal TextLanguage As Byte, _
                                ByVal dtZmanim As DataTable, ByVal dtLocations As DataTable, ByVal Password As Long) As DataTable
-        Dim LineNameStr As String = "", LD_NJD As Double, Mn As Short, Dy As Short = 0, Mm As Short, Yy As Short, Tz As Single, DT As New DataTable
+        Dim LineNameStr As String = "", LD_NJD As Double, Mn As Short, Dy As Short = 0, Mm As Short, Yy As Short, Hrs As Single, DT As New DataTable
         Dim StringSumer As String = "", Hd As CSS.Civil_Date
 
         If Password <> &H10000000000000 Then Return Nothing
-        NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Tz)
-        Hd = CivilDate(Yy, Mm, Dy, Tz)
+        NJDTLD(NJD, TP.nTimeZone, TP.nSummer, Yy, Mm, Dy, Hrs)
+        Hd = CivilDate(Yy, Mm, Dy, Hrs)
 
         If TextLanguage <> cLanguage.Hebrew Then DT.TableName = LangLoaziMonthName(Mm, TextLanguage) & " " & Yy.ToString & " " & " for " & TP.EngName _
         Else DT.TableName = "חודש " & LangLoaziMonthName(Mm, TextLanguage) & " " & Yy.ToString & " " & " ל" & TP.HebName
