@@ -2,7 +2,7 @@
 ''' The Rambam tracks (one chapter, three chapters, Sefer HaMitzvot) counted from 13 Av 5766, and
 ''' the daily Zohar counted from 10 Nisan 5777.
 ''' </summary>
-Public Class LimudimTestsB
+Public Class RambamAndZoharTests
     Private Shared ReadOnly TP As PlaceProperties = OpenPlace()
 
     Private Shared Function OpenPlace() As PlaceProperties

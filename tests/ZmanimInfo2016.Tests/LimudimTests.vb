@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The daily and weekly learning programmes of ModLimudim and the text tables they read.
 ''' </summary>
-Public Class LimudimTestsA
+Public Class LimudimTests
     Private Shared ReadOnly Israel As New PlaceProperties With {.nTimeZone = 2, .sRegion = "Israel"}
 
     ''' <summary>Noon of a civil day in Israel, as a JD.</summary>
